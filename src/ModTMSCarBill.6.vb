@@ -1,0 +1,239 @@
+Option Explicit On
+Imports AWSysBase
+Imports AWSysBase.SysUserLogin
+Imports AWSysBase.SysMacro
+Imports AWSysBase.SysData
+Imports AWSysBase.SysEmp
+Imports AWSysBase.SysContactInfo
+Imports AWSysBase.SysOrgInfo
+Imports AWSysBase.SysOrgBill
+Imports AWSysBase.SysUNCode
+Imports AWSysBase.SysCommon
+Imports AWSysPrevlige.SysSvcRight
+Imports AWWMSMain.WarehouseTransfer
+Imports AWWMSMain.WMSOrder
+Imports AWWMSMain.WMSOrderOut
+Imports Fennoza.AWTruckBase
+Imports Newtonsoft.Json
+Imports Fennoza.AWTruckBase.TrkReport
+
+
+Partial Module ModTMSCarBill
+
+
+    ''' <summary>
+    ''' Copies one consignment note's order-node row and tracking rows from AWCargoWebHS into
+    ''' AWCargoWebZT, then runs the caller's extra SQL in the same transaction. It returns False
+    ''' when the id is not positive, the note cannot be loaded, or no source note matches;
+    ''' otherwise it returns the result of DB_ExecUpdateSQL.
+    ''' </summary>
+    Public Function MakeEDIUpdateZTCarBillInfo(ByVal G_objService As AWSysBase.SysServer, ByVal lMyTrkCarBillID As Integer, ByVal strMyAttSQL As String) As Boolean
+
+        ' A zero or negative id returns before any database access.
+        If lMyTrkCarBillID <= 0 Then Return False
+        Dim m_objCarBill As New Fennoza.AWTruckMain.TrkCarBill
+        m_objCarBill.SetService(G_objService)
+
+        Dim strSQL As String = ""
+        Dim objMyData As DataTable = Nothing
+        Dim lEDICarBillID As Integer
+
+        If m_objCarBill.LoadFromDB(lMyTrkCarBillID) = False Then
+            Return False
+        End If
+        Dim strOrderNode As String = ""
+        Dim strTraceNote As String = ""
+        '----------------------------------------------------------------------------------------------
+        strSQL = "Select TrkCarBillID From AWCargoWebHS.dbo.TrkCarBill " &
+                " Where CarBillFlowNo='" & G_objService.SB_FormatSQLString(m_objCarBill.CarBillCode) & "'"
+        objMyData = G_objService.DB_ExecSelectSQLTable(strSQL, False)
+        If objMyData.Rows.Count > 0 Then
+
+            ' If several source notes share the flow number, only the first returned row is
+            ' used.
+            lEDICarBillID = objMyData.Rows(0)("TrkCarBillID")
+
+            strSQL = "Select * From AWCargoWebHS.dbo.SvcOrderNode Where TrkCarBillID=" & lEDICarBillID
+            objMyData = G_objService.DB_ExecSelectSQLTable(strSQL, False)
+            ' Only the first node row is copied. With no node row, strOrderNode stays empty:
+            ' the target nodes are still deleted, but nothing is inserted.
+            If objMyData.Rows.Count > 0 Then
+                ' The column list must stay in the same order as the values below. Two id
+                ' columns plus four columns for each of ten nodes gives 42 columns. Node 1's
+                ' actual date is OrderNodeActualDate on both sides, not OrderNode1ActualDate.
+                strOrderNode = "Insert Into AWCargoWebZT.dbo.SvcOrderNode ("
+                strOrderNode += "OrderBillID,"
+                strOrderNode += "TrkCarBillID,"
+                strOrderNode += "OrderNode1Flag,"
+                strOrderNode += "OrderNode1PersonNo,"
+                strOrderNode += "OrderNode1Date,"
+                strOrderNode += "OrderNodeActualDate,"
+                strOrderNode += "OrderNode2Flag,"
+                strOrderNode += "OrderNode2PersonNo,"
+                strOrderNode += "OrderNode2Date,"
+                strOrderNode += "OrderNode2ActualDate,"
+                strOrderNode += "OrderNode3Flag,"
+                strOrderNode += "OrderNode3PersonNo,"
+                strOrderNode += "OrderNode3Date,"
+                strOrderNode += "OrderNode3ActualDate,"
+                strOrderNode += "OrderNode4Flag,"
+                strOrderNode += "OrderNode4PersonNo,"
+                strOrderNode += "OrderNode4Date,"
+                strOrderNode += "OrderNode4ActualDate,"
+                strOrderNode += "OrderNode5Flag,"
+                strOrderNode += "OrderNode5PersonNo,"
+                strOrderNode += "OrderNode5Date,"
+                strOrderNode += "OrderNode5ActualDate,"
+                strOrderNode += "OrderNode6Flag,"
+                strOrderNode += "OrderNode6PersonNo,"
+                strOrderNode += "OrderNode6Date,"
+                strOrderNode += "OrderNode6ActualDate,"
+                strOrderNode += "OrderNode7Flag,"
+                strOrderNode += "OrderNode7PersonNo,"
+                strOrderNode += "OrderNode7Date,"
+                strOrderNode += "OrderNode7ActualDate,"
+                strOrderNode += "OrderNode8Flag,"
+                strOrderNode += "OrderNode8PersonNo,"
+                strOrderNode += "OrderNode8Date,"
+                strOrderNode += "OrderNode8ActualDate,"
+                strOrderNode += "OrderNode9Flag,"
+                strOrderNode += "OrderNode9PersonNo,"
+                strOrderNode += "OrderNode9Date,"
+                strOrderNode += "OrderNode9ActualDate,"
+                strOrderNode += "OrderNode10Flag,"
+                strOrderNode += "OrderNode10PersonNo,"
+                strOrderNode += "OrderNode10Date,"
+                strOrderNode += "OrderNode10ActualDate"
+                strOrderNode += ") Values("
+
+                strOrderNode = strOrderNode & objMyData.Rows(0)("OrderBillID") & ","
+                ' The target row is stored under the local id, not the source id, so the
+                ' delete above can find it on the next run.
+                strOrderNode += lMyTrkCarBillID & ","
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode1Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode1PersonNo")) & "',"
+                ' Dates are written as quoted text in yyyy-MM-dd HH:mm:ss form, so SQL Server
+                ' converts them from the string.
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode1Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNodeActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode2Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode2PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode2Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode2ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode3Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode3PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode3Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode3ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode4Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode4PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode4Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode4ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode5Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode5PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode5Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode5ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode6Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode6PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode6Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode6ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode7Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode7PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode7Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode7ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode8Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode8PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode8Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode8ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode9Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode9PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode9Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode9ActualDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode10Flag")) & ","
+                strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode10PersonNo")) & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode10Date"), "yyyy-MM-dd HH:mm:ss") & "',"
+                strOrderNode += "'" & Format(objMyData.Rows(0)("OrderNode10ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'"
+                strOrderNode += ");"
+            End If
+            strSQL = "Select * From AWCargoWebHS.dbo.TrkTrace" &
+                        " Where TrkCarBillID=" & lEDICarBillID
+            objMyData = G_objService.DB_ExecSelectSQLTable(strSQL, False)
+            If objMyData.Rows.Count > 0 Then
+                For i As Integer = 0 To objMyData.Rows.Count - 1
+
+                    ' Each trace insert starts on a new line and ends with ";", so any number
+                    ' of rows can be joined into one batch. With no trace rows, strTraceNote
+                    ' stays empty, and the target traces are only deleted.
+                    strTraceNote += vbCrLf & "Insert Into AWCargoWebZT.dbo.TrkTrace ("
+                    strTraceNote += "OrderBillID,"
+                    strTraceNote += "TrkCarBillID,"
+                    strTraceNote += "MakingWX,"
+                    strTraceNote += "CurrOBLStatus,"
+                    strTraceNote += "CurrCBLStatus,"
+                    strTraceNote += "TraceFromType,"
+                    strTraceNote += "TraceAddress,"
+                    strTraceNote += "TraceNote,"
+                    strTraceNote += "TrcLongitude,"
+                    strTraceNote += "TrcLatitude,"
+                    strTraceNote += "ShowDate,"
+                    strTraceNote += "MakingDate,"
+                    strTraceNote += "MakingPersonNo,"
+                    strTraceNote += "TraceVisType,"
+                    strTraceNote += "GPSFromType"
+                    strTraceNote += ") Values("
+
+                    ' OrderBillID is always written as -1 for copied trace rows; it is not
+                    ' taken from the source.
+                    strTraceNote += -1 & ","
+                    strTraceNote += lMyTrkCarBillID & ","
+                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingWX")) & "',"
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("CurrOBLStatus")) & ","
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("CurrCBLStatus")) & ","
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TraceFromType")) & ","
+                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceAddress")) & "',"
+                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceNote")) & "',"
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLongitude")) & ","
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLatitude")) & ","
+                    strTraceNote += "'" & Format(objMyData.Rows(i)("ShowDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                    strTraceNote += "'" & Format(objMyData.Rows(i)("MakingDate"), "yyyy-MM-dd HH:mm:ss") & "',"
+                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingPersonNo")) & "',"
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TraceVisType")) & ","
+                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("GPSFromType")) & ""
+                    strTraceNote += ");"
+                Next
+            End If
+
+
+            ' The deletes, the inserts and strMyAttSQL run as one batch inside one
+            ' transaction, so they commit together or are rolled back together. The catch
+            ' block only rolls back.
+            strSQL = "Begin Try"
+            strSQL += vbCrLf & "    Begin Transaction"
+            strSQL += vbCrLf & ""
+            '先删除由托运单中（SvcOrderNode，TrkTrace）
+            strSQL += vbCrLf & "Delete AWCargoWebZT.dbo.SvcOrderNode Where AWCargoWebZT.dbo.SvcOrderNode.TrkCarBillID>0 And AWCargoWebZT.dbo.SvcOrderNode.TrkCarBillID=" & lMyTrkCarBillID
+            strSQL += vbCrLf & "Delete AWCargoWebZT.dbo.TrkTrace Where AWCargoWebZT.dbo.TrkTrace.TrkCarBillID>0 And AWCargoWebZT.dbo.TrkTrace.TrkCarBillID=" & lMyTrkCarBillID
+            '插入节点和跟踪信息
+            strSQL += vbCrLf & strOrderNode
+            strSQL += vbCrLf & strTraceNote
+            ' The caller's SQL is appended as given and runs inside the transaction after the
+            ' inserts. An empty string adds only a blank line.
+            strSQL += vbCrLf & strMyAttSQL
+            strSQL += vbCrLf & ""
+
+            strSQL += vbCrLf & "    Commit Transaction"
+            strSQL += vbCrLf & "End Try"
+            strSQL += vbCrLf & "Begin Catch"
+            strSQL += vbCrLf & "    Rollback Transaction"
+            strSQL += vbCrLf & "End Catch"
+            Return G_objService.DB_ExecUpdateSQL(strSQL, False)
+        Else
+            ' No matching source note means no batch is run, and the partner database is left
+            ' unchanged.
+            Return False
+        End If
+
+
+    End Function
+
+
+End Module
