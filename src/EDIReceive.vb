@@ -121,7 +121,7 @@ Public Class EDIReceive
     ''' <summary> 参数型
     ''' </summary>
     ''' <param name="lIndex"></param>     
-    Public Property EDIPara(ByVal lIndex As Object) As String
+    Default Public Property EDIPara(ByVal lIndex As Object) As String
         Get
             EDIPara = ArrPara(lIndex)
         End Get

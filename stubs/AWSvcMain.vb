@@ -1,0 +1,173 @@
+' Stand-in for the maker's AWSvcMain library, which cannot be had here: only the types and members
+' that Fennoza.SysInterface uses. Business objects load and save the row of the table of their name (SysDBObject).
+Namespace Global.Fennoza.AWSvcMain
+
+    Public Class SvcOrderPic
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property OrderBillID As Integer
+        Public Property B2CExpressID As Integer
+        Public Property WMSInMainID As Integer
+        Public Property WMSOutPreMainID As Integer
+        Public Property MakingDate As Date
+        Public Property MakingPersonNo As String
+        Public Property PicFileName As String
+        Public Property PicNote As String
+        Public Property PicDocumentNo As String
+        Public Property PicPath As String
+        Public Property PicSize As String
+        Public Property PicFromType As Integer
+        Public Property PicShowType As Integer
+        Public Property InnerType As Integer
+        Public Property DateTypeNo As String
+        Public Property MTKeyNo As String
+        Public Property MTType As Integer
+        Public Property MstType As Integer
+        Public Property PicLatitude As Double
+        Public Property PicLongitude As Double
+        Public Property PicLocation As String
+    End Class
+
+    Public Class SvcCBWholeBill
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property Obj_OrderBill As New SvcOrderBill
+        Public Property Obj_Customer As New SvcOrderCustomer
+        Public Property Obj_Stock As New SvcOrderStock
+        Public Property Obj_Air As New SvcOrderAir
+        Public Property Obj_Truck As New SvcOrderTruck
+        Public Property Obj_Quantity As New SvcOrderQuantity
+        Public Property Obj_Custom As New SvcOrderCustom
+        Public Property Obj_Port As New SvcOrderPort
+        Public Property Obj_Sea As New SvcOrderSea
+        Public Property Obj_Shipper As New SvcOrderShipper
+        Public Property ObjStatus As Integer
+    End Class
+
+    Public Class MTObject
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+    End Class
+
+    Public Class SvcOrderBill
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property SubOrderBillCode As String
+        Public Property OrderBillCode As String
+        Public Property AirSeaType As Integer
+        Public Property ImExType As Integer
+        Public Property WholePartType As Integer
+        Public Property OBLInnerType As Integer
+        Public Property DepartmentNo As String
+        Public Property MakingDate As Date
+        Public Property MakingPersonNo As String
+        Public Property SysInitTruckBill As Boolean
+        Public Property SysInitTruckWithOBLID As Boolean
+        Public Property ShippingDate As Date
+        Public Property DRCode As String
+        Public Property SubPayModeType As Integer
+        Public Property VessleCode As String
+        Public Property MBLNote As String
+        Public Property OrderBillID As Integer
+        Public Property VessleName As String
+        Public Property VessleNo As String
+        Public Property MBLCloseFlag As Integer
+        Public Property StatusOrderBillType As Integer
+        Public Property VANType As Integer
+        Public Property LockFeeFlag As Integer
+        Public Property OPNo As String
+        Public Property SubDepNo As String
+        Public Property OrderBillNote As String
+        Public Property TransModeType As Integer
+        Public Property PortOverDate As Date
+        Public Property ClassNo As String
+        Public Property SalesNo As String
+        Public Property Voyage As String
+    End Class
+
+    Public Class SvcOrderCustomer
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property CustomerNo As String
+        Public Property SubCustomerNo As String
+        Public Property Contactor As String
+        Public Property Tel As String
+        Public Property Fax As String
+        Public Property CustomerCode As String
+        Public Property ContactorNo As String
+        Public Property InvoHead As String
+        Public Property FixShippingDate As Date
+        Public Property FixArriveDate As Date
+        Public Property FixDocType As Integer
+        Public Property FixDocIndex As Integer
+        Public Property DebitCount As Integer
+    End Class
+
+    Public Class SvcOrderStock
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property StockDate As Date
+        Public Property StockCompanyNo As String
+        Public Property StkGetType As Integer
+        Public Property StockCutDate As Date
+        Public Property StockNote As String
+    End Class
+
+    Public Class SvcOrderAir
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property FreightPayType As Integer
+        Public Property To1 As String
+    End Class
+
+    Public Class SvcOrderTruck
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property TransportType As Integer
+        Public Property TruckCompanyNo As String
+        Public Property TruckCompanyEmail As String
+        Public Property TruckDriverName As String
+        Public Property TruckCode As String
+        Public Property TruckCarType As Integer
+        Public Property TruckCompanyTel As String
+        Public Property TruckCompanyFax As String
+    End Class
+
+    Public Class SvcOrderQuantity
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property QuantityCount As Integer
+        Public Property WeightCount As Double
+        Public Property VolumnCount As Double
+    End Class
+
+    Public Class SvcOrderCustom
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property DocGetContactor As String
+        Public Property CustomAgentNo As String
+    End Class
+
+    Public Class SvcOrderPort
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property PortRegionNo As String
+        Public Property LoadProvinceNo As String
+        Public Property LoadCityNo As String
+        Public Property LoadAreaNo As String
+        Public Property DestProvinceNo As String
+        Public Property DestCityNo As String
+        Public Property DestAreaNo As String
+    End Class
+
+    Public Class SvcOrderSea
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property AllContainerChar As String
+    End Class
+
+    Public Class SvcOrderShipper
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property ConsigneeNo As String
+        Public Property Consignee As String
+        Public Property ShipperPersonNo As String
+        Public Property ActShipperNo As String
+        Public Property Shippertel As String
+        Public Property ShipperFax As String
+        Public Property Shipper As String
+        Public Property ActConsigneeNo As String
+        Public Property ConsigneeTel As String
+        Public Property ConsigneeTax As String
+        Public Property ShipperNo As String
+        Public Property ConsigneePerson As String
+    End Class
+
+End Namespace
