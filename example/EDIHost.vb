@@ -17,7 +17,7 @@ Public Class EDIHost
     End Sub
 
     ''' <summary>The MariaDB socket, from the setting Socket.</summary>
-    Public Shared Socket As String = If(System.Configuration.ConfigurationManager.AppSettings("Socket"), "/run/mysqld/mysqld.sock")
+    Public Shared Socket As String = If(If(Environment.GetEnvironmentVariable("FENNOZA_SOCKET"), System.Configuration.ConfigurationManager.AppSettings("Socket")), "/run/mysqld/mysqld.sock")
 
     ''' <summary>MariaDB connection string for strDatabase.</summary>
     Public Shared Function ConnectionString(ByVal strDatabase As String) As String
