@@ -39,6 +39,45 @@ Namespace Global.Fennoza.AWSvcMain
         Public Property Obj_Port As New SvcOrderPort
         Public Property Obj_Sea As New SvcOrderSea
         Public Property Obj_Shipper As New SvcOrderShipper
+
+        ''' <summary>The parts kept in a row of their own keyed by the order's OrderBillID.</summary>
+        Private Function Parts() As SysOrderPart()
+            Return New SysOrderPart() {Obj_Customer, Obj_Stock, Obj_Air, Obj_Truck, Obj_Quantity, Obj_Custom, Obj_Port, Obj_Sea, Obj_Shipper}
+        End Function
+
+        ''' <summary>Loads the order (SvcOrderBill) lID and its parts; a part without a row stays empty.</summary>
+        Public Overrides Function LoadFromDB(lID As Integer) As Boolean
+            Obj_OrderBill.SetService(G_objService)
+            If Not Obj_OrderBill.LoadFromDB(lID) Then
+                ErrorMessage = Obj_OrderBill.ErrorMessage
+                Return False
+            End If
+            For Each o As SysOrderPart In Parts()
+                o.SetService(G_objService)
+                If Not o.LoadFromDB(lID) Then o.ClearData()
+            Next
+            lMyID = lID
+            Return True
+        End Function
+
+        ''' <summary>Saves the order, then each part under the order's id.</summary>
+        Public Overrides Function SaveToDB() As Boolean
+            Obj_OrderBill.SetService(G_objService)
+            If Not Obj_OrderBill.SaveToDB() Then
+                ErrorMessage = Obj_OrderBill.ErrorMessage
+                Return False
+            End If
+            For Each o As SysOrderPart In Parts()
+                o.SetService(G_objService)
+                o.OrderBillID = Obj_OrderBill.OrderBillID
+                If Not o.SaveToDB() Then
+                    ErrorMessage = o.ErrorMessage
+                    Return False
+                End If
+            Next
+            lMyID = Obj_OrderBill.OrderBillID
+            Return True
+        End Function
         Public Property ObjStatus As Integer
     End Class
 
@@ -48,6 +87,7 @@ Namespace Global.Fennoza.AWSvcMain
 
     Public Class SvcOrderBill
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OrderBillID"
         Public Property SubOrderBillCode As String
         Public Property OrderBillCode As String
         Public Property AirSeaType As Integer
@@ -82,7 +122,7 @@ Namespace Global.Fennoza.AWSvcMain
     End Class
 
     Public Class SvcOrderCustomer
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property CustomerNo As String
         Public Property SubCustomerNo As String
         Public Property Contactor As String
@@ -99,7 +139,7 @@ Namespace Global.Fennoza.AWSvcMain
     End Class
 
     Public Class SvcOrderStock
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property StockDate As Date
         Public Property StockCompanyNo As String
         Public Property StkGetType As Integer
@@ -108,13 +148,13 @@ Namespace Global.Fennoza.AWSvcMain
     End Class
 
     Public Class SvcOrderAir
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property FreightPayType As Integer
         Public Property To1 As String
     End Class
 
     Public Class SvcOrderTruck
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property TransportType As Integer
         Public Property TruckCompanyNo As String
         Public Property TruckCompanyEmail As String
@@ -126,20 +166,20 @@ Namespace Global.Fennoza.AWSvcMain
     End Class
 
     Public Class SvcOrderQuantity
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property QuantityCount As Integer
         Public Property WeightCount As Double
         Public Property VolumnCount As Double
     End Class
 
     Public Class SvcOrderCustom
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property DocGetContactor As String
         Public Property CustomAgentNo As String
     End Class
 
     Public Class SvcOrderPort
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property PortRegionNo As String
         Public Property LoadProvinceNo As String
         Public Property LoadCityNo As String
@@ -150,12 +190,12 @@ Namespace Global.Fennoza.AWSvcMain
     End Class
 
     Public Class SvcOrderSea
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property AllContainerChar As String
     End Class
 
     Public Class SvcOrderShipper
-        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Inherits SysOrderPart
         Public Property ConsigneeNo As String
         Public Property Consignee As String
         Public Property ShipperPersonNo As String
@@ -168,6 +208,14 @@ Namespace Global.Fennoza.AWSvcMain
         Public Property ConsigneeTax As String
         Public Property ShipperNo As String
         Public Property ConsigneePerson As String
+    End Class
+
+    ''' <summary>A part of an order kept in a row of its own, keyed by the order's OrderBillID.</summary>
+    Public Class SysOrderPart
+        Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OrderBillID"
+        Protected Overrides ReadOnly Property KeyIsIdentity As Boolean = False
+        Public Property OrderBillID As Integer
     End Class
 
 End Namespace

@@ -28,6 +28,9 @@ Namespace Global.Fennoza.AWSysBase
             End Get
         End Property
 
+        ''' <summary>False for a part keyed by its owner's id (OrderBillID): saved with the key, replacing the row.</summary>
+        Protected Overridable ReadOnly Property KeyIsIdentity As Boolean = True
+
         Public Function SetService(ByVal objSvc As SysServer) As Boolean
             G_objService = objSvc
             Return objSvc IsNot Nothing AndAlso objSvc.DB_IsConnect()
@@ -78,21 +81,22 @@ Namespace Global.Fennoza.AWSysBase
                 Dim dtCols As DataTable = G_objService.DB_Query("SELECT * FROM " & TableName & " LIMIT 0")
                 Dim lstNames As New List(Of String), lstValues As New List(Of Object)
                 For Each p As PropertyInfo In ValueProperties()
-                    If dtCols.Columns.Contains(p.Name) AndAlso String.Compare(p.Name, KeyName, True) <> 0 Then
+                    If dtCols.Columns.Contains(p.Name) AndAlso (Not KeyIsIdentity OrElse String.Compare(p.Name, KeyName, True) <> 0) Then
                         Dim v As Object = p.GetValue(Me)
                         If TypeOf v Is Date AndAlso CDate(v) = Date.MinValue Then v = Nothing
                         lstNames.Add(p.Name)
                         lstValues.Add(v)
                     End If
                 Next
-                If lMyID > 0 Then
+                If Not KeyIsIdentity Then G_objService.DB_Exec("DELETE FROM " & TableName & " WHERE " & KeyName & "=@p0", lMyID)
+                If lMyID > 0 AndAlso KeyIsIdentity Then
                     Dim strSet As String = String.Join(",", lstNames.Select(Function(n, i) n & "=@p" & i))
                     lstValues.Add(lMyID)
                     G_objService.DB_Exec("UPDATE " & TableName & " SET " & strSet & " WHERE " & KeyName & "=@p" & lstNames.Count, lstValues.ToArray())
                 Else
                     G_objService.DB_Exec("INSERT INTO " & TableName & " (" & String.Join(",", lstNames) & ") VALUES (" &
                                          String.Join(",", lstNames.Select(Function(n, i) "@p" & i)) & ")", lstValues.ToArray())
-                    lMyID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
+                    If KeyIsIdentity Then lMyID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
                     If pKey IsNot Nothing Then pKey.SetValue(Me, lMyID)
                 End If
                 Return True

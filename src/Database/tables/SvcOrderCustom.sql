@@ -1,0 +1,5 @@
+CREATE TABLE SvcOrderCustom (
+  OrderBillID INT NOT NULL PRIMARY KEY,
+  DocGetContactor VARCHAR(100) NOT NULL DEFAULT '',
+  CustomAgentNo VARCHAR(100) NOT NULL DEFAULT ''
+);

@@ -1,0 +1,4 @@
+CREATE TABLE SvcOrderSea (
+  OrderBillID INT NOT NULL PRIMARY KEY,
+  AllContainerChar VARCHAR(100) NOT NULL DEFAULT ''
+);
