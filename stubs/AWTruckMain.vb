@@ -93,8 +93,31 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class TrkStock
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>Books the goods of transport bill lTrkTransBillID into its order's stock at site strSiteNo
+        ''' (TrkStock, type lTaskType): a TrkStockItem per TrkTransItem with the carried quantities, linked by an
+        ''' inbound TrkStockDetail; the items' arrived quantities become the carried ones.</summary>
         Public Sub MakeStkInTransBill(strSiteNo As String, lTaskType As Integer, lTrkTransBillID As Integer)
-            Throw New NotImplementedException("MakeStkInTransBill")
+            Dim dtBill As DataTable = G_objService.DB_Query("SELECT OrderBillID FROM TrkTransBill WHERE TrkTransBillID=@p0", lTrkTransBillID)
+            If dtBill.Rows.Count = 0 Then
+                ErrorMessage = "TrkTransBill " & lTrkTransBillID & " not found"
+                Exit Sub
+            End If
+            Dim lOrderBillID As Integer = CInt(dtBill.Rows(0)(0))
+            Dim dtStock As DataTable = G_objService.DB_Query("SELECT TrkStockID FROM TrkStock WHERE OrderBillID=@p0 AND StockSiteNo=@p1 AND StockSiteType=@p2", lOrderBillID, strSiteNo, lTaskType)
+            Dim lTrkStockID As Integer
+            If dtStock.Rows.Count > 0 Then
+                lTrkStockID = CInt(dtStock.Rows(0)(0))
+            Else
+                G_objService.DB_Exec("INSERT INTO TrkStock (OrderBillID,StockSiteNo,StockSiteType) VALUES (@p0,@p1,@p2)", lOrderBillID, strSiteNo, lTaskType)
+                lTrkStockID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
+            End If
+            For Each dr As DataRow In G_objService.DB_Query("SELECT * FROM TrkTransItem WHERE TrkTransBillID=@p0", lTrkTransBillID).Rows
+                G_objService.DB_Exec("INSERT INTO TrkStockItem (TrkStockID,TrkCargoItemID,StockItemInQty,StockItemInWT,StockItemInVol) VALUES (@p0,@p1,@p2,@p3,@p4)",
+                                     lTrkStockID, dr("TrkCargoItemID"), dr("TransItemQty"), dr("TransItemWT"), dr("TransItemVol"))
+                Dim lTrkStockItemID As Integer = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
+                G_objService.DB_Exec("INSERT INTO TrkStockDetail (TrkStockItemID,TrkTransItemID,StockDtlInOutType) VALUES (@p0,@p1,0)", lTrkStockItemID, dr("TrkTransItemID"))
+                G_objService.DB_Exec("UPDATE TrkTransItem SET TransArriQty=TransItemQty,TransArriWT=TransItemWT,TransArriVol=TransItemVol WHERE TrkTransItemID=@p0", dr("TrkTransItemID"))
+            Next
         End Sub
         Public Function MakeStkInTransItem(strStockSiteNo As String, lStockSiteType As Integer, lTrkTransItemID As Integer, d1 As Decimal, d2 As Decimal, d3 As Decimal, d4 As Decimal, d5 As Decimal, d6 As Decimal, d7 As Decimal, d8 As Decimal, d9 As Decimal) As Boolean
             Throw New NotImplementedException("MakeStkInTransItem")
@@ -107,8 +130,21 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class SvcOrderNode
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>Marks node lNodeType (1..10) done, with its date and person, in the node row of an order
+        ''' (lOrderBillID, lTrkCarBillID -1) or of a car bill (-1, lTrkCarBillID); adds the row when there is none.</summary>
         Public Function MakeEachSave(lOrderBillID As Integer, lTrkCarBillID As Integer, lNodeType As Integer, dNodeDate As Date, strPersonNo As String) As Boolean
-            Throw New NotImplementedException("MakeEachSave")
+            Try
+                Dim strNode As String = "OrderNode" & lNodeType
+                If G_objService.DB_Exec("UPDATE SvcOrderNode SET " & strNode & "Flag=1," & strNode & "Date=@p0," & strNode & "PersonNo=@p1 WHERE OrderBillID=@p2 AND TrkCarBillID=@p3",
+                                        dNodeDate, strPersonNo, lOrderBillID, lTrkCarBillID) = 0 Then
+                    G_objService.DB_Exec("INSERT INTO SvcOrderNode (OrderBillID,TrkCarBillID," & strNode & "Flag," & strNode & "Date," & strNode & "PersonNo) VALUES (@p2,@p3,1,@p0,@p1)",
+                                         dNodeDate, strPersonNo, lOrderBillID, lTrkCarBillID)
+                End If
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
         End Function
     End Class
 
@@ -125,11 +161,14 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class TrkCarBill_Status
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>Sets the status of the car bill and of the orders it carries (TrkTransBill).</summary>
         Public Sub UpDateOrderStatus(lTrkCarBillID As Integer, lStatus As Integer)
-            Throw New NotImplementedException("UpDateOrderStatus")
+            G_objService.DB_Exec("UPDATE TrkCarBill SET CarBillStatus=@p0 WHERE TrkCarBillID=@p1", lStatus, lTrkCarBillID)
+            G_objService.DB_Exec("UPDATE SvcOrderBill SET StatusOrderBillType=@p0 WHERE OrderBillID IN (SELECT OrderBillID FROM TrkTransBill WHERE TrkCarBillID=@p1)", lStatus, lTrkCarBillID)
         End Sub
+        ''' <summary>Sets the status of one order.</summary>
         Public Sub SubMakeOrderBillStatus(lOrderBillID As Integer, lStatus As Integer)
-            Throw New NotImplementedException("SubMakeOrderBillStatus")
+            G_objService.DB_Exec("UPDATE SvcOrderBill SET StatusOrderBillType=@p0 WHERE OrderBillID=@p1", lStatus, lOrderBillID)
         End Sub
     End Class
 
@@ -147,8 +186,12 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class TrkTrace
         Inherits Global.Fennoza.AWSysBase.SysDBObject
-        Public Sub MakeTrace(lOrderBillID As Integer, lTrkCarBillID As Integer, strSource As String, lOrderEvent As Integer, lCarBillEvent As Integer, lFlag As Integer, strAddress As String, strNote As String, decLongitude As Decimal, decLatitude As Decimal, dTraceDate As Date, l1 As Integer, l2 As Integer)
-            Throw New NotImplementedException("MakeTrace")
+        ''' <summary>Writes a TrkTrace row of an order (lOrderBillID, lTrkCarBillID -1) or of a car bill (-1, lTrkCarBillID):
+        ''' the arguments in the order of its columns, made now.</summary>
+        Public Sub MakeTrace(lOrderBillID As Integer, lTrkCarBillID As Integer, strSource As String, lOrderEvent As Integer, lCarBillEvent As Integer, lTraceFromType As Integer, strAddress As String, strNote As String, decLongitude As Decimal, decLatitude As Decimal, dTraceDate As Date, lTraceVisType As Integer, lGPSFromType As Integer)
+            G_objService.DB_Exec("INSERT INTO TrkTrace (OrderBillID,TrkCarBillID,MakingWX,CurrOBLStatus,CurrCBLStatus,TraceFromType,TraceAddress,TraceNote,TrcLongitude,TrcLatitude,ShowDate,MakingDate,TraceVisType,GPSFromType)" &
+                                 " VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10,NOW(),@p11,@p12)",
+                                 lOrderBillID, lTrkCarBillID, strSource, lOrderEvent, lCarBillEvent, lTraceFromType, strAddress, strNote, decLongitude, decLatitude, dTraceDate, lTraceVisType, lGPSFromType)
         End Sub
     End Class
 

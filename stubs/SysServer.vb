@@ -108,7 +108,19 @@ Namespace Global.Fennoza.AWSysBase
             s = Regex.Replace(s, "\b(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\[?\bdbo\b\]?\.", "", RegexOptions.IgnoreCase)
             s = TranslateTop(s)
+            s = TranslateLocaleDate(s)
             Return s
+        End Function
+
+        ''' <summary>A date and time the code put into the text with VB's Now (the current culture's format, e.g.
+        ''' '12/15/2026 18:55:26', which SQL Server reads by its language) becomes 'yyyy-MM-dd HH:mm:ss'.</summary>
+        Private Shared Function TranslateLocaleDate(ByVal s As String) As String
+            Return Regex.Replace(s, "'(\d{1,4}[/.]\d{1,2}[/.]\d{1,4} \d{1,2}:\d{2}(:\d{2})?( ?[AP]M)?)'",
+                Function(m As Match)
+                    Dim d As Date
+                    If Not Date.TryParse(m.Groups(1).Value, d) Then Return m.Value
+                    Return "'" & d.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                End Function)
         End Function
 
         ''' <summary>"Select Top n ..." becomes "Select ... LIMIT n", the LIMIT closing that select (also in a subquery).</summary>
