@@ -106,7 +106,7 @@ Module Program
             Dim arr() As String = strArg.Split("="c)
             If arr.Length = 2 Then oSettings(arr(0)) = arr(1)
         Next
-        EDIHost.Socket = oSettings("Socket")
+        EDIHost.Socket = If(Environment.GetEnvironmentVariable("FENNOZA_SOCKET"), oSettings("Socket"))
         Dim oHost As New EDIHost(oSettings("Database"), CInt(oSettings("Port")))
         oHost.Start()
         Console.WriteLine("Fennoza.SysInterface host on http://127.0.0.1:" & oSettings("Port") & "/ database " & oSettings("Database"))
