@@ -322,7 +322,7 @@ Module modMP_User
                     oResult.OK = True
                     oResult.MainKey = crctmp
                     oResult.ErrorMessage = "修改用户信息成功！"
-                    Return False
+                    Return True
                 Else
                     oResult.OK = False
                     oResult.MainKey = crctmp

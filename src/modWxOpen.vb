@@ -31,9 +31,10 @@ Module modWxOpen
         Return Format(Now, "yyyyMMddHHmmss") & Guid.NewGuid().ToString("N") & strExt
     End Function
 
-    ''' <summary>Saves the image as JPEG at strFilePath; returns whether it did.</summary>
+    ''' <summary>Saves the image as JPEG at strFilePath (its folder created if missing); returns whether it did.</summary>
     Public Function UpImage(ByVal Img As System.Drawing.Image, ByVal strFilePath As String) As Boolean
         Try
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(strFilePath))
             Img.Save(strFilePath, System.Drawing.Imaging.ImageFormat.Jpeg)
             Return True
         Catch ex As Exception

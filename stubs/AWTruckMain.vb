@@ -121,6 +121,21 @@ Namespace Global.Fennoza.AWTruckMain
         Public Property IDCode As String
         Public Property MakingDate As Date
         Public Property DriverPic As String
+
+        ''' <summary>MTDriver is keyed by DriverNo (the project's SQL selects and deletes by it).</summary>
+        Protected Overrides ReadOnly Property KeyName As String = "DriverNo"
+
+        ''' <summary>Writes the row of this DriverNo (inserted, or replaced when it exists).</summary>
+        Public Overrides Function SaveToDB() As Boolean
+            Try
+                G_objService.DB_Exec("REPLACE INTO MTDriver (DriverNo,StandarCode,Mobile,DriverNameC,IDCode,MakingDate,DriverPic) VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6)",
+                                     DriverNo, StandarCode, Mobile, DriverNameC, IDCode, If(MakingDate = Date.MinValue, Nothing, CObj(MakingDate)), DriverPic)
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
+        End Function
     End Class
 
     Public Class TrkCarBill_Status
