@@ -185,6 +185,8 @@ Public Class EDIInterface
                     ' The two query arguments are read from positions 1 and 2 of the receive
                     ' object's default indexed property, not from DataContent.
                     Return (modBaiWang.SubEDI_baiwang_input_invoice_queryinvoicepool(G_objService, oResult, objMTType, G_objService.SB_MyTrim(oReceive(1)), G_objService.SB_MyTrim(oReceive(2))))
+                Case "ZT.PushInvoice"
+                    Return (EDI_ZT_Finance.PushInvoice(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "API.CodeLogin"
                     'appId	  true	string	小程序唯一标识 
                     'appSecret	true	string	小程序密钥 

@@ -65,8 +65,14 @@ Module EDI_ZT_Finance
         Dim Invoice_Tuple = New With {.sourceOrder = objMainData.InvoiceCode, .userAccount = "待定",
                                       .invoiceHeader = Invoice_Summary, .invoiceItems = Invoice_FeeDetail}
 
-        ' True means the invoice and its account rows were found and the body was assembled.
-        Return True
+        ' The body goes to the type's MTSendURL as the other pushes send theirs; True means it was posted.
+        oResult.DataContent = JsonConvert.SerializeObject(Invoice_Tuple)
+        Dim oResultHTTP As New EDIResult
+        oResult.OK = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, oResult.DataContent, oResultHTTP)
+        Dim objEDI As New SysEDIOpMain
+        objEDI.SetService(G_objService)
+        objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, IIf(oResult.OK, 1, 0), IIf(oResult.OK, "生成数据成功!", "上传数据失败!" & oResultHTTP.ErrorMessage), lInvoiceId, -1, objMainData.InvoiceCode, oResult.DataContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL, IIf(oResult.OK, 1, 0))
+        Return oResult.OK
 
 
     End Function

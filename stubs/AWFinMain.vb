@@ -4,12 +4,14 @@ Namespace Global.Fennoza.AWFinMain
 
     Public Class SvcInvoice
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "InvoiceID"
         Public Property InvoiceNote As String
         Public Property InvoiceCode As String
     End Class
 
     Public Class SvcInvoiceSupplierTB
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "SupInvoiceID"
         Public Property SupInvoiceCode As String
         Public Property AccountCode As String
         Public Property CheckCode As String

@@ -1,0 +1,9 @@
+CREATE TABLE SvcInvoiceServiceDetail (
+  InvoiceServiceDetailID INT AUTO_INCREMENT PRIMARY KEY,
+  InvoiceID INT NOT NULL DEFAULT 0,
+  TransportType INT NOT NULL DEFAULT 0,
+  TransportNumberPlate VARCHAR(50) NOT NULL DEFAULT '',
+  DeparturePlace VARCHAR(200) NOT NULL DEFAULT '',
+  ArrivePlace VARCHAR(200) NOT NULL DEFAULT '',
+  FreightTransName VARCHAR(200) NOT NULL DEFAULT ''
+);
