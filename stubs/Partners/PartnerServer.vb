@@ -52,7 +52,8 @@ Module Program
     ''' <summary>Every partner stand-in, on the port the seed rows of SysEDIOpMTType point at.</summary>
     Public Function AllServers() As List(Of PartnerServer)
         Return New List(Of PartnerServer) From {
-            New WxJsCode2Session(8631)
+            New WxJsCode2Session(8631),
+            New EInvoicePlatform(8681)
         }
     End Function
 
