@@ -359,6 +359,33 @@ Public Class EDIInterface
                 Case "API.TMSTransAdd"
                     Return (modTrkCarBill.SubGetTMSTransAdd(G_objService, oReceive.DataContent, oResult))
 
+                Case "WMS.ExpStockList"
+                    Return (modWMSStock.SubEDI_WMSExpStockList(oReceive.Method, G_objService, sMTCustomerNo, "", oResult, objMTType))
+                Case "WMS.ImpMateril"
+                    bDebug = modWMSStock.SubEDI_WMSImpMateril(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "B2C.ImpExpress"
+                    bDebug = modB2C.SubEDI_B2CImpExpress(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "Inner.WMSImpOBLIn"
+                    bDebug = modEDIInnerStd.SubInnerStd_WMSImpOBLIn(G_objService, oReceive, oResult, objMTType)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "Inner.TMSImpOBL"
+                    bDebug = modEDIInnerStd.SubInnerStd_TMSImpOBL(G_objService, oReceive, oResult, objMTType)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "Inner.TMS2WMSIn"
+                    Return (modEDIInnerTrs.SubInner_TMS2WMSIn(G_objService, oReceive, oResult, objMTType))
+                Case "Inner.WMS2TMS"
+                    Return (modEDIInnerTrs.SubInner_WMS2TMS(G_objService, oReceive, oResult, objMTType))
+
                 ' This branch is reached only when the method has a row in SysEDIOpMTType but no
                 ' handler here. It is logged under type 100 together with the built reply.
                 Case Else

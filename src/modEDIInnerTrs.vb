@@ -45,10 +45,10 @@ Module modEDIInnerTrs
             writer.WritePropertyName(SubMakeOutKeyWord("OrderCode"))
             ' OrderCode carries the customer code, the same value stored as InnerKey.
             writer.WriteValue(oTrkBill.Obj_Customer.CustomerCode)
-            writer.WritePropertyName(SubMakeOutKeyWord("InDate"))
+            writer.WritePropertyName(SubMakeOutKeyWord("OrderInDate"))
             ' Local time, 24-hour clock, taken when the JSON is built rather than from the order.
             writer.WriteValue(Format(Now, "yyyy-MM-dd HH:mm:ss"))
-            writer.WritePropertyName(SubMakeOutKeyWord("InType"))
+            writer.WritePropertyName(SubMakeOutKeyWord("OrderInType"))
             writer.WriteValue("0")
             writer.WritePropertyName(SubMakeOutKeyWord("OrderID"))
             writer.WriteValue(oTrkBill.Obj_OrderBill.OrderBillID)

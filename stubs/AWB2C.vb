@@ -4,6 +4,7 @@ Namespace Global.Fennoza.AWB2C
 
     Public Class B2CExpress
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "ExpressID"
         Public Property B2CStatus As Integer
         Public Property MakeingDate As Date
         Public Property MakeingPerson As String
@@ -57,8 +58,10 @@ Namespace Global.Fennoza.AWB2C
         Public Property B2CFromAreaNo As String
         Public Property B2CDistributeType As Integer
         Public Property ExpressID As Integer
+        ''' <summary>Sets the parcel's quantity, weight and volume to the sums of its goods lines (WMSOutPreItem), when it has lines.</summary>
         Public Sub CheckTotal(lExpressID As Integer)
-            Throw New NotImplementedException("CheckTotal")
+            G_objService.DB_Exec("UPDATE B2CExpress e JOIN (SELECT ExpressID,SUM(OutPreItemQty) q,SUM(OutPreItemTolWt) w,SUM(OutPreItemTolVol) v FROM WMSOutPreItem WHERE ExpressID=@p0 GROUP BY ExpressID) t ON t.ExpressID=e.ExpressID " &
+                                 "SET e.B2CStockQty=t.q,e.B2CStockWt=t.w,e.B2CStockVol=t.v", lExpressID)
         End Sub
     End Class
 

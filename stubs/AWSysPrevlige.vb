@@ -43,6 +43,7 @@ Namespace Global.Fennoza.AWSysPrevlige
 
     Public Class SysEDIOpInner
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "EDIOpInnerID"
         Public Property MakingDate As Date
         Public Property MakingPersonNo As String
         Public Property InnerKey As String

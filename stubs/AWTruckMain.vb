@@ -86,8 +86,10 @@ Namespace Global.Fennoza.AWTruckMain
         Public Property Consignee As String
         Public Property ActConsignee As String
         Public Property ConsigneeTel As String
+        ''' <summary>Fills the cargo name, when empty, from the material of the cargo number.</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = AWWMSMain.MTMaterial.FindRow(G_objService, TrkCargoNo, "")
+            If dr IsNot Nothing AndAlso TrkCargoName.Length = 0 Then TrkCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
 
@@ -135,8 +137,18 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class TrkFunMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>Fills the order's shipper (address, contact, phone, fax) and load province/city/area from the address strShipperNo (TsObjAddress.ObjAddressID).</summary>
         Public Sub MakeAddrShipper(oWholeBill As AWSvcMain.SvcCBWholeBill, strShipperNo As String)
-            Throw New NotImplementedException("MakeAddrShipper")
+            Dim dt As DataTable = G_objService.DB_Query("SELECT * FROM TsObjAddress WHERE ObjAddressID=@p0", strShipperNo)
+            If dt.Rows.Count = 0 Then Exit Sub
+            Dim dr As DataRow = dt.Rows(0)
+            oWholeBill.Obj_Shipper.Shipper = G_objService.SB_MyTrim(dr("Address"))
+            oWholeBill.Obj_Shipper.ShipperPersonNo = G_objService.SB_MyTrim(dr("Contactor"))
+            oWholeBill.Obj_Shipper.Shippertel = G_objService.SB_MyTrim(dr("Tel"))
+            oWholeBill.Obj_Shipper.ShipperFax = G_objService.SB_MyTrim(dr("Fax"))
+            oWholeBill.Obj_Port.LoadProvinceNo = G_objService.SB_MyTrim(dr("ProvinceNo"))
+            oWholeBill.Obj_Port.LoadCityNo = G_objService.SB_MyTrim(dr("CityNo"))
+            oWholeBill.Obj_Port.LoadAreaNo = G_objService.SB_MyTrim(dr("AreaNo"))
         End Sub
     End Class
 

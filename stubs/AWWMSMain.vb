@@ -22,6 +22,23 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property MakingPersonNo As String
         Public Property MakingDate As Date
         Public Property KeepTempliture As String
+
+        ''' <summary>Loads the material whose MaterialNo is strMaterialNo.</summary>
+        Public Overloads Function LoadFromDB(ByVal strMaterialNo As String) As Boolean
+            Return LoadWhere("MaterialNo", strMaterialNo)
+        End Function
+
+        ''' <summary>ObjStatus conObjStatus_Add (1) marks a new material: it is inserted, not written over the one loaded last.</summary>
+        Public Overrides Function SaveToDB() As Boolean
+            If ObjStatus = 1 Then lMyID = 0 : ObjStatus = 0
+            Return MyBase.SaveToDB()
+        End Function
+
+        ''' <summary>The material of the cargo number, else of the barcode (MaterialNo, MaterialNameC); Nothing when none.</summary>
+        Friend Shared Function FindRow(ByVal oService As Global.Fennoza.AWSysBase.SysServer, ByVal strCargoNo As String, ByVal strBarCode As String) As DataRow
+            Dim dt As DataTable = oService.DB_Query("SELECT MaterialNo,MaterialNameC FROM MTMaterial WHERE (MaterialNo=@p0 AND @p0<>'') OR (MaterialBarCode=@p1 AND @p1<>'') ORDER BY MaterialNo=@p0 DESC LIMIT 1", If(strCargoNo, ""), If(strBarCode, ""))
+            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
+        End Function
     End Class
 
     Public Class WMSInMain
@@ -87,13 +104,24 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property InPreItemActualLossWt As Double
         Public Property InPreCompensationWt As Double
         Public Property InPreCompensationAmount As Double
+        ''' <summary>Fills the cargo number and name that are empty from the material of the cargo number or barcode (InPreItemCode).</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = MTMaterial.FindRow(G_objService, InPreItemCargoNo, InPreItemCode)
+            If dr Is Nothing Then Exit Sub
+            If InPreItemCargoNo.Length = 0 Then InPreItemCargoNo = CStr(dr("MaterialNo"))
+            If InPreItemCargoName.Length = 0 Then InPreItemCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
 
     Public Class WMSMTPackage
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "WMSPackageID"
+
+        ''' <summary>ObjStatus conObjStatus_Add (1) marks a new package: it is inserted, not written over the one loaded last.</summary>
+        Public Overrides Function SaveToDB() As Boolean
+            If ObjStatus = 1 Then WMSPackageID = 0 : ObjStatus = 0
+            Return MyBase.SaveToDB()
+        End Function
         Public Property ObjStatus As Integer
         Public Property MinCount As Double
         Public Property RemberCode As String
@@ -137,13 +165,18 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property OutPreItemHSCode As String
         Public Property ExpressID As Integer
         Public Property ObjStatus As Integer
+        ''' <summary>Fills the cargo number and name that are empty from the material of the cargo number or barcode (OutPreItemCode).</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = MTMaterial.FindRow(G_objService, OutPreItemCargoNo, OutPreItemCode)
+            If dr Is Nothing Then Exit Sub
+            If OutPreItemCargoNo.Length = 0 Then OutPreItemCargoNo = CStr(dr("MaterialNo"))
+            If OutPreItemCargoName.Length = 0 Then OutPreItemCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
 
     Public Class WMSOutPreMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OutPreMainID"
         Public Property OutMainID As Integer
         Public Property WareHouseNo As String
         Public Property DepartmentNo As String
