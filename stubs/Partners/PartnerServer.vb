@@ -53,7 +53,8 @@ Module Program
     Public Function AllServers() As List(Of PartnerServer)
         Return New List(Of PartnerServer) From {
             New WxJsCode2Session(8631),
-            New EInvoicePlatform(8681)
+            New EInvoicePlatform(8681),
+            New StockListServer()
         }
     End Function
 
