@@ -146,12 +146,14 @@ Module modHTTP
             Return True
         Catch ex As System.Net.WebException
             Dim httpWebResponse As System.Net.HttpWebResponse = ex.Response()
-            Dim responseStream As IO.StreamReader = New IO.StreamReader(httpWebResponse.GetResponseStream(), System.Text.Encoding.GetEncoding("UTF-8"))
-            Dim strResponseContent As String
-            strResponseContent = responseStream.ReadToEnd
+            Dim strResponseContent As String = ex.Message
+            If httpWebResponse IsNot Nothing Then
+                Dim responseStream As IO.StreamReader = New IO.StreamReader(httpWebResponse.GetResponseStream(), System.Text.Encoding.GetEncoding("UTF-8"))
+                strResponseContent = responseStream.ReadToEnd
+            End If
             oSendResult.DataContent = strResponseContent
             oSendResult.ErrorMessage = strResponseContent
-            oSendResult.OK = True
+            oSendResult.OK = False
             Return False
         End Try
     End Function

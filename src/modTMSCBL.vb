@@ -145,11 +145,14 @@ Module modTMSCBL
             oResult.MainID = lTrkCarBillid
 
             Dim oEDIResult = New EDIResult
-            ' The response is handed to SubMakeResult whatever blnSO returns. The confirm and sign
-            ' calls, by contrast, only parse it when the HTTP call succeeded.
+            ' When the HTTP call fails, its result goes to SubMakeResult, which logs the failure.
             Dim blnSO = modHTTP.TMSSubHTTPData(G_objService, oEDIOpType.MTSendURL,
                                                     oEDIOpType.MTSendParaOther,
                                                     oEDIOpType.MTSendParaData, strOutEDI, oEDIResult, "POST", "application/json")
+            If Not blnSO Then
+                oResult.OK = oEDIResult.OK
+                oResult.ErrorMessage = oEDIResult.ErrorMessage
+            End If
             '处理结果
             SubMakeResult(G_objService, oEDIResult.DataContent, oEDIOpType, oResult, strTrkBatch)
         End If
@@ -323,6 +326,8 @@ OK0:
             If blnSO Then
                 TMSSetCBLDtl_SubMakeResult(G_objService, oEDIResult.DataContent, oEDIOpType, oResult, strTrkBatch)
             Else
+                oResult.OK = oEDIResult.OK
+                oResult.ErrorMessage = oEDIResult.ErrorMessage
                 objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + oResult.ErrorMessage, -1, -1, Format(Now(), "yyyyMMddHHmmss"), oEDIResult.DataContent, "", Format(Now(), "yyyyMMddHHmmss"), 0)
                 Return (oResult.OK)
             End If
@@ -423,6 +428,8 @@ OK0:
             If blnSO Then
                 TMSSetCBLSign_SubMakeResult(G_objService, oEDIResult.DataContent, oEDIOpType, oResult, strTrkBatch)
             Else
+                oResult.OK = oEDIResult.OK
+                oResult.ErrorMessage = oEDIResult.ErrorMessage
                 objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + oResult.ErrorMessage, -1, -1, Format(Now(), "yyyyMMddHHmmss"), oEDIResult.DataContent, "", Format(Now(), "yyyyMMddHHmmss"), 0)
                 Return (oResult.OK)
             End If

@@ -52,6 +52,7 @@ Module Program
     ''' <summary>Every partner stand-in, on the port the seed rows of SysEDIOpMTType point at.</summary>
     Public Function AllServers() As List(Of PartnerServer)
         Return New List(Of PartnerServer) From {
+            New DeliveryBillServer(8670, "TMS-TOKEN-8670")
         }
     End Function
 

@@ -29,5 +29,7 @@ CREATE TABLE SvcOrderBill (
   PortOverDate DATETIME NULL,
   ClassNo VARCHAR(100) NOT NULL DEFAULT '',
   SalesNo VARCHAR(100) NOT NULL DEFAULT '',
-  Voyage VARCHAR(100) NOT NULL DEFAULT ''
+  Voyage VARCHAR(100) NOT NULL DEFAULT '',
+  OrderCustomerID INT AS (OrderBillID) VIRTUAL, -- the order's parts are rows keyed by its OrderBillID
+  OrderShipperID INT AS (OrderBillID) VIRTUAL
 );
