@@ -54,7 +54,8 @@ Module Program
         Return New List(Of PartnerServer) From {
             New WxJsCode2Session(8631),
             New EInvoicePlatform(8681),
-            New StockListServer()
+            New StockListServer(),
+            New DeliveryBillServer(8670, "TMS-TOKEN-8670")
         }
     End Function
 
