@@ -359,6 +359,36 @@ Public Class EDIInterface
                 Case "API.TMSTransAdd"
                     Return (modTrkCarBill.SubGetTMSTransAdd(G_objService, oReceive.DataContent, oResult))
 
+                Case "WMS.ImpOBLIn"
+                    bDebug = modWMSIn.SubEDI_WMSImpOBLIn(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "WMS.ExpReceived"
+                    Return (modWMSIn.SubEDI_WMSExpReceived(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+                Case "WMS.OrderImpPic"
+                    Return (modWMSIn.SubEDI_OrderImpPic(G_objService, oReceive.DataContent, oResult, objMTType.EDIOpTypeIdx, oReceive.Note))
+                Case "WMS.ImpOBLOut"
+                    bDebug = modWMSOut.SubEDI_WMSImpOBLOut(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "WMS.ExpReleased"
+                    Return (modWMSOut.SubEDI_WMSExpReleased(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+                Case "WMS.ImpOBLInOut"
+                    bDebug = modWMSOut.SubEDI_WMSImpOBLInOut(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
+                Case "WMS.OSImpReceived"
+                    Return (modWMSOutSource.SubEDI_WMSOSImpReceived(G_objService, oReceive.DataContent, oResult, objMTType.EDIOpTypeIdx, oReceive.Note))
+                Case "WMS.OSExpOBLIn"
+                    Return (modWMSOutSource.SubEDI_WMSOSExpOBLIn(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+                Case "WMS.OSImpReleased"
+                    Return (modWMSOutSource.SubEDI_WMSOSImpReleased(G_objService, oReceive.DataContent, oResult, objMTType.EDIOpTypeIdx, oReceive.Note))
+                Case "WMS.OSExpOBLOut"
+                    Return (modWMSOutSource.SubEDI_WMSOSExpOBLOut(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+
                 ' This branch is reached only when the method has a row in SysEDIOpMTType but no
                 ' handler here. It is logged under type 100 together with the built reply.
                 Case Else

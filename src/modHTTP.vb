@@ -74,6 +74,7 @@ Module modHTTP
                 size = httpWebResponse.GetResponseStream().Read(arr, 0, 1024)
             End While
             fs.Close()
+            oPic.PicFileName = strFileNameInDB
             httpWebResponse.Close()
             Return True
         Catch ex As Exception

@@ -95,7 +95,7 @@ Module modWMSOut
             JItem = JOBJECT(SubMakeInKeyWord("CustomerNo"))
             If Not JItem Is Nothing Then objCBLWholeBill.Obj_Customer.CustomerNo = CvtNameCToNo(G_objService, SysConst.MaintainTypeConstants.Company_MT, JItem.ToString, True) '委托单位
 
-            JItem = JOBJECT(SubMakeInKeyWord("subcustomerno"))
+            JItem = JOBJECT(SubMakeInKeyWord("SubCustomerNo"))
             If Not JItem Is Nothing Then objCBLWholeBill.Obj_Customer.SubCustomerNo = JItem.ToString  '委托单位分支机构
 
             JItem = JOBJECT(SubMakeInKeyWord("CustomerContactor"))
@@ -683,7 +683,7 @@ Module modWMSOut
                                         If SHKZG = "S" Then
                                             '入库单
                                             objCBLWholeBill.Obj_OrderBill.OBLInnerType = 200
-                                            objCBLWholeBill.Obj_Stock.StockDate = Format(ReadXMLNodeValue(XMLDoc, xmlNode, "BUDAT"), "yyyy-MM-dd")
+                                            objCBLWholeBill.Obj_Stock.StockDate = Format(CDate(ReadXMLNodeValue(XMLDoc, xmlNode, "BUDAT")), "yyyy-MM-dd")
                                         Else
                                             '出库单
                                             objCBLWholeBill.Obj_OrderBill.OBLInnerType = 250

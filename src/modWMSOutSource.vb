@@ -184,7 +184,7 @@ Module modWMSOutSource
                                 ' An item must match a pre-advised line of the same order bill on
                                 ' cargo number, Match1No and Match5No together. Quotes are doubled
                                 ' so the values can sit inside the SQL literals.
-                                rs = G_objService.DB_ExecSelectSQL("select InItemID from WMSInPreItem where InPreItemCargoNo='" & Replace(objInItem.InItemCargoNo, "'", "''") & "' and InPreItemMatch1No='" & Replace(objInItem.InItemMatch1No, "'", "''") & "' and InPreItemMatch5No='" & Replace(objInItem.InItemMatch5No, "'", "''") & "' and OrderBillID=" & lOBLID, False)
+                                rs = G_objService.DB_ExecSelectSQL("select InPreItemID from WMSInPreItem where InPreItemCargoNo='" & Replace(objInItem.InItemCargoNo, "'", "''") & "' and InPreItemMatch1No='" & Replace(objInItem.InItemMatch1No, "'", "''") & "' and InPreItemMatch5No='" & Replace(objInItem.InItemMatch5No, "'", "''") & "' and OrderBillID=" & lOBLID, False)
                                 If rs.EOF Then
                                     oResult.OK = False
                                     oResult.ErrorMessage = "PO：" & objInMain.CustomerCode & "下没有此商品：" & objInItem.InItemCargoName & "！"
@@ -232,6 +232,7 @@ Module modWMSOutSource
             ' Logs result 1 or 0 from oResult.OK together with the new inbound main id and the
             ' order code.
             oEDIOp.MakeEDIResult(lEDIOpTypeIdx, True, IIf(oResult.OK, 1, 0), strErr, lInMainId, -1, strOrderCode, strEDI, oResult.MakeResult(0), strNote, 1)
+            Return oResult.OK
         Catch ex As Exception
             G_objService.Sys_WriteDebug("SubEDI_WMSImpReceived", ex.Message & "  " & strEDI)
             oResult.OK = False
@@ -511,6 +512,7 @@ Module modWMSOutSource
             ' Logs the outbound plan id with result 1 or 0 from oResult.OK; after an allocation
             ' failure this is still the created plan.
             oEDIOp.MakeEDIResult(lEDIOpTypeIdx, True, IIf(oResult.OK, 1, 0), strErr, lOutMainId, -1, strOrderCode, strEDI, oResult.MakeResult(0), strNote, 1)
+            Return oResult.OK
         Catch ex As Exception
             G_objService.Sys_WriteDebug("SubEDI_WMSImpReceived", ex.Message & "  " & strEDI)
             oResult.OK = False

@@ -60,9 +60,10 @@ Namespace Global.Fennoza.AWSvcMain
             Return True
         End Function
 
-        ''' <summary>Saves the order, then each part under the order's id.</summary>
+        ''' <summary>Saves the order (a new one when ObjStatus is SysObj_New), then each part under the order's id.</summary>
         Public Overrides Function SaveToDB() As Boolean
             Obj_OrderBill.SetService(G_objService)
+            If ObjStatus = Global.Fennoza.AWSysPrevlige.SysConst.SysObjStatusConstants.SysObj_New Then Obj_OrderBill.OrderBillID = 0
             If Not Obj_OrderBill.SaveToDB() Then
                 ErrorMessage = Obj_OrderBill.ErrorMessage
                 Return False
@@ -83,6 +84,9 @@ Namespace Global.Fennoza.AWSvcMain
 
     Public Class MTObject
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property ObjectNo As String
+        Public Property ObjectNameC As String
+        Public Property FinCode As String
     End Class
 
     Public Class SvcOrderBill
@@ -123,6 +127,16 @@ Namespace Global.Fennoza.AWSvcMain
 
     Public Class SvcOrderCustomer
         Inherits SysOrderPart
+        ''' <summary>The row is keyed by the order's id under the name SvcOrderBill.OrderCustomerID gives it.</summary>
+        Protected Overrides ReadOnly Property KeyName As String = "OrderCustomerID"
+        Public Property OrderCustomerID As Integer
+            Get
+                Return OrderBillID
+            End Get
+            Set(ByVal value As Integer)
+                OrderBillID = value
+            End Set
+        End Property
         Public Property CustomerNo As String
         Public Property SubCustomerNo As String
         Public Property Contactor As String

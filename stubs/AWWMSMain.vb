@@ -26,6 +26,8 @@ Namespace Global.Fennoza.AWWMSMain
 
     Public Class WMSInMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "InMainID"
+        Public Property OrderBillID As Integer
         Public Property InMainDate As Date
         Public Property CustomerCode As String
         Public Property ConfirmFlag As Integer
@@ -44,13 +46,30 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property InMainWT As Double
         Public Property InMainVol As Double
         Public Property InMainNote As String
+        ''' <summary>Puts each line of receipt lInMainID that has no pallet yet on a pallet of its own (WMSPallet and
+        ''' WMSPalletDtl with the line's quantity) at the default location (none given: '').</summary>
         Public Function MakePalletDefLocation(lInMainID As Integer) As Boolean
-            Throw New NotImplementedException("MakePalletDefLocation")
+            Try
+                Dim dtMain As DataTable = G_objService.DB_Query("SELECT WareHouseNo FROM WMSInMain WHERE InMainID=@p0", lInMainID)
+                If dtMain.Rows.Count = 0 Then
+                    ErrorMessage = "WMSInMain: InMainID=" & lInMainID & " not found"
+                    Return False
+                End If
+                For Each dr As DataRow In G_objService.DB_Query("SELECT InItemID,InItemQty FROM WMSInItem WHERE InMainID=@p0 AND InItemID NOT IN (SELECT InItemID FROM WMSPalletDtl)", lInMainID).Rows
+                    G_objService.DB_Exec("INSERT INTO WMSPallet (InMainID,WareHouseNo,LocationNo) VALUES (@p0,@p1,'')", lInMainID, dtMain.Rows(0)(0))
+                    G_objService.DB_Exec("INSERT INTO WMSPalletDtl (PalletID,InItemID,PalletInCount) VALUES (LAST_INSERT_ID(),@p0,@p1)", dr("InItemID"), dr("InItemQty"))
+                Next
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
         End Function
     End Class
 
     Public Class WMSInPreItem
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "InPreItemID"
         Public Property InPreItemCargoNo As String
         Public Property InPreItemCargoName As String
         Public Property InPreItemCode As String
@@ -87,8 +106,12 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property InPreItemActualLossWt As Double
         Public Property InPreCompensationWt As Double
         Public Property InPreCompensationAmount As Double
+        ''' <summary>Cargo number and name from the material (MTMaterial) of the cargo number, or else of the code.</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = MaterialRow(G_objService, InPreItemCargoNo, InPreItemCode)
+            If dr Is Nothing Then Return
+            InPreItemCargoNo = CStr(dr("MaterialNo"))
+            If InPreItemCargoName = "" Then InPreItemCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
 
@@ -137,13 +160,19 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property OutPreItemHSCode As String
         Public Property ExpressID As Integer
         Public Property ObjStatus As Integer
+        Public Property OutPreMainID As Integer
+        ''' <summary>Cargo number and name from the material (MTMaterial) of the cargo number, or else of the code.</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = MaterialRow(G_objService, OutPreItemCargoNo, OutPreItemCode)
+            If dr Is Nothing Then Return
+            OutPreItemCargoNo = CStr(dr("MaterialNo"))
+            If OutPreItemCargoName = "" Then OutPreItemCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
 
     Public Class WMSOutPreMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OutPreMainID"
         Public Property OutMainID As Integer
         Public Property WareHouseNo As String
         Public Property DepartmentNo As String
@@ -168,11 +197,37 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property BuyAgentContactorName As String
         Public Property BuyAgentTel As String
         Public Property BuyAgentEmail As String
+        ''' <summary>Allocates each line of plan lOutPreMainID from the free stock of its cargo number on pallets
+        ''' (WMSPalletDtl: PalletInCount-AllocateQty, oldest first), each allocation kept in WMSAllocate.
+        ''' False (ErrorMessage) when a line cannot be allocated in full; what was allocated stays.</summary>
         Public Function MakeAllocateAuto(lFlag As Integer, lOutPreMainID As Integer, str1 As String, str2 As String, str3 As String) As Boolean
-            Throw New NotImplementedException("MakeAllocateAuto")
+            Try
+                For Each drItem As DataRow In G_objService.DB_Query("SELECT OutPreItemCargoNo,OutPreItemQty FROM WMSOutPreItem WHERE OutPreMainID=@p0", lOutPreMainID).Rows
+                    Dim dNeed As Decimal = CDec(drItem("OutPreItemQty"))
+                    For Each drPallet As DataRow In G_objService.DB_Query("SELECT d.PalletDtlID,d.PalletInCount-d.AllocateQty AS FreeQty FROM WMSPalletDtl d JOIN WMSInItem i ON i.InItemID=d.InItemID " &
+                                                                          "WHERE i.InItemCargoNo=@p0 AND d.FreezeFlag=0 AND d.PalletInCount>d.AllocateQty ORDER BY d.PalletDtlID", drItem("OutPreItemCargoNo")).Rows
+                        If dNeed <= 0 Then Exit For
+                        Dim dQty As Decimal = Math.Min(dNeed, CDec(drPallet("FreeQty")))
+                        G_objService.DB_Exec("UPDATE WMSPalletDtl SET AllocateQty=AllocateQty+@p0 WHERE PalletDtlID=@p1", dQty, drPallet("PalletDtlID"))
+                        G_objService.DB_Exec("INSERT INTO WMSAllocate (OutPreMainID,PalletDtlID,AllocateQty) VALUES (@p0,@p1,@p2)", lOutPreMainID, drPallet("PalletDtlID"), dQty)
+                        dNeed -= dQty
+                    Next
+                    If dNeed > 0 Then
+                        ErrorMessage = "商品" & CStr(drItem("OutPreItemCargoNo")) & "库存不足！"
+                        Return False
+                    End If
+                Next
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
         End Function
+        ''' <summary>Gives back to the pallets what plan lOutPreMainID has allocated.</summary>
         Public Sub MakeAllocateCancel(lOutPreMainID As Integer)
-            Throw New NotImplementedException("MakeAllocateCancel")
+            G_objService.DB_Exec("UPDATE WMSPalletDtl SET AllocateQty=AllocateQty-(SELECT SUM(a.AllocateQty) FROM WMSAllocate a WHERE a.OutPreMainID=@p0 AND a.PalletDtlID=WMSPalletDtl.PalletDtlID) " &
+                                 "WHERE PalletDtlID IN (SELECT PalletDtlID FROM WMSAllocate WHERE OutPreMainID=@p0)", lOutPreMainID)
+            G_objService.DB_Exec("DELETE FROM WMSAllocate WHERE OutPreMainID=@p0", lOutPreMainID)
         End Sub
         Public Property OutPreMainQuantity As Double
         Public Property CustomerContactor As String
@@ -181,19 +236,98 @@ Namespace Global.Fennoza.AWWMSMain
 
     Public Class WMSFunMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>Loads order lOBLID (SvcCBWholeBill); Nothing when it is not found (ErrorMessage).</summary>
+        Private Function LoadOrder(lOBLID As Integer) As Global.Fennoza.AWSvcMain.SvcCBWholeBill
+            Dim oOrder As New Global.Fennoza.AWSvcMain.SvcCBWholeBill
+            oOrder.SetService(G_objService)
+            If oOrder.LoadFromDB(lOBLID) Then Return oOrder
+            ErrorMessage = oOrder.ErrorMessage
+            Return Nothing
+        End Function
+
+        ''' <summary>The inbound receipt (WMSInMain) of order lOBLID, without lines: its InMainID, or -1 (ErrorMessage).</summary>
         Public Function MakeOBLToInMainWithOutItem(lOBLID As Integer) As Integer
-            Throw New NotImplementedException("MakeOBLToInMainWithOutItem")
+            Dim oOrder As Global.Fennoza.AWSvcMain.SvcCBWholeBill = LoadOrder(lOBLID)
+            If oOrder Is Nothing Then Return -1
+            Dim oIn As New WMSInMain
+            oIn.SetService(G_objService)
+            oIn.OrderBillID = lOBLID
+            oIn.WareHouseNo = oOrder.Obj_Stock.StockCompanyNo
+            oIn.DepartmentNo = oOrder.Obj_OrderBill.DepartmentNo
+            oIn.CustomerCode = oOrder.Obj_Customer.CustomerCode
+            oIn.InvoiceCode = oOrder.Obj_Customer.InvoHead
+            oIn.InCustomerNo = oOrder.Obj_Customer.CustomerNo
+            oIn.InMainDate = oOrder.Obj_Stock.StockDate
+            oIn.InMainType = oOrder.Obj_Stock.StkGetType
+            oIn.TruckCompanyName = oOrder.Obj_Truck.TruckCompanyNo
+            oIn.InMainDriverName = oOrder.Obj_Truck.TruckDriverName
+            oIn.InMainDriverTel = oOrder.Obj_Truck.TruckCompanyTel
+            oIn.InMainCarNum = oOrder.Obj_Truck.TruckCode
+            oIn.InMainCarType = oOrder.Obj_Truck.TruckCarType
+            oIn.InMainQty = oOrder.Obj_Quantity.QuantityCount
+            oIn.InMainWT = oOrder.Obj_Quantity.WeightCount
+            oIn.InMainVol = oOrder.Obj_Quantity.VolumnCount
+            oIn.InMainNote = oOrder.Obj_OrderBill.MBLNote
+            If oIn.SaveToDB() Then Return oIn.InMainID
+            ErrorMessage = oIn.ErrorMessage
+            Return -1
         End Function
+
+        ''' <summary>The outbound plan (WMSOutPreMain) of order lOBLID, taking the order's outbound lines
+        ''' (WMSOutPreItem): its OutPreMainID, or -1 (ErrorMessage).</summary>
         Public Function MakeOBLOutPreMain(lFlag As Integer, lOBLID As Integer) As Integer
-            Throw New NotImplementedException("MakeOBLOutPreMain")
+            Dim oOrder As Global.Fennoza.AWSvcMain.SvcCBWholeBill = LoadOrder(lOBLID)
+            If oOrder Is Nothing Then Return -1
+            Dim oPlan As New WMSOutPreMain
+            oPlan.SetService(G_objService)
+            oPlan.OrderBillID = lOBLID
+            oPlan.OutPreMainFlowNo = oOrder.Obj_OrderBill.OrderBillCode
+            oPlan.TransportCode = oOrder.Obj_OrderBill.DRCode
+            oPlan.WareHouseNo = oOrder.Obj_Stock.StockCompanyNo
+            oPlan.DepartmentNo = oOrder.Obj_OrderBill.DepartmentNo
+            oPlan.OutPreMainDate = oOrder.Obj_Stock.StockDate
+            oPlan.OutPreMainType = oOrder.Obj_Stock.StkGetType
+            oPlan.PreOutCustomerNo = oOrder.Obj_Customer.CustomerNo
+            oPlan.CustomerCode = oOrder.Obj_Customer.CustomerCode
+            oPlan.CustomerContactor = oOrder.Obj_Customer.Contactor
+            oPlan.CustomerTel = oOrder.Obj_Customer.Tel
+            oPlan.CustomerFax = oOrder.Obj_Customer.Fax
+            oPlan.PreSendAddr = oOrder.Obj_Shipper.Consignee
+            oPlan.OutPreMainDriverName = oOrder.Obj_Truck.TruckDriverName
+            oPlan.OutPreMainDriverTel = oOrder.Obj_Truck.TruckCompanyTel
+            oPlan.OutPreMainCarNum = oOrder.Obj_Truck.TruckCode
+            oPlan.OutPreMainCarType = oOrder.Obj_Truck.TruckCarType
+            oPlan.OutPreMainQuantity = oOrder.Obj_Quantity.QuantityCount
+            oPlan.OutPreMainWT = oOrder.Obj_Quantity.WeightCount
+            oPlan.OutPreMainVol = oOrder.Obj_Quantity.VolumnCount
+            oPlan.OutPreMainNote = oOrder.Obj_OrderBill.MBLNote
+            If Not oPlan.SaveToDB() Then
+                ErrorMessage = oPlan.ErrorMessage
+                Return -1
+            End If
+            G_objService.DB_Exec("UPDATE WMSOutPreItem SET OutPreMainID=@p0 WHERE OrderBillID=@p1", oPlan.OutPreMainID, lOBLID)
+            Return oPlan.OutPreMainID
         End Function
+
+        ''' <summary>The inbound receipt of order lOBLID with a line (WMSInItem) for each of the order's
+        ''' pre-advised lines (WMSInPreItem): its InMainID, or -1 (ErrorMessage).</summary>
         Public Function MakeOBLInMain(lOBLID As Integer, b1 As Boolean, b2 As Boolean, b3 As Boolean) As Integer
-            Throw New NotImplementedException("MakeOBLInMain")
+            Dim lInMainID As Integer = MakeOBLToInMainWithOutItem(lOBLID)
+            If lInMainID <= 0 Then Return lInMainID
+            G_objService.DB_Exec("INSERT INTO WMSInItem (InMainID,OrderBillID,InItemCargoNo,InItemCargoName,InItemCode,InItemQty,InItemStatus,PackageName,PackageNo," &
+                                 "InItemWeight,InItemTolWt,InItemVolumn,InItemTolVol,InItemPri,InItemAmount,InItemNote,InPackageQty,InQtyPerPackage,InItemCodeNo,InItemStyleNo," &
+                                 "InItemMatch1Type,InItemMatch1No,InItemMatch2No,InItemCargoModel,InItemColor,InItemMatch3No,InItemMatch4No,InItemMatch5No,InItemNetWt,InItemHSCode) " &
+                                 "SELECT @p0,OrderBillID,InPreItemCargoNo,InPreItemCargoName,InPreItemCode,InPreItemQty,InPreItemStatus,PackageName,PackageNo," &
+                                 "InPreItemWeight,InPreItemTolWt,InPreItemVolumn,InPreItemTolVol,InPreItemPri,InPreItemAmount,InPreItemNote,InPrePackageQty,InPreQtyPerPackage,InPreItemCodeNo,InPreItemStyleNo," &
+                                 "InPreItemMatch1Type,InPreItemMatch1No,InPreItemMatch2No,InPreItemCargoModel,InPreItemColor,InPreItemMatch3No,InPreItemMatch4No,InPreItemMatch5No,InPreItemNetWt,InPreItemHSCode " &
+                                 "FROM WMSInPreItem WHERE OrderBillID=@p1", lInMainID, lOBLID)
+            Return lInMainID
         End Function
     End Class
 
     Public Class WMSInItem
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "InItemID"
         Public Property InItemCargoNo As String
         Public Property InItemCargoName As String
         Public Property InItemCode As String
@@ -231,9 +365,31 @@ Namespace Global.Fennoza.AWWMSMain
         Public Property InCompensationAmount As Double
         Public Property InMainID As Integer
         Public Property OrderBillID As Integer
+        ''' <summary>Cargo number and name from the material (MTMaterial) of the cargo number, or else of the code.</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dr As DataRow = MaterialRow(G_objService, InItemCargoNo, InItemCode)
+            If dr Is Nothing Then Return
+            InItemCargoNo = CStr(dr("MaterialNo"))
+            If InItemCargoName = "" Then InItemCargoName = CStr(dr("MaterialNameC"))
         End Sub
     End Class
+
+    ''' <summary>The material lookup of the lines' MakeDefFromMaterial.</summary>
+    Friend Module WMSMaterial
+        ''' <summary>The MTMaterial row of cargo number strCargoNo or, when that is empty, of the barcode or
+        ''' material number strCode; Nothing when there is none.</summary>
+        Friend Function MaterialRow(oService As Global.Fennoza.AWSysBase.SysServer, strCargoNo As String, strCode As String) As DataRow
+            Dim dt As DataTable
+            If strCargoNo <> "" Then
+                dt = oService.DB_Query("SELECT * FROM MTMaterial WHERE MaterialNo=@p0", strCargoNo)
+            ElseIf strCode <> "" Then
+                dt = oService.DB_Query("SELECT * FROM MTMaterial WHERE MaterialBarCode=@p0 OR MaterialNo=@p0", strCode)
+            Else
+                Return Nothing
+            End If
+            If dt.Rows.Count = 0 Then Return Nothing
+            Return dt.Rows(0)
+        End Function
+    End Module
 
 End Namespace

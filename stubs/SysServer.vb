@@ -108,7 +108,31 @@ Namespace Global.Fennoza.AWSysBase
             s = Regex.Replace(s, "\b(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\[?\bdbo\b\]?\.", "", RegexOptions.IgnoreCase)
             s = TranslateTop(s)
+            s = TranslateDateLiteral(s)
+            s = TranslatePlusConcat(s)
             Return s
+        End Function
+
+        ''' <summary>A VB Date put into the SQL text ('01/15/2026 10:05:03', which SQL Server reads as month/day/year)
+        ''' becomes '2026-01-15 10:05:03'.</summary>
+        Private Shared Function TranslateDateLiteral(ByVal s As String) As String
+            Return Regex.Replace(s, "'(\d{1,2}/\d{1,2}/\d{4}(?: \d{1,2}:\d{2}:\d{2}(?: [AP]M)?)?)'",
+                                 Function(m) "'" & Date.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture).ToString("yyyy-MM-dd HH:mm:ss") & "'")
+        End Function
+
+        ''' <summary>"+" next to a string literal ('text' + x, x + 'text') is T-SQL concatenation: "||" here (PIPES_AS_CONCAT).</summary>
+        Private Shared Function TranslatePlusConcat(ByVal s As String) As String
+            Dim sb As New Text.StringBuilder
+            Dim lPos As Integer = 0
+            For Each m As Match In Regex.Matches(s, "'(?:[^']|'')*'")
+                Dim strCode As String = s.Substring(lPos, m.Index - lPos)
+                If lPos > 0 Then strCode = Regex.Replace(strCode, "^(\s*)\+", "$1||")
+                sb.Append(Regex.Replace(strCode, "\+(\s*)$", "||$1")).Append(m.Value)
+                lPos = m.Index + m.Length
+            Next
+            Dim strTail As String = s.Substring(lPos)
+            If lPos > 0 Then strTail = Regex.Replace(strTail, "^(\s*)\+", "$1||")
+            Return sb.Append(strTail).ToString()
         End Function
 
         ''' <summary>"Select Top n ..." becomes "Select ... LIMIT n", the LIMIT closing that select (also in a subquery).</summary>
