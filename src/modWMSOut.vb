@@ -855,7 +855,7 @@ Module modWMSOut
                                             oResult.OK = False
                                             oResult.ErrorMessage = objCBLWholeBill.ErrorMessage
                                         Else
-                                            G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", objCBLWholeBill.Obj_OrderBill.OrderBillID, -1, -1)
+                                            G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, objCBLWholeBill.Obj_OrderBill.OrderBillID)
                                             oResult.OK = True
                                             oResult.ErrorMessage = "导入入库数据成功！"
                                             oResult.MainID = objCBLWholeBill.Obj_OrderBill.OrderBillID
@@ -870,7 +870,7 @@ Module modWMSOut
                                             oResult.OK = False
                                             oResult.ErrorMessage = objCBLWholeBill.ErrorMessage
                                         Else
-                                            G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入出库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", objCBLWholeBill.Obj_OrderBill.OrderBillID, -1, -1)
+                                            G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入出库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, objCBLWholeBill.Obj_OrderBill.OrderBillID)
                                             oResult.OK = True
                                             oResult.ErrorMessage = "导入出库数据成功！"
                                             oResult.MainID = objCBLWholeBill.Obj_OrderBill.OrderBillID

@@ -274,7 +274,7 @@ Namespace Global.Fennoza.AWWMSMain
         End Function
 
         ''' <summary>The outbound plan (WMSOutPreMain) of order lOBLID, taking the order's outbound lines
-        ''' (WMSOutPreItem): its OutPreMainID, or -1 (ErrorMessage).</summary>
+        ''' (WMSOutPreItem) that no plan has yet: its OutPreMainID, or -1 (ErrorMessage).</summary>
         Public Function MakeOBLOutPreMain(lFlag As Integer, lOBLID As Integer) As Integer
             Dim oOrder As Global.Fennoza.AWSvcMain.SvcCBWholeBill = LoadOrder(lOBLID)
             If oOrder Is Nothing Then Return -1
@@ -305,7 +305,7 @@ Namespace Global.Fennoza.AWWMSMain
                 ErrorMessage = oPlan.ErrorMessage
                 Return -1
             End If
-            G_objService.DB_Exec("UPDATE WMSOutPreItem SET OutPreMainID=@p0 WHERE OrderBillID=@p1", oPlan.OutPreMainID, lOBLID)
+            G_objService.DB_Exec("UPDATE WMSOutPreItem SET OutPreMainID=@p0 WHERE OrderBillID=@p1 AND OutPreMainID=0", oPlan.OutPreMainID, lOBLID)
             Return oPlan.OutPreMainID
         End Function
 

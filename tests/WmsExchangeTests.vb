@@ -159,6 +159,7 @@ Public Class WmsExchangeTests
         Dim dtOrders As DataTable = oZT.DB_Query("SELECT b.OrderBillID,b.OBLInnerType,b.MBLNote FROM SvcOrderBill b JOIN SvcOrderCustomer c ON c.OrderCustomerID=b.OrderBillID WHERE c.CustomerCode=@p0 ORDER BY b.OBLInnerType", strMove)
         Assert.Equal(2, dtOrders.Rows.Count)
         Assert.Equal("2026-01-16/" & strUnknown, dtOrders.Rows(0)("MBLNote"))
+        Assert.Equal(1, CInt(Value(oZT, "SELECT COUNT(*) FROM SysAccLog WHERE OrderBillID=@p0 AND B2CExpressID=-1", dtOrders.Rows(0)("OrderBillID"))))
         Assert.Equal(7D, CDec(Value(oZT, "SELECT SUM(i.InItemQty) FROM WMSInMain m JOIN WMSInItem i ON i.InMainID=m.InMainID WHERE m.OrderBillID=@p0", dtOrders.Rows(0)("OrderBillID"))))
         Assert.Equal(2D, CDec(Value(oZT, "SELECT i.OutPreItemQty FROM WMSOutPreMain m JOIN WMSOutPreItem i ON i.OutPreMainID=m.OutPreMainID WHERE m.OrderBillID=@p0 AND i.OutPreItemCargoNo=@p1 AND i.OutPreItemMatch1No='7'", dtOrders.Rows(1)("OrderBillID"), strCargo)))
     End Sub
