@@ -60,9 +60,10 @@ Namespace Global.Fennoza.AWSvcMain
             Return True
         End Function
 
-        ''' <summary>Saves the order, then each part under the order's id.</summary>
+        ''' <summary>Saves the order (a new one when ObjStatus is SysObj_New), then each part under the order's id.</summary>
         Public Overrides Function SaveToDB() As Boolean
             Obj_OrderBill.SetService(G_objService)
+            If ObjStatus = Global.Fennoza.AWSysPrevlige.SysConst.SysObjStatusConstants.SysObj_New Then Obj_OrderBill.OrderBillID = 0
             If Not Obj_OrderBill.SaveToDB() Then
                 ErrorMessage = Obj_OrderBill.ErrorMessage
                 Return False
@@ -83,6 +84,9 @@ Namespace Global.Fennoza.AWSvcMain
 
     Public Class MTObject
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Public Property ObjectNo As String
+        Public Property ObjectNameC As String
+        Public Property FinCode As String
     End Class
 
     Public Class SvcOrderBill
@@ -210,12 +214,31 @@ Namespace Global.Fennoza.AWSvcMain
         Public Property ConsigneePerson As String
     End Class
 
-    ''' <summary>A part of an order kept in a row of its own, keyed by the order's OrderBillID.</summary>
+    ''' <summary>
+    ''' A part of an order, in a table of its own (SvcOrderCustomer ...) keyed by Order<Part>ID, the id that
+    ''' SvcOrderBill holds for it; here that id is the order's OrderBillID.
+    ''' </summary>
     Public Class SysOrderPart
         Inherits Global.Fennoza.AWSysBase.SysDBObject
-        Protected Overrides ReadOnly Property KeyName As String = "OrderBillID"
         Protected Overrides ReadOnly Property KeyIsIdentity As Boolean = False
         Public Property OrderBillID As Integer
+
+        Protected Overrides ReadOnly Property KeyName As String
+            Get
+                Return "Order" & TableName.Substring("SvcOrder".Length) & "ID"
+            End Get
+        End Property
+
+        Public Overrides Function LoadFromDB(lID As Integer) As Boolean
+            If Not MyBase.LoadFromDB(lID) Then Return False
+            OrderBillID = lID
+            Return True
+        End Function
+
+        Public Overrides Function SaveToDB() As Boolean
+            lMyID = OrderBillID
+            Return MyBase.SaveToDB()
+        End Function
     End Class
 
 End Namespace

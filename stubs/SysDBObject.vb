@@ -88,6 +88,10 @@ Namespace Global.Fennoza.AWSysBase
                         lstValues.Add(v)
                     End If
                 Next
+                If Not KeyIsIdentity AndAlso pKey Is Nothing Then
+                    lstNames.Add(KeyName)
+                    lstValues.Add(lMyID)
+                End If
                 If Not KeyIsIdentity Then G_objService.DB_Exec("DELETE FROM " & TableName & " WHERE " & KeyName & "=@p0", lMyID)
                 If lMyID > 0 AndAlso KeyIsIdentity Then
                     Dim strSet As String = String.Join(",", lstNames.Select(Function(n, i) n & "=@p" & i))

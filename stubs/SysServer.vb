@@ -110,6 +110,7 @@ Namespace Global.Fennoza.AWSysBase
             s = TranslateTop(s)
             s = Regex.Replace(s, "\bDELETE\s+(?!FROM\b)([\w.]+)\s+WHERE\b", "DELETE FROM $1 WHERE", RegexOptions.IgnoreCase)
             s = TranslateLocalDate(s)
+            s = TranslatePlusConcat(s)
             Return s
         End Function
 
@@ -121,6 +122,21 @@ Namespace Global.Fennoza.AWSysBase
                     If Not Date.TryParse(m.Groups(1).Value, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, d) Then Return m.Value
                     Return "'" & d.ToString("yyyy-MM-dd HH:mm:ss") & "'"
                 End Function)
+        End Function
+
+        ''' <summary>"+" next to a string literal ('text' + x, x + 'text') is T-SQL concatenation: "||" here (PIPES_AS_CONCAT).</summary>
+        Private Shared Function TranslatePlusConcat(ByVal s As String) As String
+            Dim sb As New Text.StringBuilder
+            Dim lPos As Integer = 0
+            For Each m As Match In Regex.Matches(s, "'(?:[^']|'')*'")
+                Dim strCode As String = s.Substring(lPos, m.Index - lPos)
+                If lPos > 0 Then strCode = Regex.Replace(strCode, "^(\s*)\+", "$1||")
+                sb.Append(Regex.Replace(strCode, "\+(\s*)$", "||$1")).Append(m.Value)
+                lPos = m.Index + m.Length
+            Next
+            Dim strTail As String = s.Substring(lPos)
+            If lPos > 0 Then strTail = Regex.Replace(strTail, "^(\s*)\+", "$1||")
+            Return sb.Append(strTail).ToString()
         End Function
 
         ''' <summary>"Select Top n ..." becomes "Select ... LIMIT n", the LIMIT closing that select (also in a subquery).</summary>

@@ -30,6 +30,16 @@ CREATE TABLE SvcOrderBill (
   ClassNo VARCHAR(100) NOT NULL DEFAULT '',
   SalesNo VARCHAR(100) NOT NULL DEFAULT '',
   Voyage VARCHAR(100) NOT NULL DEFAULT '',
-  OrderCustomerID INT AS (OrderBillID) VIRTUAL, -- the order's parts are rows keyed by its OrderBillID
+  WebMBLFlag INT NOT NULL DEFAULT 0,
+  WebMBLDate DATETIME NULL,
+  -- each part of the order is the row of its table keyed by the order's own id
+  OrderCustomerID INT AS (OrderBillID) VIRTUAL,
+  OrderStockID INT AS (OrderBillID) VIRTUAL,
+  OrderAirID INT AS (OrderBillID) VIRTUAL,
+  OrderTruckID INT AS (OrderBillID) VIRTUAL,
+  OrderQuantityID INT AS (OrderBillID) VIRTUAL,
+  OrderCustomID INT AS (OrderBillID) VIRTUAL,
+  OrderPortID INT AS (OrderBillID) VIRTUAL,
+  OrderSeaID INT AS (OrderBillID) VIRTUAL,
   OrderShipperID INT AS (OrderBillID) VIRTUAL
 );

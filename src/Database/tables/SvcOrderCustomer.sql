@@ -1,5 +1,5 @@
 CREATE TABLE SvcOrderCustomer (
-  OrderBillID INT NOT NULL PRIMARY KEY,
+  OrderCustomerID INT NOT NULL PRIMARY KEY,
   CustomerNo VARCHAR(100) NOT NULL DEFAULT '',
   SubCustomerNo VARCHAR(100) NOT NULL DEFAULT '',
   Contactor VARCHAR(100) NOT NULL DEFAULT '',
@@ -12,6 +12,5 @@ CREATE TABLE SvcOrderCustomer (
   FixArriveDate DATETIME NULL,
   FixDocType INT NOT NULL DEFAULT 0,
   FixDocIndex INT NOT NULL DEFAULT 0,
-  DebitCount INT NOT NULL DEFAULT 0,
-  OrderCustomerID INT AS (OrderBillID) VIRTUAL -- the order's parts are rows keyed by its OrderBillID
+  DebitCount INT NOT NULL DEFAULT 0
 );

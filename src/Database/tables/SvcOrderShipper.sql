@@ -1,5 +1,5 @@
 CREATE TABLE SvcOrderShipper (
-  OrderBillID INT NOT NULL PRIMARY KEY,
+  OrderShipperID INT NOT NULL PRIMARY KEY,
   ConsigneeNo VARCHAR(100) NOT NULL DEFAULT '',
   Consignee VARCHAR(100) NOT NULL DEFAULT '',
   ShipperPersonNo VARCHAR(100) NOT NULL DEFAULT '',
@@ -11,6 +11,5 @@ CREATE TABLE SvcOrderShipper (
   ConsigneeTel VARCHAR(100) NOT NULL DEFAULT '',
   ConsigneeTax VARCHAR(100) NOT NULL DEFAULT '',
   ShipperNo VARCHAR(100) NOT NULL DEFAULT '',
-  ConsigneePerson VARCHAR(100) NOT NULL DEFAULT '',
-  OrderShipperID INT AS (OrderBillID) VIRTUAL -- the order's parts are rows keyed by its OrderBillID
+  ConsigneePerson VARCHAR(100) NOT NULL DEFAULT ''
 );
