@@ -153,6 +153,11 @@ Public Class EDIInterface
                     Return (bDebug)
                 Case "TMS.CarBillDep"
                     Return (ModTMSCarBill.SubEDI_TMSToZTCarBillDepPush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+                Case "TMS.CarBillDepReceive"
+                    bDebug = ModTMSCarBill.SubEDI_TMSToZTCarBillDepReceive(G_objService, oReceive.DataContent, oResult)
+                    sResult = oResult.MakeResult(0)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bDebug)
                 Case "TMS.CarBillArrive"
                     Return (ModTMSCarBill.SubEDI_TMSToZTCarBillArrivePush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.CarBillArriveReceive"

@@ -327,10 +327,10 @@ Partial Module ModTMSCarBill
                 Dim strCBsql As String = ""
                 Dim dt As DataTable = Nothing
                 Dim strSqlupdate2 As String = ""
-                ' The partner database is matched on this trip's CarBillFlowNo. If no row is found
+                ' The partner database is matched on this trip's CarBillCode. If no row is found
                 ' there, the function returns False without changing oResult, and the trip and
                 ' loadings saved above remain.
-                strCBsql = "Select TrkCarBillID From AWCargoWebZT.dbo.TrkCarBill  Where CarBillCode='" & Replace(objCarBill.CarBillFlowNo, "'", "''") & "'"
+                strCBsql = "Select TrkCarBillID From AWCargoWebZT.dbo.TrkCarBill  Where CarBillCode='" & Replace(objCarBill.CarBillCode, "'", "''") & "'"
                 dt = G_objService.DB_ExecSelectSQLTable(strCBsql, False)
                 If dt.Rows.Count > 0 Then
                     Dim TrkCarBillID As Integer = dt.Rows(0).Item("TrkCarBillID")

@@ -359,7 +359,11 @@ Partial Module ModTMSCarBill
                     ' carries no message here.
                     Return False
                 End If
-
+                oResult.OK = True
+                oResult.ErrorMessage = "导入数据成功！"
+                oResult.MainID = lTrkCarBillId
+                oResult.MainKey = strCarBillFlowNo
+                Return True
             End If
         Catch ex As Exception
             ' The full incoming payload is written to the debug log alongside the error.
@@ -493,6 +497,10 @@ Partial Module ModTMSCarBill
             If (Not objToken Is Nothing) Then oMainInfo.StowageDate = CDate(objToken.ToString())
 
             If oMainInfo.SaveToDB Then
+                oResult.OK = True
+                oResult.ErrorMessage = "导入数据成功！"
+                oResult.MainID = oMainInfo.TrkCarBillID
+                oResult.MainKey = oMainInfo.CarBillCode
                 Return True
             Else
                 G_objService.Sys_WriteDebug(" 运单保存错误", oMainInfo.ErrorMessage)

@@ -69,7 +69,7 @@ Module ModTMSOrderBill
         oJsonWriter.WritePropertyName("FixShippingDate")
         oJsonWriter.WriteValue(objSvcCBWholeBill.Obj_Customer.FixShippingDate)
 
-        oJsonWriter.WritePropertyName("ShipperPersonNo")
+        oJsonWriter.WritePropertyName("ShipperNo")
         oJsonWriter.WriteValue(objSvcCBWholeBill.Obj_Shipper.ShipperPersonNo)
 
         oJsonWriter.WritePropertyName("ActShipperNo")

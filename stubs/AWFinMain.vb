@@ -33,10 +33,24 @@ Namespace Global.Fennoza.AWFinMain
         Inherits Global.Fennoza.AWSysBase.SysDBObject
         Public Property Obj_Acc As New SvcAccount
         Public Property Obj_Fee As New SvcOrderFee
+
+        ''' <summary>Loads the fee (SvcOrderFee) lID and its account (the SvcAccount of the fee's AccountID), which stays empty when missing.</summary>
+        Public Overrides Function LoadFromDB(lID As Integer) As Boolean
+            Obj_Fee.SetService(G_objService)
+            Obj_Acc.SetService(G_objService)
+            If Not Obj_Fee.LoadFromDB(lID) Then
+                ErrorMessage = Obj_Fee.ErrorMessage
+                Return False
+            End If
+            If Not Obj_Acc.LoadFromDB(Obj_Fee.AccountID) Then Obj_Acc.ClearData()
+            lMyID = lID
+            Return True
+        End Function
     End Class
 
     Public Class SvcAccount
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "AccountID"
         Public Property FeeObjectNo As String
         Public Property OrderBillID As Integer
         Public Property AccountType As Integer
@@ -90,7 +104,7 @@ Namespace Global.Fennoza.AWFinMain
         Public Property VATTypeName As String
         Public Property AccInnerType As Integer
         Public Property FeeDesc As String
-        Public Property VoucherCode As String
+        Public Property VoucherCode As Integer
         Public Property InvoID As Integer
         Public Property FinCloseFlag As Integer
         Public Property FinCloseDate As Date
@@ -169,6 +183,8 @@ Namespace Global.Fennoza.AWFinMain
 
     Public Class SvcOrderFee
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OrderFeeID"
+        Public Property AccountID As Integer
         Public Property HBillID As Integer
         Public Property FeeTypeNo As String
         Public Property Unit As Integer

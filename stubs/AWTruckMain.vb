@@ -49,8 +49,39 @@ Namespace Global.Fennoza.AWTruckMain
         Public Property CarBillOpType As Integer
         Public Property CarBillNote As String
         Public Property CarBillFlowNo As String
+        ''' <summary>
+        ''' Loads stock item lTrkStockItemID onto car bill lTrkCarBillID: the TrkTransBill of the bill and the
+        ''' stock's order (made when missing), a TrkTransItem with the amounts, an outgoing TrkStockDetail
+        ''' (StockDtlInOutType 1), and the amounts added to the item's Out columns. Returns the TrkTransItemID, 0 on failure.
+        ''' </summary>
         Public Function SubMakeCarStockItem(lTrkCarBillID As Integer, lTrkStockItemID As Integer, decQty As Decimal, decWT As Decimal, decVol As Decimal) As Integer
-            Throw New NotImplementedException("SubMakeCarStockItem")
+            Try
+                Dim dt As DataTable = G_objService.DB_Query("SELECT TrkStockItem.TrkCargoItemID,TrkStock.OrderBillID FROM TrkStockItem JOIN TrkStock ON TrkStockItem.TrkStockID=TrkStock.TrkStockID WHERE TrkStockItemID=@p0", lTrkStockItemID)
+                If dt.Rows.Count = 0 Then
+                    ErrorMessage = "TrkStockItem " & lTrkStockItemID & " not found"
+                    Return 0
+                End If
+                Dim lOrderBillID As Integer = CInt(dt.Rows(0)("OrderBillID"))
+                Dim dtBill As DataTable = G_objService.DB_Query("SELECT TrkTransBillID FROM TrkTransBill WHERE TrkCarBillID=@p0 AND OrderBillID=@p1", lTrkCarBillID, lOrderBillID)
+                Dim lTransBillID As Integer
+                If dtBill.Rows.Count > 0 Then
+                    lTransBillID = CInt(dtBill.Rows(0)(0))
+                Else
+                    G_objService.DB_Exec("INSERT INTO TrkTransBill (TrkCarBillID,OrderBillID) VALUES (@p0,@p1)", lTrkCarBillID, lOrderBillID)
+                    lTransBillID = LastID()
+                End If
+                G_objService.DB_Exec("INSERT INTO TrkTransItem (TrkTransBillID,TrkCargoItemID,TransItemQty,TransItemWT,TransItemVol) VALUES (@p0,@p1,@p2,@p3,@p4)",
+                                     lTransBillID, dt.Rows(0)("TrkCargoItemID"), decQty, decWT, decVol)
+                Dim lTransItemID As Integer = LastID()
+                G_objService.DB_Exec("INSERT INTO TrkStockDetail (TrkStockItemID,TrkTransItemID,StockDtlInOutType,StockDtlQty,StockDtlWT,StockDtlVol,MakingDate) VALUES (@p0,@p1,1,@p2,@p3,@p4,NOW())",
+                                     lTrkStockItemID, lTransItemID, decQty, decWT, decVol)
+                G_objService.DB_Exec("UPDATE TrkStockItem SET StockItemOutQty=StockItemOutQty+@p0,StockItemOutWT=StockItemOutWT+@p1,StockItemOutVol=StockItemOutVol+@p2 WHERE TrkStockItemID=@p3",
+                                     decQty, decWT, decVol, lTrkStockItemID)
+                Return lTransItemID
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return 0
+            End Try
         End Function
     End Class
 
@@ -86,8 +117,10 @@ Namespace Global.Fennoza.AWTruckMain
         Public Property Consignee As String
         Public Property ActConsignee As String
         Public Property ConsigneeTel As String
+        ''' <summary>Fills what the line leaves empty from its material (MTMaterial.MaterialNo = TrkCargoNo): the name.</summary>
         Public Sub MakeDefFromMaterial()
-            Throw New NotImplementedException("MakeDefFromMaterial")
+            Dim dt As DataTable = G_objService.DB_Query("SELECT MaterialNameC FROM MTMaterial WHERE MaterialNo=@p0", TrkCargoNo)
+            If dt.Rows.Count > 0 AndAlso TrkCargoName = "" Then TrkCargoName = G_objService.SB_MyTrim(dt.Rows(0)(0))
         End Sub
     End Class
 
@@ -96,8 +129,39 @@ Namespace Global.Fennoza.AWTruckMain
         Public Sub MakeStkInTransBill(strSiteNo As String, lTaskType As Integer, lTrkTransBillID As Integer)
             Throw New NotImplementedException("MakeStkInTransBill")
         End Sub
+        ''' <summary>
+        ''' Books the arrival of transport item lTrkTransItemID into stock at the site: the TrkStock of the
+        ''' order and site (made when missing), a TrkStockItem with the in and bad-in amounts (d1-d3, d4-d6),
+        ''' an incoming TrkStockDetail (StockDtlInOutType 0), and the amounts added to the item's Arri, Bad
+        ''' and Small (d7-d9) columns.
+        ''' </summary>
         Public Function MakeStkInTransItem(strStockSiteNo As String, lStockSiteType As Integer, lTrkTransItemID As Integer, d1 As Decimal, d2 As Decimal, d3 As Decimal, d4 As Decimal, d5 As Decimal, d6 As Decimal, d7 As Decimal, d8 As Decimal, d9 As Decimal) As Boolean
-            Throw New NotImplementedException("MakeStkInTransItem")
+            Try
+                Dim dt As DataTable = G_objService.DB_Query("SELECT TrkTransItem.TrkCargoItemID,TrkTransBill.OrderBillID FROM TrkTransItem JOIN TrkTransBill ON TrkTransItem.TrkTransBillID=TrkTransBill.TrkTransBillID WHERE TrkTransItemID=@p0", lTrkTransItemID)
+                If dt.Rows.Count = 0 Then
+                    ErrorMessage = "TrkTransItem " & lTrkTransItemID & " not found"
+                    Return False
+                End If
+                Dim dtStock As DataTable = G_objService.DB_Query("SELECT TrkStockID FROM TrkStock WHERE OrderBillID=@p0 AND StockSiteNo=@p1 AND StockSiteType=@p2", dt.Rows(0)("OrderBillID"), strStockSiteNo, lStockSiteType)
+                If dtStock.Rows.Count > 0 Then
+                    lMyID = CInt(dtStock.Rows(0)(0))
+                Else
+                    G_objService.DB_Exec("INSERT INTO TrkStock (OrderBillID,StockSiteNo,StockSiteType) VALUES (@p0,@p1,@p2)", dt.Rows(0)("OrderBillID"), strStockSiteNo, lStockSiteType)
+                    lMyID = LastID()
+                End If
+                G_objService.DB_Exec("INSERT INTO TrkStockItem (TrkStockID,TrkCargoItemID,StockItemInQty,StockItemInWT,StockItemInVol,StockItemBadInQty,StockItemBadInQWT,StockItemBadInVol) VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7)",
+                                     lMyID, dt.Rows(0)("TrkCargoItemID"), d1, d2, d3, d4, d5, d6)
+                G_objService.DB_Exec("INSERT INTO TrkStockDetail (TrkStockItemID,TrkTransItemID,StockDtlInOutType,StockDtlQty,StockDtlWT,StockDtlVol,MakingDate) VALUES (@p0,@p1,0,@p2,@p3,@p4,NOW())",
+                                     LastID(), lTrkTransItemID, d1, d2, d3)
+                G_objService.DB_Exec("UPDATE TrkTransItem SET TransArriQty=TransArriQty+@p0,TransArriWT=TransArriWT+@p1,TransArriVol=TransArriVol+@p2," &
+                                     "TransItemBadQty=TransItemBadQty+@p3,TransItemBadWT=TransItemBadWT+@p4,TransItemBadVol=TransItemBadVol+@p5," &
+                                     "TransItemSmallQty=TransItemSmallQty+@p6,TransItemSmallWT=TransItemSmallWT+@p7,TransItemSmallVol=TransItemSmallVol+@p8 WHERE TrkTransItemID=@p9",
+                                     d1, d2, d3, d4, d5, d6, d7, d8, d9, lTrkTransItemID)
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
         End Function
     End Class
 
@@ -107,8 +171,30 @@ Namespace Global.Fennoza.AWTruckMain
 
     Public Class SvcOrderNode
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        ''' <summary>
+        ''' Marks node lNodeType (1-10) of the order lOrderBillID, or when that is not positive of the car bill
+        ''' lTrkCarBillID, as reached on dNodeDate by strPersonNo (the operator when empty), in their
+        ''' SvcOrderNode row, which is made when missing. Another node number only makes sure the row exists.
+        ''' </summary>
         Public Function MakeEachSave(lOrderBillID As Integer, lTrkCarBillID As Integer, lNodeType As Integer, dNodeDate As Date, strPersonNo As String) As Boolean
-            Throw New NotImplementedException("MakeEachSave")
+            Try
+                Dim dt As DataTable = G_objService.DB_Query("SELECT SvcOrderNodeID FROM SvcOrderNode WHERE " & If(lOrderBillID > 0, "OrderBillID=@p0", "TrkCarBillID=@p1"), lOrderBillID, lTrkCarBillID)
+                If dt.Rows.Count > 0 Then
+                    lMyID = CInt(dt.Rows(0)(0))
+                Else
+                    G_objService.DB_Exec("INSERT INTO SvcOrderNode (OrderBillID,TrkCarBillID) VALUES (@p0,@p1)", If(lOrderBillID > 0, lOrderBillID, -1), If(lOrderBillID > 0, -1, lTrkCarBillID))
+                    lMyID = LastID()
+                End If
+                If lNodeType >= 1 AndAlso lNodeType <= 10 Then
+                    Dim n As String = "OrderNode" & lNodeType
+                    G_objService.DB_Exec("UPDATE SvcOrderNode SET " & n & "Flag=1," & n & "Date=@p0," & If(lNodeType = 1, "OrderNode", n) & "ActualDate=@p0," & n & "PersonNo=@p1 WHERE SvcOrderNodeID=@p2",
+                                         dNodeDate, If(strPersonNo = "", G_objService.LG_GetParaStr(101), strPersonNo), lMyID)
+                End If
+                Return True
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Return False
+            End Try
         End Function
     End Class
 
@@ -143,6 +229,17 @@ Namespace Global.Fennoza.AWTruckMain
     Public Class TrkOrderBill
         Inherits Global.Fennoza.AWSysBase.SysDBObject
         Public Property Obj_OrderBill As New Global.Fennoza.AWSvcMain.SvcOrderBill
+
+        ''' <summary>Loads the order (SvcOrderBill) lID.</summary>
+        Public Overrides Function LoadFromDB(lID As Integer) As Boolean
+            Obj_OrderBill.SetService(G_objService)
+            If Not Obj_OrderBill.LoadFromDB(lID) Then
+                ErrorMessage = Obj_OrderBill.ErrorMessage
+                Return False
+            End If
+            lMyID = lID
+            Return True
+        End Function
     End Class
 
     Public Class TrkTrace

@@ -106,6 +106,11 @@ Namespace Global.Fennoza.AWSysBase
             End Try
         End Function
 
+        ''' <summary>The id the last insert on this connection generated.</summary>
+        Protected Function LastID() As Integer
+            Return CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
+        End Function
+
         Public Overridable Function Delete(ByVal lID As Integer) As Boolean
             Try
                 G_objService.DB_Exec("DELETE FROM " & TableName & " WHERE " & KeyName & "=@p0", lID)

@@ -84,6 +84,7 @@ Namespace Global.Fennoza.AWSysBase
         End Function
 
         Public Function DB_ExecUpdateSQL(ByVal strSQL As String, ByVal bFlag As Boolean) As Boolean
+            If IsTryBatch(strSQL) Then Return ExecTryBatch(strSQL)
             Try
                 DB_Exec(TranslateSQL(strSQL))
                 Return True
@@ -108,7 +109,63 @@ Namespace Global.Fennoza.AWSysBase
             s = Regex.Replace(s, "\b(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\[?\bdbo\b\]?\.", "", RegexOptions.IgnoreCase)
             s = TranslateTop(s)
+            s = TranslateDeleteWhere(s)
             Return s
+        End Function
+
+        ''' <summary>"Delete T Where ..." (no From, T-SQL) becomes "Delete From T Where ...".</summary>
+        Private Shared Function TranslateDeleteWhere(ByVal s As String) As String
+            Return Regex.Replace(s, "^(\s*)DELETE\s+(?!FROM\b)([\w.\[\]]+)\s+WHERE\b", "$1DELETE FROM $2 WHERE", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        End Function
+
+        ''' <summary>True for a T-SQL batch "Begin Try / Begin Transaction ... Commit ... End Try / Begin Catch Rollback End Catch".</summary>
+        Public Shared Function IsTryBatch(ByVal strSQL As String) As Boolean
+            Return Regex.IsMatch(strSQL, "^\s*BEGIN\s+TRY\b", RegexOptions.IgnoreCase)
+        End Function
+
+        ''' <summary>The statements of a Begin Try batch, without its Try/Catch/Transaction lines: a statement ends at a ";"
+        ''' or before a line that starts another (Insert, Update, Delete, Select), outside quotes.</summary>
+        Public Shared Function SplitTryBatch(ByVal strSQL As String) As List(Of String)
+            Dim lst As New List(Of String), sb As New Text.StringBuilder, bQuote As Boolean = False
+            Dim reStart As New Regex("^\s*(INSERT|UPDATE|DELETE|SELECT|BEGIN|COMMIT|ROLLBACK|END)\b", RegexOptions.IgnoreCase)
+            Dim reControl As New Regex("^(BEGIN\s+(TRY|CATCH|TRAN|TRANSACTION)|COMMIT|ROLLBACK|END\s+(TRY|CATCH))\b", RegexOptions.IgnoreCase)
+            Dim AddStatement = Sub()
+                                   Dim st As String = sb.ToString().Trim()
+                                   If st.Length > 0 AndAlso Not reControl.IsMatch(st) Then lst.Add(st)
+                                   sb.Clear()
+                               End Sub
+            For i As Integer = 0 To strSQL.Length - 1
+                Dim c As Char = strSQL(i)
+                If c = "'"c Then bQuote = Not bQuote
+                If Not bQuote AndAlso c = ";"c Then
+                    AddStatement()
+                ElseIf Not bQuote AndAlso c = vbLf AndAlso reStart.IsMatch(strSQL.Substring(i + 1, Math.Min(40, strSQL.Length - i - 1))) Then
+                    AddStatement()
+                Else
+                    sb.Append(c)
+                End If
+            Next
+            AddStatement()
+            Return lst
+        End Function
+
+        ''' <summary>Runs the statements of a Begin Try batch in one transaction; on an error rolls all back and returns False.</summary>
+        Private Function ExecTryBatch(ByVal strSQL As String) As Boolean
+            oTrans = oConn.BeginTransaction()
+            Try
+                For Each st As String In SplitTryBatch(strSQL)
+                    DB_Exec(TranslateSQL(st))
+                Next
+                oTrans.Commit()
+                Return True
+            Catch ex As Exception
+                oTrans.Rollback()
+                ErrorMessage = ex.Message
+                Sys_WriteDebug("DB_ExecUpdateSQL", ex.Message & vbCrLf & strSQL)
+                Return False
+            Finally
+                oTrans = Nothing
+            End Try
         End Function
 
         ''' <summary>"Select Top n ..." becomes "Select ... LIMIT n", the LIMIT closing that select (also in a subquery).</summary>
