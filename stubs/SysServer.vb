@@ -119,13 +119,13 @@ Namespace Global.Fennoza.AWSysBase
         End Function
 
         ''' <summary>True for a T-SQL batch "Begin Try / Begin Transaction ... Commit ... End Try / Begin Catch Rollback End Catch".</summary>
-        Public Shared Function IsTryBatch(ByVal strSQL As String) As Boolean
+        Private Shared Function IsTryBatch(ByVal strSQL As String) As Boolean
             Return Regex.IsMatch(strSQL, "^\s*BEGIN\s+TRY\b", RegexOptions.IgnoreCase)
         End Function
 
         ''' <summary>The statements of a Begin Try batch, without its Try/Catch/Transaction lines: a statement ends at a ";"
         ''' or before a line that starts another (Insert, Update, Delete, Select), outside quotes.</summary>
-        Public Shared Function SplitTryBatch(ByVal strSQL As String) As List(Of String)
+        Private Shared Function SplitTryBatch(ByVal strSQL As String) As List(Of String)
             Dim lst As New List(Of String), sb As New Text.StringBuilder, bQuote As Boolean = False
             Dim reStart As New Regex("^\s*(INSERT|UPDATE|DELETE|SELECT|BEGIN|COMMIT|ROLLBACK|END)\b", RegexOptions.IgnoreCase)
             Dim reControl As New Regex("^(BEGIN\s+(TRY|CATCH|TRAN|TRANSACTION)|COMMIT|ROLLBACK|END\s+(TRY|CATCH))\b", RegexOptions.IgnoreCase)
