@@ -11,11 +11,6 @@ INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTSendParaOthe
  (510, 'Inner.TMS2WMSIn', 'http://127.0.0.1:8711/', 'method=Inner.WMSImpOBLIn', '内部EDI:TMS订单转WMS入库'),
  (500, 'Inner.WMS2TMS', 'http://127.0.0.1:8710/', 'method=Inner.TMSImpOBL', '内部EDI:WMS出库转TMS订舱');
 
--- Flow-number series of the inbound plan (1020) and of the transport order (1300).
-INSERT IGNORE INTO SysFlowNo (FlowType, FlowPrefix, FlowLength, FlowCurrent) VALUES
- (1020, 'IN', 6, 0),
- (1300, 'TMS', 6, 0);
-
 -- Maintain types looked up by name in B2C.ImpExpress (values of AWSysBase.SysConst.MaintainTypeConstants):
 -- City 6, Proince 12, TrafficArea 13. Field 0 the table, 1 the number, 3 the Chinese name.
 INSERT IGNORE INTO SysMaintainField (MTType, FieldIdx, FieldName) VALUES

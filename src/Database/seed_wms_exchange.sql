@@ -13,12 +13,9 @@ INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTSendParaOthe
  (409, 'WMS.OSImpReleased', '', '', '', '导入出库'),
  (410, 'WMS.OSExpOBLOut', 'http://127.0.0.1:8701/', 'method=WMS.ImpOBLOut', 'data_content', '推送出库订单');
 
--- Picture download folder (SubHTTPDownPic) and the flow-number series of inbound (1020) and outbound (1023) orders.
+-- Picture download folder (SubHTTPDownPic).
 INSERT IGNORE INTO SysSystemValue (SystemValueID, SystemValue, SystemValueNote) VALUES
  (10210, '/tmp/', 'folder of downloaded pictures');
-INSERT IGNORE INTO SysFlowNo (FlowType, FlowPrefix, FlowLength, FlowCurrent) VALUES
- (1020, 'WI', 6, 0), (1023, 'WO', 6, 0);
-
 -- Maintain types of modConvert used by these modules: companies, warehouses, carriers and terminals are
 -- MTObject rows, contactors and users MTEmployee rows.
 INSERT IGNORE INTO SysMaintainField (MTType, FieldIdx, FieldName) VALUES

@@ -41,5 +41,8 @@ CREATE TABLE SvcOrderBill (
   OrderCustomID INT AS (OrderBillID) VIRTUAL,
   OrderPortID INT AS (OrderBillID) VIRTUAL,
   OrderSeaID INT AS (OrderBillID) VIRTUAL,
-  OrderShipperID INT AS (OrderBillID) VIRTUAL
+  OrderShipperID INT AS (OrderBillID) VIRTUAL,
+  SingleType INT NOT NULL DEFAULT 0,
+  SignDate DATETIME NULL,
+  SignPersonNo VARCHAR(100) NOT NULL DEFAULT ''
 );
