@@ -13,7 +13,6 @@ INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTSendParaOthe
  (310, 'TMS.OrderFee', '', '', '', '费用复制(HS→ZT)'),
  (311, 'TMS.OrderPic', '', '', '', '图片复制(HS→ZT)');
 
--- Order numbers of imported orders (TMS.OrderBillReceive)
 -- Maintain types modConvert is given by these jobs (AWSysBase.SysConst.MaintainTypeConstants):
 -- field 0 the table, 1 the number column, 3 the name column
 INSERT IGNORE INTO SysMaintainField (MTType, FieldIdx, FieldName) VALUES
