@@ -202,7 +202,7 @@ Module modTMSManage
             End If
 
             If strCarCode_ <> "" Then
-                strSQL &= vbCrLf & "	 And TrkCarBill.CarCode like '%" & Replace(strCarCode_, "'", "''") & "%'"
+                strSQL &= vbCrLf & "	 And SvcOrderBill.OrderBillID In (Select TrkTransBill.OrderBillID From TrkTransBill Inner Join TrkCarBill On TrkTransBill.TrkCarBillID = TrkCarBill.TrkCarBillID Where TrkCarBill.CarCode like '%" & Replace(strCarCode_, "'", "''") & "%')"
             End If
 
             strSQL &= vbCrLf & "Group By"
@@ -463,7 +463,7 @@ Module modTMSManage
             Else
                 oResult.OK = False
                 oResult.MainKey = strMyOpenID
-                oResult.DataContent = "未查询到数据！"
+                oResult.ErrorMessage = "未查询到数据！"
                 oResult.MainID = 1 ' 是个标志，界面上可以根据MainID来判定做啥
                 Return False
             End If

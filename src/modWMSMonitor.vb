@@ -245,8 +245,6 @@ Module modWMSMonitor
                         jwAdd.WriteValue(G_objService.SB_MyTrim(tbItem.Rows(i).Item("InMainQty")))
                         jwAdd.WritePropertyName("Math3No")
                         jwAdd.WriteValue(G_objService.SB_MyTrim(tbItem.Rows(i).Item("Math3No")))
-                        jwAdd.WritePropertyName("InMainQty")
-                        jwAdd.WriteValue(G_objService.SB_MyTrim(tbItem.Rows(i).Item("InMainQty")))
                         jwAdd.WritePropertyName("InMainCarNum")
                         jwAdd.WriteValue(G_objService.SB_MyTrim(tbItem.Rows(i).Item("InMainCarNum")))
                         jwAdd.WritePropertyName("DRCode")

@@ -4,6 +4,7 @@ Namespace Global.Fennoza.AWSvcMain
 
     Public Class SvcOrderPic
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "OrderPicID"
         Public Property OrderBillID As Integer
         Public Property B2CExpressID As Integer
         Public Property WMSInMainID As Integer

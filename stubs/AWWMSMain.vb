@@ -194,6 +194,7 @@ Namespace Global.Fennoza.AWWMSMain
 
     Public Class WMSInItem
         Inherits Global.Fennoza.AWSysBase.SysDBObject
+        Protected Overrides ReadOnly Property KeyName As String = "InItemID"
         Public Property InItemCargoNo As String
         Public Property InItemCargoName As String
         Public Property InItemCode As String

@@ -72,6 +72,17 @@ Namespace Global.Fennoza.AWSysBase
             End Try
         End Function
 
+        ''' <summary>DB_ExecSelectSQLTable with the values passed as @p0, @p1, ... (the library's new queries).</summary>
+        Public Function DB_ExecSelectSQLTable(ByVal strSQL As String, ByVal bFlag As Boolean, ByVal ParamArray vValues() As Object) As DataTable
+            Try
+                Return DB_Query(TranslateSQL(strSQL), vValues)
+            Catch ex As Exception
+                ErrorMessage = ex.Message
+                Sys_WriteDebug("DB_ExecSelectSQLTable", ex.Message & vbCrLf & strSQL)
+                Return New DataTable
+            End Try
+        End Function
+
         Public Function DB_ExecSelectSQL(ByVal strSQL As String, ByVal bFlag As Boolean) As ADODB.Recordset
             Dim rs As New ADODB.Recordset
             rs.Open(DB_ExecSelectSQLTable(strSQL, bFlag))
@@ -108,6 +119,11 @@ Namespace Global.Fennoza.AWSysBase
             s = Regex.Replace(s, "\b(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\[?\bdbo\b\]?\.", "", RegexOptions.IgnoreCase)
             s = TranslateTop(s)
+            s = TranslateStuffForXml(s)
+            s = TranslateConvert(s)
+            s = TranslateConcat(s)
+            s = TranslateOuterJoin(s)
+            s = TranslateBackslash(s)
             Return s
         End Function
 
@@ -142,6 +158,132 @@ Namespace Global.Fennoza.AWSysBase
                 End If
             Next
             Return s.TrimEnd().Length
+        End Function
+
+        ''' <summary>STUFF((SELECT 'sep'+x FROM ... [GROUP BY x] FOR XML PATH('')),1,1,''), also inside CONVERT(VARCHAR(n),...): the list as GROUP_CONCAT.</summary>
+        Private Shared Function TranslateStuffForXml(ByVal s As String) As String
+            Dim re As New Regex("\bSTUFF\s*\(\s*(CONVERT\s*\(\s*N?VARCHAR\s*\(\s*\w+\s*\)\s*,\s*)?\(\s*SELECT\s+'([^']*)'\s*\+\s*(.+?)\s+FROM\s+(.+?)\s+FOR\s+XML\s+PATH\s*\(\s*''\s*\)\s*\)\s*(?(1)\)\s*),\s*1\s*,\s*\d+\s*,\s*''\s*\)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Return re.Replace(s, Function(m As Match)
+                                     Dim strExpr As String = m.Groups(3).Value, strFrom As String = m.Groups(4).Value, strDistinct As String = ""
+                                     Dim mGroup As Match = Regex.Match(strFrom, "\s+GROUP\s+BY\s+" & Regex.Escape(strExpr) & "\s*$", RegexOptions.IgnoreCase)
+                                     If mGroup.Success Then strFrom = strFrom.Substring(0, mGroup.Index) : strDistinct = "DISTINCT "
+                                     Return "(SELECT GROUP_CONCAT(" & strDistinct & strExpr & " ORDER BY " & strExpr & " SEPARATOR '" & m.Groups(2).Value & "') FROM " & strFrom & ")"
+                                 End Function)
+        End Function
+
+        ''' <summary>CONVERT(type, x) as CAST(x AS type); CONVERT(varchar(n), x, 23) (yyyy-mm-dd) as DATE_FORMAT.</summary>
+        Private Shared Function TranslateConvert(ByVal s As String) As String
+            Dim ms As MatchCollection = Regex.Matches(s, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
+            For i As Integer = ms.Count - 1 To 0 Step -1
+                Dim lOpen As Integer = ms(i).Index + ms(i).Length, lClose As Integer = ScopeEnd(s, lOpen)
+                If lClose >= s.Length OrElse s(lClose) <> ")"c Then Continue For
+                Dim arrArg As List(Of String) = SplitTop(s.Substring(lOpen, lClose - lOpen), ",")
+                Dim strType As String = arrArg(0).Trim(), strStyle As String = If(arrArg.Count > 2, arrArg(2).Trim(), "")
+                Dim strCast As String = Nothing
+                If Regex.IsMatch(strType, "^N?(VAR)?CHAR\b", RegexOptions.IgnoreCase) Then strCast = "CHAR"
+                If Regex.IsMatch(strType, "^(FLOAT|REAL)$", RegexOptions.IgnoreCase) Then strCast = "DOUBLE"
+                If Regex.IsMatch(strType, "^(BIG|SMALL|TINY)?INT$", RegexOptions.IgnoreCase) Then strCast = "SIGNED"
+                If Regex.IsMatch(strType, "^(DECIMAL|NUMERIC)\b|^DATE(TIME)?$", RegexOptions.IgnoreCase) Then strCast = strType
+                If strCast Is Nothing OrElse arrArg.Count > 3 OrElse (strStyle <> "" AndAlso Not (strStyle = "23" AndAlso strCast = "CHAR")) Then Continue For
+                Dim strNew As String = "CAST(" & arrArg(1).Trim() & " AS " & strCast & ")"
+                If strStyle = "23" Then strNew = "DATE_FORMAT(" & arrArg(1).Trim() & ",'%Y-%m-%d')"
+                s = s.Substring(0, ms(i).Index) & strNew & s.Substring(lClose + 1)
+            Next
+            Return s
+        End Function
+
+        ''' <summary>'+' next to a string (a literal, or a REPLACE, DATE_FORMAT or CAST ... AS CHAR) as the concatenation '||'.</summary>
+        Private Shared Function TranslateConcat(ByVal s As String) As String
+            Dim bQuote As Boolean = False, i As Integer = 0
+            While i < s.Length
+                If s(i) = "'"c Then bQuote = Not bQuote
+                If s(i) = "+"c AndAlso Not bQuote AndAlso (IsStringBefore(s.Substring(0, i).TrimEnd()) OrElse IsStringAfter(s.Substring(i + 1).TrimStart())) Then
+                    s = s.Substring(0, i) & "||" & s.Substring(i + 1)
+                End If
+                i += 1
+            End While
+            Return s
+        End Function
+
+        Private Shared Function IsStringBefore(ByVal s As String) As Boolean
+            If s.EndsWith("'") Then Return True
+            If Not s.EndsWith(")") Then Return False
+            Dim lDepth As Integer = 0, bQuote As Boolean = False
+            For i As Integer = s.Length - 1 To 0 Step -1
+                If s(i) = "'"c Then bQuote = Not bQuote
+                If Not bQuote AndAlso s(i) = ")"c Then lDepth += 1
+                If Not bQuote AndAlso s(i) = "("c Then lDepth -= 1
+                If lDepth = 0 Then Return IsStringAfter(Regex.Match(s.Substring(0, i), "\w*\s*$").Value & s.Substring(i))
+            Next
+            Return False
+        End Function
+
+        Private Shared Function IsStringAfter(ByVal s As String) As Boolean
+            If s.StartsWith("'") OrElse Regex.IsMatch(s, "^(REPLACE|DATE_FORMAT)\s*\(", RegexOptions.IgnoreCase) Then Return True
+            Dim m As Match = Regex.Match(s, "^CAST\s*\(", RegexOptions.IgnoreCase)
+            Return m.Success AndAlso Regex.IsMatch(s.Substring(0, ScopeEnd(s, m.Length)), "\bAS\s+CHAR\s*$", RegexOptions.IgnoreCase)
+        End Function
+
+        ''' <summary>Old outer joins: FROM a, b, c WHERE a.x *= b.y AND ... as FROM a JOIN c LEFT JOIN b ON a.x = b.y WHERE ...</summary>
+        Private Shared Function TranslateOuterJoin(ByVal s As String) As String
+            If Not s.Contains("*=") Then Return s
+            Dim mFrom As Match = TopMatch(s, "\bFROM\b", 0)
+            Dim mWhere As Match = If(mFrom Is Nothing, Nothing, TopMatch(s, "\bWHERE\b", mFrom.Index))
+            If mWhere Is Nothing Then Return s
+            Dim mEnd As Match = TopMatch(s, "\b(GROUP\s+BY|ORDER\s+BY|HAVING)\b", mWhere.Index)
+            Dim lEnd As Integer = If(mEnd Is Nothing, s.Length, mEnd.Index)
+            Dim dicOn As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase), lstWhere As New List(Of String)
+            For Each strCond As String In SplitTop(s.Substring(mWhere.Index + mWhere.Length, lEnd - mWhere.Index - mWhere.Length), "\bAND\b")
+                Dim m As Match = Regex.Match(strCond, "^\s*([\w.]+)\s*\*=\s*(\w+)\.(\w+)\s*$")
+                If m.Success Then
+                    dicOn(m.Groups(2).Value) = If(dicOn.ContainsKey(m.Groups(2).Value), dicOn(m.Groups(2).Value) & " AND ", "") & m.Groups(1).Value & " = " & m.Groups(2).Value & "." & m.Groups(3).Value
+                ElseIf strCond.Trim() <> "" Then
+                    lstWhere.Add(strCond.Trim())
+                End If
+            Next
+            Dim strInner As String = "", strOuter As String = "", lOuter As Integer = 0
+            For Each strItem As String In SplitTop(s.Substring(mFrom.Index + mFrom.Length, mWhere.Index - mFrom.Index - mFrom.Length), ",")
+                Dim strName As String = Regex.Match(strItem.Trim(), "\w+$").Value
+                If dicOn.ContainsKey(strName) Then
+                    strOuter &= vbCrLf & " LEFT JOIN " & strItem.Trim() & " ON " & dicOn(strName) : lOuter += 1
+                Else
+                    strInner &= If(strInner = "", " ", " JOIN ") & strItem.Trim()
+                End If
+            Next
+            If lOuter < dicOn.Count Then Return s
+            If lstWhere.Count = 0 Then lstWhere.Add("1=1")
+            Return s.Substring(0, mFrom.Index + mFrom.Length) & strInner & strOuter & vbCrLf & " WHERE " & String.Join(vbCrLf & " AND ", lstWhere) & vbCrLf & s.Substring(lEnd)
+        End Function
+
+        ''' <summary>A backslash in a literal is a plain character in T-SQL: doubled for MariaDB.</summary>
+        Private Shared Function TranslateBackslash(ByVal s As String) As String
+            Return Regex.Replace(s, "'[^']*'", Function(m As Match) m.Value.Replace("\", "\\"))
+        End Function
+
+        ''' <summary>The first match of strPattern from lStart that stands outside quotes and parentheses.</summary>
+        Private Shared Function TopMatch(ByVal s As String, ByVal strPattern As String, ByVal lStart As Integer) As Match
+            Dim re As New Regex("\G(?:" & strPattern & ")", RegexOptions.IgnoreCase)
+            Dim lDepth As Integer = 0, bQuote As Boolean = False
+            For i As Integer = lStart To s.Length - 1
+                If s(i) = "'"c Then bQuote = Not bQuote
+                If Not bQuote AndAlso s(i) = "("c Then lDepth += 1
+                If Not bQuote AndAlso s(i) = ")"c Then lDepth -= 1
+                If Not bQuote AndAlso lDepth = 0 AndAlso re.Match(s, i).Success Then Return re.Match(s, i)
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>s split at each strSep (a pattern) that stands outside quotes and parentheses.</summary>
+        Private Shared Function SplitTop(ByVal s As String, ByVal strSep As String) As List(Of String)
+            Dim lst As New List(Of String), lStart As Integer = 0
+            Dim m As Match = TopMatch(s, strSep, 0)
+            While m IsNot Nothing
+                lst.Add(s.Substring(lStart, m.Index - lStart))
+                lStart = m.Index + m.Length
+                m = TopMatch(s, strSep, lStart)
+            End While
+            lst.Add(s.Substring(lStart))
+            Return lst
         End Function
 #End Region
 

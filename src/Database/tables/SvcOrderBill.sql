@@ -29,5 +29,17 @@ CREATE TABLE SvcOrderBill (
   PortOverDate DATETIME NULL,
   ClassNo VARCHAR(100) NOT NULL DEFAULT '',
   SalesNo VARCHAR(100) NOT NULL DEFAULT '',
-  Voyage VARCHAR(100) NOT NULL DEFAULT ''
+  Voyage VARCHAR(100) NOT NULL DEFAULT '',
+  OverFlag INT NOT NULL DEFAULT 0,
+  OMSLSOrderID INT NOT NULL DEFAULT 0,
+  SectionNo VARCHAR(100) NOT NULL DEFAULT '',
+  -- the order's parts (SvcOrderCustomer, ..., SvcTruckBill) are kept under its OrderBillID
+  OrderCustomerID INT AS (OrderBillID) VIRTUAL,
+  OrderPortID INT AS (OrderBillID) VIRTUAL,
+  OrderQuantityID INT AS (OrderBillID) VIRTUAL,
+  OrderSubQtyID INT AS (OrderBillID) VIRTUAL,
+  OrderStockID INT AS (OrderBillID) VIRTUAL,
+  OrderShipperID INT AS (OrderBillID) VIRTUAL,
+  OrderCustomID INT AS (OrderBillID) VIRTUAL,
+  TruckBillID INT AS (OrderBillID) VIRTUAL
 );

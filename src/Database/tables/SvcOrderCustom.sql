@@ -1,5 +1,6 @@
 CREATE TABLE SvcOrderCustom (
   OrderBillID INT NOT NULL PRIMARY KEY,
   DocGetContactor VARCHAR(100) NOT NULL DEFAULT '',
-  CustomAgentNo VARCHAR(100) NOT NULL DEFAULT ''
+  CustomAgentNo VARCHAR(100) NOT NULL DEFAULT '',
+  OrderCustomID INT AS (OrderBillID) VIRTUAL
 );

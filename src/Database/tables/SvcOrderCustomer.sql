@@ -12,5 +12,6 @@ CREATE TABLE SvcOrderCustomer (
   FixArriveDate DATETIME NULL,
   FixDocType INT NOT NULL DEFAULT 0,
   FixDocIndex INT NOT NULL DEFAULT 0,
-  DebitCount INT NOT NULL DEFAULT 0
+  DebitCount INT NOT NULL DEFAULT 0,
+  OrderCustomerID INT AS (OrderBillID) VIRTUAL
 );

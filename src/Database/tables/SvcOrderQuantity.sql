@@ -2,5 +2,6 @@ CREATE TABLE SvcOrderQuantity (
   OrderBillID INT NOT NULL PRIMARY KEY,
   QuantityCount INT NOT NULL DEFAULT 0,
   WeightCount DECIMAL(18,4) NOT NULL DEFAULT 0,
-  VolumnCount DECIMAL(18,4) NOT NULL DEFAULT 0
+  VolumnCount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OrderQuantityID INT AS (OrderBillID) VIRTUAL
 );

@@ -11,5 +11,6 @@ CREATE TABLE SvcOrderShipper (
   ConsigneeTel VARCHAR(100) NOT NULL DEFAULT '',
   ConsigneeTax VARCHAR(100) NOT NULL DEFAULT '',
   ShipperNo VARCHAR(100) NOT NULL DEFAULT '',
-  ConsigneePerson VARCHAR(100) NOT NULL DEFAULT ''
+  ConsigneePerson VARCHAR(100) NOT NULL DEFAULT '',
+  OrderShipperID INT AS (OrderBillID) VIRTUAL
 );

@@ -4,5 +4,6 @@ CREATE TABLE SvcOrderStock (
   StockCompanyNo VARCHAR(100) NOT NULL DEFAULT '',
   StkGetType INT NOT NULL DEFAULT 0,
   StockCutDate DATETIME NULL,
-  StockNote VARCHAR(500) NOT NULL DEFAULT ''
+  StockNote VARCHAR(500) NOT NULL DEFAULT '',
+  OrderStockID INT AS (OrderBillID) VIRTUAL
 );
