@@ -1,11 +1,9 @@
-Imports System.Net
-Imports Fennoza.AWSysBase
-
 ''' <summary>
 ''' Serves EDIInterface over HTTP on 127.0.0.1, as the ERP's web service does: the query string gives
 ''' method, keyid, mainkey, flowno, clientno, note and para0..para9 (EDIPara), or his (an EDIExecHis id);
 ''' the body is the data content, posted raw or as "name=content" the way SubHTTPPostData sends it, or
-''' an image (Content-Type image/*) for API.UpImage. The reply is the one EDIResult builds.
+''' an image (Content-Type image/*) for API.UpImage. The reply is the one EDIResult builds, its status the
+''' value EDIExecMethod (or EDIExecHis) returns.
 ''' </summary>
 Public Class EDIHost
     Private ReadOnly oListener As New HttpListener
@@ -69,8 +67,8 @@ Public Class EDIHost
                 oReceive.DataContent = BodyContent(oRequest)
             End If
             If q("his") IsNot Nothing Then
-                oInterface.EDIExecHis(CInt(q("his")), oReceive.DataContent)
-                Return "{""RetStatus"":""" & If(oInterface.ErrorMessage = "" OrElse oInterface.ErrorMessage Is Nothing, "1", "0") & """,""RetMsg"":" & Newtonsoft.Json.JsonConvert.ToString(oInterface.ErrorMessage) & "}"
+                Dim bOK As Boolean = oInterface.EDIExecHis(CInt(q("his")), oReceive.DataContent)
+                Return "{""RetStatus"":""" & If(bOK, "1", "0") & """,""RetMsg"":" & Newtonsoft.Json.JsonConvert.ToString(oInterface.ErrorMessage) & "}"
             End If
             oReceive.Method = If(q("method"), "")
             oReceive.KeyID = If(q("keyid"), "")
@@ -82,7 +80,7 @@ Public Class EDIHost
                 If q("para" & i) IsNot Nothing Then oReceive(i) = q("para" & i)
             Next
             Dim oResult As New EDIResult
-            oInterface.EDIExecMethod(oReceive, oResult)
+            oResult.OK = oInterface.EDIExecMethod(oReceive, oResult)
             Return If(oReceive.Method.StartsWith("API."), oResult.MakeResult_Api(1), oResult.MakeResult(0))
         Finally
             oService.DB_Close()

@@ -1,7 +1,3 @@
-Imports Newtonsoft.Json.Linq
-Imports Newtonsoft.Json
-Imports AWSysBase
-
 Module modFMSMonitor
 
     '获取FMS订单信息(货代订单:不属TMS 182、入库200、出库250的订单)

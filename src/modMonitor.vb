@@ -1,7 +1,3 @@
-Imports Newtonsoft.Json.Linq
-Imports Newtonsoft.Json
-Imports AWSysBase
-
 Module modMonitor
 
     '获取用户关联的客户(MTAssociateUser)

@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports Newtonsoft.Json
-
 ''' <summary>
 ''' 微信开放数据：解密小程序加密数据，生成上传图片文件名，保存上传图片。
 ''' </summary>

@@ -1,8 +1,6 @@
 ' Stand-in for the maker's business-object base, which cannot be had here: each object loads and
 ' saves the row of the table of its name (TableName, key KeyName), mapping its properties to the
 ' columns that table has. Sub-objects (Obj_*) and operations are in the classes that need them.
-Imports System.Reflection
-
 Namespace Global.Fennoza.AWSysBase
 
     Public Class SysDBObject

@@ -3,9 +3,6 @@
 ' forms the code sends, the SB_* string helpers, system values, login parameters, flow numbers,
 ' maintain-type field names and the debug log. Only the members Fennoza.SysInterface calls, plus
 ' DB_Query/DB_Exec, which take their values as parameters, for the other stand-ins.
-Imports MySqlConnector
-Imports System.Text.RegularExpressions
-
 Namespace Global.Fennoza.AWSysBase
 
     Public Class SysServer

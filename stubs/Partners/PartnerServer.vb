@@ -1,7 +1,5 @@
 ' Stand-in base for the partners' HTTP servers: listens on 127.0.0.1 and answers each request with
 ' what Answer computes from it.
-Imports System.Net
-
 Public MustInherit Class PartnerServer
     Private ReadOnly oListener As New HttpListener
 
