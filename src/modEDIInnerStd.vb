@@ -410,7 +410,7 @@ Module modEDIInnerStd
             If oSvcWholeBill.SaveToDB() Then
                 ' The success log is written once the bill is saved, before its cargo lines are
                 ' stored.
-                G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & oSvcWholeBill.Obj_Customer.CustomerCode & "成功！", oSvcWholeBill.Obj_OrderBill.OrderBillID, -1, -1)
+                G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & oSvcWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, oSvcWholeBill.Obj_OrderBill.OrderBillID)
                 If Not oArr Is Nothing Then
                     For iX = 0 To oLst.Count - 1
                         oPreItem = CType(oLst(iX), WMSInPreItem)
@@ -931,7 +931,7 @@ Module modEDIInnerStd
             ' The bill is saved before the cargo lines because each line takes the OrderBillID
             ' read back after this save.
             If oSvcWholeBill.SaveToDB() Then
-                G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & oSvcWholeBill.Obj_Customer.CustomerCode & "成功！", oSvcWholeBill.Obj_OrderBill.OrderBillID, -1, -1)
+                G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & oSvcWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, oSvcWholeBill.Obj_OrderBill.OrderBillID)
                 If Not oArr Is Nothing Then
                     For iX = 0 To oLst.Count - 1
                         oItem = CType(oLst(iX), TrkCargoItem)

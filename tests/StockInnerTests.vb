@@ -144,6 +144,7 @@ Public Class StockInnerTests
         Assert.Equal(1, CInt(drSent("HisResult")))
         Assert.Equal(CDate(Newtonsoft.Json.Linq.JObject.Parse(CStr(drSent("HisData")))("OrderInDate")), CDate(dr("StockDate")))
         Assert.Equal(2, CInt(oZT.DB_Query("SELECT COUNT(*) FROM WMSInPreItem WHERE OrderBillID=@p0", lToID).Rows(0)(0)))
+        Assert.Equal(1, CInt(oZT.DB_Query("SELECT COUNT(*) FROM SysAccLog WHERE OrderBillID=@p0 AND B2CExpressID=-1", lToID).Rows(0)(0)))
         Assert.Equal(1, CInt(oZT.DB_Query("SELECT COUNT(*) FROM SysEDIOpMain WHERE EDIType=423 AND MainID=@p0 AND EDIStatus=1", lToID).Rows(0)(0)))
         Assert.Equal(oReply("RetFlowNo").ToString(), CStr(oHS.DB_Query("SELECT ToCode FROM SysEDIOpInner WHERE InnerMstType=510 AND FromID=@p0 AND ToID=@p1", lID, lToID).Rows(0)(0)))
         oReply = PostBetweenHosts("method=Inner.TMS2WMSIn&keyid=" & lID, 8710)
