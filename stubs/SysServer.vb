@@ -18,6 +18,10 @@ Namespace Global.Fennoza.AWSysBase
             Try
                 oConn = New MySqlConnection(strConnect)
                 oConn.Open()
+                For Each r As DataRow In DB_Query("SELECT TABLE_NAME, COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()").Rows
+                    dicColumns.GetOrAdd(CStr(r(0)), Function(k) New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)).Add(CStr(r(1)))
+                Next
+                ColumnsOf = Function(t) If(dicColumns.ContainsKey(t), dicColumns(t), New HashSet(Of String))
             Catch ex As Exception
                 ErrorMessage = ex.Message
             End Try
@@ -37,8 +41,8 @@ Namespace Global.Fennoza.AWSysBase
         Public Function DB_Query(ByVal strSQL As String, ByVal ParamArray vValues() As Object) As DataTable
             Dim dt As New DataTable
             Using oCmd As MySqlCommand = MakeCommand(strSQL, vValues)
-                Using oReader As MySqlDataReader = oCmd.ExecuteReader()
-                    dt.Load(oReader)
+                Using oAdapter As New MySqlDataAdapter(oCmd)
+                    oAdapter.Fill(dt)
                 End Using
             End Using
             Return dt
@@ -301,6 +305,27 @@ Namespace Global.Fennoza.AWSysBase
                     lstWhere.Add(strCond.Trim())
                 End If
             Next
+            ' T-SQL outer joins: a condition on the null-supplying table alone restricts the join, not the result.
+            Dim dicTable As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For Each strItem As String In SplitTop(s.Substring(mFrom.Index + mFrom.Length, mWhere.Index - mFrom.Index - mFrom.Length), ",")
+                Dim mItem As Match = Regex.Match(strItem.Trim(), "^(\w+)(?:\s+(?:AS\s+)?(\w+))?$", RegexOptions.IgnoreCase)
+                If mItem.Success Then dicTable(If(mItem.Groups(2).Success, mItem.Groups(2).Value, mItem.Groups(1).Value)) = mItem.Groups(1).Value
+            Next
+            For Each strCond As String In lstWhere.ToArray()
+                Dim strBare As String = Regex.Replace(strCond, "'[^']*'", "''")
+                Dim lstAlias As New List(Of String)
+                For Each mRef As Match In Regex.Matches(strBare, "(?<![\w.])(\w+)\.(\w+)") : lstAlias.Add(mRef.Groups(1).Value) : Next
+                For Each mRef As Match In Regex.Matches(Regex.Replace(strBare, "(?<![\w.])\w+\.\w+", ""), "(?<![\w.@])([A-Za-z_]\w*)\b(?!\s*\()")
+                    If Regex.IsMatch(mRef.Value, "^(AND|OR|NOT|IS|NULL|LIKE|IN|BETWEEN)$", RegexOptions.IgnoreCase) Then Continue For
+                    Dim strCol As String = mRef.Value
+                    Dim lstOwn As List(Of String) = dicTable.Keys.Where(Function(a) ColumnsOf(dicTable(a)).Contains(strCol)).ToList()
+                    lstAlias.Add(If(lstOwn.Count = 1, lstOwn(0), "?"))
+                Next
+                Dim lstDistinct As List(Of String) = lstAlias.Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+                If lstDistinct.Count = 1 AndAlso dicOn.ContainsKey(lstDistinct(0)) Then
+                    dicOn(lstDistinct(0)) &= " AND " & strCond : lstWhere.Remove(strCond)
+                End If
+            Next
             Dim strInner As String = "", strOuter As String = "", lOuter As Integer = 0
             For Each strItem As String In SplitTop(s.Substring(mFrom.Index + mFrom.Length, mWhere.Index - mFrom.Index - mFrom.Length), ",")
                 Dim strName As String = Regex.Match(strItem.Trim(), "\w+$").Value
@@ -314,6 +339,10 @@ Namespace Global.Fennoza.AWSysBase
             If lstWhere.Count = 0 Then lstWhere.Add("1=1")
             Return s.Substring(0, mFrom.Index + mFrom.Length) & strInner & strOuter & vbCrLf & " WHERE " & String.Join(vbCrLf & " AND ", lstWhere) & vbCrLf & s.Substring(lEnd)
         End Function
+
+        ''' <summary>The columns of each table, read from information_schema when a connection opens.</summary>
+        Public Shared Property ColumnsOf As Func(Of String, HashSet(Of String)) = Function(t) New HashSet(Of String)
+        Private Shared ReadOnly dicColumns As New Concurrent.ConcurrentDictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>A backslash in a literal is a plain character in T-SQL: doubled for MariaDB.</summary>
         Private Shared Function TranslateBackslash(ByVal s As String) As String

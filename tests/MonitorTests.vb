@@ -168,6 +168,9 @@ Public Class MonitorTests
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
         Dim r = Data(Exec(o, "API.TMSOrderPick", J("OpenID", s.OpenID, "CarCode", "沪C" & s.T))).Single()
         Assert.Equal({"仓库路1号", "张三", "021-1"}, {CStr(r("Address")), CStr(r("ContactNameC")), CStr(r("Tel1"))})
+        ' without a valid contact the warehouse is still listed (old outer join: the condition limits the join only)
+        o.DB_Exec("UPDATE MTContact SET ValidFlag=0 WHERE ObjectNo=@p0", s.WH)
+        Assert.Equal("仓库路1号", CStr(Data(Exec(o, "API.TMSOrderPick", J("OpenID", s.OpenID, "CarCode", "沪C" & s.T))).Single()("Address")))
     End Sub
 
     <Fact>
@@ -233,6 +236,9 @@ Public Class MonitorTests
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
         Dim r = Data(Exec(o, "API.WMSGoodsTransfer", J("OpenID", s.OpenID, "OriginalShipper", "甲客户" & s.T, "StartTransferDate", "2023-01-09"))).Single()
         Assert.Equal({"SALE" & s.T, "乙客户" & s.T, "螺丝", "中国", "B4"}, {CStr(r("OutSaleCode")), CStr(r("CustomerToName")), CStr(r("MaterialNameC")), CStr(r("CountryNameC")), CStr(r("OutPreItemMatch4No"))})
+        ' a second line of the same transfer is a row of its own
+        o.DB_Exec("INSERT INTO WMSOutPreItem (OrderBillID,OutPreMainID,OutPreItemCargoNo,OutPreItemCargoName) SELECT OrderBillID,OutPreMainID,OutPreItemCargoNo,'washer' FROM WMSOutPreItem WHERE OrderBillID=@p0", s.WmsOut)
+        Assert.Equal(2, Data(Exec(o, "API.WMSGoodsTransfer", J("OpenID", s.OpenID, "OriginalShipper", "甲客户" & s.T, "StartTransferDate", "2023-01-09"))).Count())
         Assert.Single(Data(Exec(o, "API.WMSGoodsTransfer", J("page", 1, "pageSize", 1))))
     End Sub
 
