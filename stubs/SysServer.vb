@@ -18,10 +18,14 @@ Namespace Global.Fennoza.AWSysBase
             Try
                 oConn = New MySqlConnection(strConnect)
                 oConn.Open()
-                For Each r As DataRow In DB_Query("SELECT TABLE_NAME, COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()").Rows
-                    dicColumns.GetOrAdd(CStr(r(0)), Function(k) New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)).Add(CStr(r(1)))
-                Next
-                ColumnsOf = Function(t) If(dicColumns.ContainsKey(t), dicColumns(t), New HashSet(Of String))
+                SyncLock dicColumns
+                    If dicColumns.Count = 0 Then
+                        For Each r As DataRow In DB_Query("SELECT TABLE_NAME, COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()").Rows
+                            If Not dicColumns.ContainsKey(CStr(r(0))) Then dicColumns(CStr(r(0))) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                            dicColumns(CStr(r(0))).Add(CStr(r(1)))
+                        Next
+                    End If
+                End SyncLock
             Catch ex As Exception
                 ErrorMessage = ex.Message
             End Try
@@ -340,9 +344,14 @@ Namespace Global.Fennoza.AWSysBase
             Return s.Substring(0, mFrom.Index + mFrom.Length) & strInner & strOuter & vbCrLf & " WHERE " & String.Join(vbCrLf & " AND ", lstWhere) & vbCrLf & s.Substring(lEnd)
         End Function
 
-        ''' <summary>The columns of each table, read from information_schema when a connection opens.</summary>
-        Public Shared Property ColumnsOf As Func(Of String, HashSet(Of String)) = Function(t) New HashSet(Of String)
-        Private Shared ReadOnly dicColumns As New Concurrent.ConcurrentDictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>The columns of each table (the databases have the same tables), read when the first connection opens.</summary>
+        Private Shared ReadOnly dicColumns As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+
+        Private Shared Function ColumnsOf(ByVal strTable As String) As HashSet(Of String)
+            Dim h As HashSet(Of String) = Nothing
+            If dicColumns.TryGetValue(strTable, h) Then Return h
+            Return New HashSet(Of String)
+        End Function
 
         ''' <summary>A backslash in a literal is a plain character in T-SQL: doubled for MariaDB.</summary>
         Private Shared Function TranslateBackslash(ByVal s As String) As String
