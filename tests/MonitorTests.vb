@@ -8,13 +8,8 @@ Public Class MonitorTests
         Public Tms, WmsIn, WmsOut, Fms, Oms As Integer
     End Class
 
-    Private Shared Function Ins(ByVal o As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Integer
-        o.DB_Exec(strSQL, v)
-        Return CInt(o.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
-    End Function
-
     Private Shared Function Order(ByVal o As SysServer, ByVal s As Seeded, ByVal lType As Integer, ByVal strCustomer As String, ByVal k As String) As Integer
-        Dim id As Integer = Ins(o, "INSERT INTO SvcOrderBill (OrderBillCode,SubOrderBillCode,DRCode,OBLInnerType,MakingDate,ShippingDate,StatusOrderBillType,VessleName,Voyage) VALUES (@p0,@p1,@p2,@p3,'2023-01-05 10:00:00','2023-01-08',25,'船','V1')",
+        Dim id As Integer = NewID(o, "INSERT INTO SvcOrderBill (OrderBillCode,SubOrderBillCode,DRCode,OBLInnerType,MakingDate,ShippingDate,StatusOrderBillType,VessleName,Voyage) VALUES (@p0,@p1,@p2,@p3,'2023-01-05 10:00:00','2023-01-08',25,'船','V1')",
                                 k & "OB" & s.T, k & "SUB" & s.T, k & "BL" & s.T, lType)
         o.DB_Exec("INSERT INTO SvcOrderCustomer (OrderCustomerID,CustomerNo,CustomerCode,InvoHead) VALUES (@p0,@p1,@p2,@p3);" &
                   "INSERT INTO SvcOrderPort (OrderPortID,LoadCityNo,DestCityNo) VALUES (@p0,@p4,@p5);" &
@@ -41,7 +36,7 @@ Public Class MonitorTests
                   "INSERT INTO MTPackage (PackageNo,PackageNameC) VALUES (@p10,'箱');" &
                   "INSERT INTO MTCountry (CountryNo,CountryNameC) VALUES (@p10,'中国')",
                   s.OpenID, s.CustA, s.CustB, s.WH, "甲客户" & t, "乙客户" & t, "仓库" & t, "WH" & t, "SH" & t, "NB" & t, "M" & t)
-        s.Oms = Ins(o, "INSERT INTO OMSLSOrder (LSOrderCode,MakingDate,DepPortNo,ToStanding,Model,CustomerNo,ConsigneeNo,ShipperContractCode,ConsigneeContractCode,SignedQuantity,RcvQtyCount) VALUES (@p0,'2023-01-05',@p1,@p2,'X1',@p3,@p4,'SC','CC',10,4)",
+        s.Oms = NewID(o, "INSERT INTO OMSLSOrder (LSOrderCode,MakingDate,DepPortNo,ToStanding,Model,CustomerNo,ConsigneeNo,ShipperContractCode,ConsigneeContractCode,SignedQuantity,RcvQtyCount) VALUES (@p0,'2023-01-05',@p1,@p2,'X1',@p3,@p4,'SC','CC',10,4)",
                     "LS" & t, "SH" & t, "NB" & t, s.CustA, s.CustB)
         s.Tms = Order(o, s, 182, s.CustA, "T")
         s.WmsIn = Order(o, s, 200, s.CustA, "I")
@@ -49,22 +44,22 @@ Public Class MonitorTests
         s.Fms = Order(o, s, 10, s.CustB, "F")
         o.DB_Exec("UPDATE SvcOrderBill SET OMSLSOrderID=@p0, OverFlag=1 WHERE OrderBillID=@p1", s.Oms, s.Fms)
         ' TMS: one cargo line carried on two cars (the second the newest), a picture and a file that is no picture
-        Dim lCargo As Integer = Ins(o, "INSERT INTO TrkCargoItem (OrderBillID,TrkCargoNo,CargoItemQty,CargoItemWT,CargoItemVol,CargoItemStyleNo,CargoItemCodeNo) VALUES (@p0,@p1,2,20,0.2,'ST1','CD1')", s.Tms, "M" & t)
+        Dim lCargo As Integer = NewID(o, "INSERT INTO TrkCargoItem (OrderBillID,TrkCargoNo,CargoItemQty,CargoItemWT,CargoItemVol,CargoItemStyleNo,CargoItemCodeNo) VALUES (@p0,@p1,2,20,0.2,'ST1','CD1')", s.Tms, "M" & t)
         For i As Integer = 1 To 2
-            Dim lCar As Integer = Ins(o, "INSERT INTO TrkCarBill (CarCode,MakingDate) VALUES (@p0,'2023-01-05' + INTERVAL @p1 HOUR)", If(i = 1, "沪A1", "沪B2") & t, i)
-            Dim lTrans As Integer = Ins(o, "INSERT INTO TrkTransBill (TrkCarBillID,OrderBillID) VALUES (@p0,@p1)", lCar, s.Tms)
-            Ins(o, "INSERT INTO TrkTransItem (TrkTransBillID,TrkCargoItemID,TransItemQty,TransItemWT,TransItemVol) VALUES (@p0,@p1,1,10,0.1)", lTrans, lCargo)
+            Dim lCar As Integer = NewID(o, "INSERT INTO TrkCarBill (CarCode,MakingDate) VALUES (@p0,'2023-01-05' + INTERVAL @p1 HOUR)", If(i = 1, "沪A1", "沪B2") & t, i)
+            Dim lTrans As Integer = NewID(o, "INSERT INTO TrkTransBill (TrkCarBillID,OrderBillID) VALUES (@p0,@p1)", lCar, s.Tms)
+            NewID(o, "INSERT INTO TrkTransItem (TrkTransBillID,TrkCargoItemID,TransItemQty,TransItemWT,TransItemVol) VALUES (@p0,@p1,1,10,0.1)", lTrans, lCargo)
         Next
         o.DB_Exec("INSERT INTO SvcOrderPic (OrderBillID,PicFileName,PicPath,PicFromType) VALUES (@p0,'a.jpg',@p1,3),(@p0,'b.txt',@p1,3)", s.Tms, "\2023\a.jpg")
         ' inbound: pre-items (one name twice), an inbound of two lines on a pallet, no vendor
         o.DB_Exec("INSERT INTO WMSInPreItem (OrderBillID,InPreItemCargoName) VALUES (@p0,'bolt'),(@p0,'nut'),(@p0,'bolt')", s.WmsIn)
-        Dim lIn As Integer = Ins(o, "INSERT INTO WMSInMain (OrderBillID,InMainFlowNo,InMainDate,InCustomerNo,WareHouseNo,InvoiceCode,CustomerCode,InMainQty,InMainCarNum,ConfirmFlag,WMSInnerType) VALUES (@p0,@p1,'2023-01-06',@p2,@p3,@p4,@p5,10,'沪D1',1,10)",
+        Dim lIn As Integer = NewID(o, "INSERT INTO WMSInMain (OrderBillID,InMainFlowNo,InMainDate,InCustomerNo,WareHouseNo,InvoiceCode,CustomerCode,InMainQty,InMainCarNum,ConfirmFlag,WMSInnerType) VALUES (@p0,@p1,'2023-01-06',@p2,@p3,@p4,@p5,10,'沪D1',1,10)",
                                  s.WmsIn, "IN" & t, s.CustA, s.WH, "INV" & t, "PO" & t)
-        Dim lItem As Integer = Ins(o, "INSERT INTO WMSInItem (InMainID,InItemCargoNo,InItemCargoName,InItemStyleNo,InItemMatch1No,InItemMatch3No,InItemMatch5No,PackageNo,InQtyPerPackage) VALUES (@p0,@p1,'bolt','S1','L1','C1',@p1,@p1,5),(@p0,@p1,'bolt','S2','L1','C2',@p1,@p1,5)", lIn, "M" & t)
-        Dim lPallet As Integer = Ins(o, "INSERT INTO WMSPallet (LocationNo) VALUES ('L-01')")
+        Dim lItem As Integer = NewID(o, "INSERT INTO WMSInItem (InMainID,InItemCargoNo,InItemCargoName,InItemStyleNo,InItemMatch1No,InItemMatch3No,InItemMatch5No,PackageNo,InQtyPerPackage) VALUES (@p0,@p1,'bolt','S1','L1','C1',@p1,@p1,5),(@p0,@p1,'bolt','S2','L1','C2',@p1,@p1,5)", lIn, "M" & t)
+        Dim lPallet As Integer = NewID(o, "INSERT INTO WMSPallet (LocationNo) VALUES ('L-01')")
         o.DB_Exec("INSERT INTO WMSPalletDtl (PalletID,InItemID,PalletInCount,OutPcsQty,AllocateQty) VALUES (@p0,@p1,12,2,4)", lPallet, lItem)
         ' outbound: a notice not yet out (OutMainID<0) of one item, and the transfer of it from A to B
-        Dim lPre As Integer = Ins(o, "INSERT INTO WMSOutPreMain (OrderBillID,OutMainID,WareHouseNo,PreOutCustomerNo,OutPreMainCarNum,OutPreMainCarType,OutPreMainQuantity,OutPreMainFlowNo,OutPreMainDate,BuyAgentName,PreSendAddr) VALUES (@p0,-1,@p1,@p2,@p3,1,3,@p4,'2023-01-07','代理','送货地址')",
+        Dim lPre As Integer = NewID(o, "INSERT INTO WMSOutPreMain (OrderBillID,OutMainID,WareHouseNo,PreOutCustomerNo,OutPreMainCarNum,OutPreMainCarType,OutPreMainQuantity,OutPreMainFlowNo,OutPreMainDate,BuyAgentName,PreSendAddr) VALUES (@p0,-1,@p1,@p2,@p3,1,3,@p4,'2023-01-07','代理','送货地址')",
                                   s.WmsOut, s.WH, s.CustB, "沪C" & t, "PRE" & t)
         o.DB_Exec("INSERT INTO WMSOutPreItem (OrderBillID,OutPreMainID,OutPreItemCargoNo,OutPreItemCargoName,OutPreItemStyleNo,OutPreItemMatch1No,OutPreItemMatch3No,OutPreItemMatch5No,OutPreItemMatch4No,OutPrePackageQty,OutPreItemQty) VALUES (@p1,@p0,@p2,'nut','S9','L9','C9',@p2,'B4',1,3);" &
                   "INSERT INTO WMSOPOutSale (OutSaleCode,CheckFlag,CustomerFromNo,CustomerToNo,WareHouseFromNo,OutSaleDate,CustomerFromCode,CustomerToCode,OutPreMainID) VALUES (@p3,1,@p4,@p5,@p6,'2023-01-09','FC','TC',@p0)",

@@ -12,11 +12,6 @@ Public Class StockInnerTests
         Return (DateTime.Now.Ticks \ 10000 Mod 100000000000L).ToString() & lSeq
     End Function
 
-    Private Shared Function NewID(ByVal oService As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Integer
-        oService.DB_Exec(strSQL, v)
-        Return CInt(oService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
-    End Function
-
     Private Shared Function Run(ByVal oService As SysServer, ByVal strMethod As String, ByVal strClientNo As String) As EDIResult
         Dim oResult As New EDIResult
         oResult.OK = NewInterface(oService).EDIExecMethod(New EDIReceive With {.Method = strMethod, .ClientNo = strClientNo}, oResult)

@@ -25,6 +25,18 @@ Public Module TestDb
         Return oResult
     End Function
 
+    ''' <summary>Runs an insert and returns the id it made.</summary>
+    Public Function NewID(ByVal oService As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Integer
+        oService.DB_Exec(strSQL, v)
+        Return CInt(oService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
+    End Function
+
+    ''' <summary>The first value of a query, Nothing when it has no row.</summary>
+    Public Function Value(ByVal oService As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Object
+        Dim dt As DataTable = oService.DB_Query(strSQL, v)
+        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
+    End Function
+
     ''' <summary>The newest SysEDIOpHis row joined with its main row.</summary>
     Public Function LastHis(ByVal oService As SysServer) As DataRow
         Return oService.DB_Query("SELECT * FROM SysEDIOpHis h JOIN SysEDIOpMain m ON h.EDIOpMainID=m.EDIOpMainID ORDER BY h.EDIOpHisID DESC LIMIT 1").Rows(0)

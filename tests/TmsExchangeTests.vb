@@ -15,11 +15,6 @@ Public Class TmsExchangeTests
         Return CInt(o.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
     End Function
 
-    Private Shared Function Val1(ByVal o As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Object
-        Dim dt As DataTable = o.DB_Query(strSQL, v)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
-    End Function
-
     ''' <summary>The newest history row of method type lIdx.</summary>
     Private Shared Function His(ByVal o As SysServer, ByVal lIdx As Integer) As DataRow
         Return o.DB_Query("SELECT * FROM SysEDIOpHis h JOIN SysEDIOpMain m ON h.EDIOpMainID=m.EDIOpMainID WHERE m.EDIType=@p0 ORDER BY h.EDIOpHisID DESC LIMIT 1", lIdx).Rows(0)
@@ -69,19 +64,19 @@ Public Class TmsExchangeTests
         Dim strReply As String = Nothing
         WithHosts(Sub() strReply = Post(8661, "method=TMS.OrderBill&keyid=" & ids(0), ""))
         Assert.Contains("""RetStatus"":""1""", strReply)
-        Dim lHS As Integer = CInt(Val1(dbHS, "SELECT OrderBillID FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u))
-        Assert.Equal("OB", CStr(Val1(dbHS, "SELECT OrderBillCode FROM SvcOrderBill WHERE OrderBillID=@p0", lHS)).Substring(0, 2))
-        Assert.Equal("0791", Val1(dbHS, "SELECT CustomerNo FROM SvcOrderCustomer WHERE OrderCustomerID=@p0", lHS))
-        Assert.Equal("S-01", Val1(dbHS, "SELECT ShipperNo FROM SvcOrderShipper WHERE OrderShipperID=@p0", lHS))
-        Assert.Equal("D-SL", Val1(dbHS, "SELECT SubDepNo FROM SvcOrderBill WHERE OrderBillID=@p0", lHS))
-        Assert.Equal(30D, CDec(Val1(dbHS, "SELECT CargoItemWT FROM TrkCargoItem WHERE OrderBillID=@p0 AND TrkCargoNo=@p1", lHS, "M" & u)))
-        Assert.Equal(1, Val1(dbHS, "SELECT OrderNode1Flag FROM SvcOrderNode WHERE OrderBillID=@p0", lHS))
+        Dim lHS As Integer = CInt(Value(dbHS, "SELECT OrderBillID FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u))
+        Assert.Equal("OB", CStr(Value(dbHS, "SELECT OrderBillCode FROM SvcOrderBill WHERE OrderBillID=@p0", lHS)).Substring(0, 2))
+        Assert.Equal("0791", Value(dbHS, "SELECT CustomerNo FROM SvcOrderCustomer WHERE OrderCustomerID=@p0", lHS))
+        Assert.Equal("S-01", Value(dbHS, "SELECT ShipperNo FROM SvcOrderShipper WHERE OrderShipperID=@p0", lHS))
+        Assert.Equal("D-SL", Value(dbHS, "SELECT SubDepNo FROM SvcOrderBill WHERE OrderBillID=@p0", lHS))
+        Assert.Equal(30D, CDec(Value(dbHS, "SELECT CargoItemWT FROM TrkCargoItem WHERE OrderBillID=@p0 AND TrkCargoNo=@p1", lHS, "M" & u)))
+        Assert.Equal(1, Value(dbHS, "SELECT OrderNode1Flag FROM SvcOrderNode WHERE OrderBillID=@p0", lHS))
         Assert.Equal(1, His(dbHS, 302)("HisResult"))
         Dim drPush As DataRow = His(dbZT, 301)
         Assert.Equal({"1", "ZT" & u, "URL:http://127.0.0.1:8660/"}, {CStr(drPush("HisResult")), drPush("MainKey"), drPush("HisNote")})
         Assert.Contains("导入数据成功", CStr(drPush("HisResultData")))
-        Assert.Equal(1, Val1(dbZT, "SELECT SingleType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
-        Assert.Equal("订单已推送至示例承运集团！", Val1(dbZT, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(0)))
+        Assert.Equal(1, Value(dbZT, "SELECT SingleType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        Assert.Equal("订单已推送至示例承运集团！", Value(dbZT, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(0)))
     End Sub
 
     <Fact>
@@ -96,7 +91,7 @@ Public Class TmsExchangeTests
     Public Sub OrderBillReceiveWithoutCustomerIsRefused()
         Dim oResult As EDIResult = Exec(dbHS, "TMS.OrderBillReceive", "{""OrderBillCode"":""ZT" & u & """,""CustomerNo"":""无此客户""}")
         Assert.Equal({"False", "没有对应的委托客户！"}, {CStr(oResult.OK), oResult.ErrorMessage})
-        Assert.Null(Val1(dbHS, "SELECT OrderBillID FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u))
+        Assert.Null(Value(dbHS, "SELECT OrderBillID FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u))
         Assert.Equal(0, His(dbHS, 302)("HisResult"))
     End Sub
 
@@ -109,11 +104,11 @@ Public Class TmsExchangeTests
         Assert.Contains("""RetStatus"":""1""", strReply)
         Dim dr As DataRow = dbZT.DB_Query("SELECT * FROM TrkCarBill WHERE CarBillCode=@p0", "CB" & u).Rows(0)
         Assert.Equal({"浙B" & u, "C-YL", "D-YL", "F-01", "NB", "SH", "L-01"}, {"CarCode", "TruckCarrierNo", "DepartmentNo", "CostFeeGrpNo", "LocLoadNo", "LocDestNo", "CarBillLinerNo"}.Select(Function(c) CStr(dr(c))))
-        Assert.Equal(20D, CDec(Val1(dbZT, "SELECT TransItemWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0 AND b.OrderBillID=@p1", dr("TrkCarBillID"), ids(0))))
-        Assert.Equal(20D, CDec(Val1(dbZT, "SELECT StockItemOutWT FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0", ids(0))))
+        Assert.Equal(20D, CDec(Value(dbZT, "SELECT TransItemWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0 AND b.OrderBillID=@p1", dr("TrkCarBillID"), ids(0))))
+        Assert.Equal(20D, CDec(Value(dbZT, "SELECT StockItemOutWT FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0", ids(0))))
         Assert.Equal({"1", "导入数据成功！"}, {CStr(His(dbZT, 304)("HisResult")), His(dbZT, 304)("HisMsg")})
         Assert.Equal(1, His(dbHS, 303)("HisResult"))
-        Assert.Equal("运输单CB" & u & " 装车操作，数据已推送至示例客户", Val1(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0", ids(1)))
+        Assert.Equal("运输单CB" & u & " 装车操作，数据已推送至示例客户", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0", ids(1)))
     End Sub
 
     <Fact>
@@ -128,18 +123,18 @@ Public Class TmsExchangeTests
                 dbHS.DB_Exec("UPDATE TrkCarBill SET CarBillStatus=5 WHERE TrkCarBillID=@p0", lCar)
                 Dim lStock As Integer = Ins(dbHS, "TrkStock", "OrderBillID", ids(1), "StockSiteNo", "WH-ZT", "StockSiteType", 1)
                 Dim lItem As Integer = Ins(dbHS, "TrkStockItem", "TrkStockID", lStock, "StockItemInQty", 2, "StockItemInWT", 20, "StockItemInVol", 1)
-                Ins(dbHS, "TrkStockDetail", "TrkStockItemID", lItem, "TrkTransItemID", Val1(dbHS, "SELECT TrkTransItemID FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE TrkCarBillID=@p0", lCar), "StockDtlInOutType", 0)
+                Ins(dbHS, "TrkStockDetail", "TrkStockItemID", lItem, "TrkTransItemID", Value(dbHS, "SELECT TrkTransItemID FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE TrkCarBillID=@p0", lCar), "StockDtlInOutType", 0)
                 strReply = Post(8660, "method=TMS.CarBillArrive&keyid=" & lCar, "")
             End Sub)
         Assert.Contains("""RetStatus"":""1""", strReply)
-        Dim lZTCar As Integer = CInt(Val1(dbZT, "SELECT TrkCarBillID FROM TrkCarBill WHERE CarBillCode=@p0", "CB" & u))
-        Assert.Equal(20D, CDec(Val1(dbZT, "SELECT TransArriWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0", lZTCar)))
-        Assert.Equal(2D, CDec(Val1(dbZT, "SELECT StockItemInQty FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0 AND s.StockSiteNo='WH-ZT'", ids(0))))
-        Assert.Equal(5, Val1(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", lZTCar))
-        Assert.Equal(3, Val1(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        Dim lZTCar As Integer = CInt(Value(dbZT, "SELECT TrkCarBillID FROM TrkCarBill WHERE CarBillCode=@p0", "CB" & u))
+        Assert.Equal(20D, CDec(Value(dbZT, "SELECT TransArriWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0", lZTCar)))
+        Assert.Equal(2D, CDec(Value(dbZT, "SELECT StockItemInQty FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0 AND s.StockSiteNo='WH-ZT'", ids(0))))
+        Assert.Equal(5, Value(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", lZTCar))
+        Assert.Equal(3, Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
         Assert.Equal({"1", CStr(lZTCar)}, {CStr(His(dbZT, 308)("HisResult")), CStr(His(dbZT, 308)("MainID"))})
         Assert.Equal(1, His(dbHS, 307)("HisResult"))
-        Assert.Equal("运输单CB" & u & " 到站操作，数据已推送至远航", Val1(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
+        Assert.Equal("运输单CB" & u & " 到站操作，数据已推送至远航", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
     End Sub
 
     <Fact>
@@ -172,15 +167,15 @@ Public Class TmsExchangeTests
         Ins(dbHS, "TrkAccident", "OrderBillID", ids(1), "AcdNote", "异常" & u)
         Ins(dbHS, "SvcOrderPic", "OrderBillID", ids(1), "PicFileName", "p" & u & ".jpg", "MakingDate", #2026-01-02#)
         Assert.True(Exec(dbHS, "TMS.CarBillDep", strKeyID:=CStr(cars(0))).OK)
-        Assert.Equal(4, Val1(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", cars(1)))
-        Assert.Equal("P" & u, Val1(dbZT, "SELECT OrderNode2PersonNo FROM SvcOrderNode WHERE TrkCarBillID=@p0", cars(1)))
-        Assert.Equal("车" & u, Val1(dbZT, "SELECT TraceNote FROM TrkTrace WHERE TrkCarBillID=@p0", cars(1)))
-        Assert.Equal(3, Val1(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        Assert.Equal(4, Value(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", cars(1)))
+        Assert.Equal("P" & u, Value(dbZT, "SELECT OrderNode2PersonNo FROM SvcOrderNode WHERE TrkCarBillID=@p0", cars(1)))
+        Assert.Equal("车" & u, Value(dbZT, "SELECT TraceNote FROM TrkTrace WHERE TrkCarBillID=@p0", cars(1)))
+        Assert.Equal(3, Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
         For Each c In {"SvcOrderNode WHERE OrderNode3PersonNo='N" & u & "'", "TrkTrace WHERE TraceNote='单" & u & "'", "SysAccLog WHERE OperateNote='费" & u & "'",
                        "TrkAccident WHERE AcdNote='异常" & u & "'", "SvcOrderPic WHERE PicFileName='p" & u & ".jpg'"}
-            Assert.Equal(ids(0), Val1(dbZT, "SELECT OrderBillID FROM " & c))
+            Assert.Equal(ids(0), Value(dbZT, "SELECT OrderBillID FROM " & c))
         Next
-        Assert.Equal("运输单CB" & u & " 发车操作，数据已推送至远帆", Val1(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
+        Assert.Equal("运输单CB" & u & " 发车操作，数据已推送至远帆", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
     End Sub
 
     <Fact>
@@ -188,9 +183,9 @@ Public Class TmsExchangeTests
         Dim ids() As Integer = SeedOrders()
         Dim cars() As Integer = SeedCarBillCopy(ids)
         Assert.True(Exec(dbHS, "TMS.CarBillSign", strKeyID:=CStr(cars(0))).OK)
-        Assert.Equal(4, Val1(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", cars(1)))
-        Assert.Equal(3, Val1(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
-        Assert.Equal("运输单CB" & u & " 签收操作，数据已推送至远航", Val1(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
+        Assert.Equal(4, Value(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", cars(1)))
+        Assert.Equal(3, Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        Assert.Equal("运输单CB" & u & " 签收操作，数据已推送至远航", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
     End Sub
 
     <Fact>
@@ -201,7 +196,7 @@ Public Class TmsExchangeTests
         Assert.True(Exec(dbHS, "TMS.OrderFee", strKeyID:=CStr(lFee)).OK)
         Dim dr As DataRow = dbZT.DB_Query("SELECT f.OrderBillID,a.OrderBillID AS AccOrder,a.AccountObjectNo,f.FeeAmount,a.TotalFeeAmount FROM SvcOrderFee f JOIN SvcAccount a ON f.AccountID=a.AccountID WHERE f.FeeTypeNo=@p0", "FT" & u).Rows(0)
         Assert.Equal({CStr(ids(0)), CStr(ids(0)), "0388", "100.0000", "100.0000"}, dr.ItemArray.Select(Function(v) CStr(v)))
-        Assert.Equal("订单ZT" & u & " 费用，数据已推送至中泰", Val1(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0", ids(1)))
+        Assert.Equal("订单ZT" & u & " 费用，数据已推送至中泰", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0", ids(1)))
     End Sub
 
     <Fact>
@@ -209,7 +204,7 @@ Public Class TmsExchangeTests
         Dim ids() As Integer = SeedOrders()
         Dim lPic As Integer = Ins(dbHS, "SvcOrderPic", "OrderBillID", ids(1), "PicFileName", "p" & u & ".jpg", "PicPath", "/pic/", "MakingDate", #2026-01-02#)
         Assert.True(Exec(dbHS, "TMS.OrderPic", strKeyID:=CStr(lPic)).OK)
-        Assert.Equal(ids(0), Val1(dbZT, "SELECT OrderBillID FROM SvcOrderPic WHERE PicFileName=@p0 AND PicPath='/pic/'", "p" & u & ".jpg"))
+        Assert.Equal(ids(0), Value(dbZT, "SELECT OrderBillID FROM SvcOrderPic WHERE PicFileName=@p0 AND PicPath='/pic/'", "p" & u & ".jpg"))
     End Sub
 
     <Fact>
@@ -237,8 +232,8 @@ Public Class TmsExchangeTests
         Dim strBatch As String = "Begin Try" & vbCrLf & "    Begin Transaction" & vbCrLf & "Insert Into AWCargoWebZT.dbo.MTCity (CityNo,CityNameC) Values('X" & u & "','a;" & vbCrLf & "Delete b')" & vbCrLf &
                                  "{0}" & vbCrLf & "    Commit Transaction" & vbCrLf & "End Try" & vbCrLf & "Begin Catch" & vbCrLf & "    Rollback Transaction" & vbCrLf & "End Catch"
         Assert.False(dbHS.DB_ExecUpdateSQL(String.Format(strBatch, "Update NoSuchTable Set a=1"), False))
-        Assert.Null(Val1(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
+        Assert.Null(Value(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
         Assert.True(dbHS.DB_ExecUpdateSQL(String.Format(strBatch, "Delete AWCargoWebZT.dbo.MTCity Where CityNo='none'"), False))
-        Assert.Equal("a;" & vbCrLf & "Delete b", Val1(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
+        Assert.Equal("a;" & vbCrLf & "Delete b", Value(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
     End Sub
 End Class

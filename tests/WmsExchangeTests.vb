@@ -27,17 +27,6 @@ Public Class WmsExchangeTests
         Return strPrefix & Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
 
-    Private Shared Function Value(ByVal oService As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Object
-        Dim dt As DataTable = oService.DB_Query(strSQL, v)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
-    End Function
-
-    ''' <summary>Runs an insert and returns the id it made.</summary>
-    Private Shared Function Insert(ByVal oService As SysServer, ByVal strSQL As String, ByVal ParamArray v() As Object) As Integer
-        oService.DB_Exec(strSQL, v)
-        Return CInt(Value(oService, "SELECT LAST_INSERT_ID()"))
-    End Function
-
     ''' <summary>A material on both sides: its number (the barcode is "B" and the number).</summary>
     Private Function NewMaterial() As String
         Dim strNo As String = NewKey("M")
@@ -49,7 +38,7 @@ Public Class WmsExchangeTests
 
     ''' <summary>An approved order of the client CU901 in the warehouse WH901.</summary>
     Private Shared Function NewOrder(ByVal oService As SysServer, ByVal lInnerType As Integer, ByVal strBillCode As String, ByVal strCustomerCode As String) As Integer
-        Dim lID As Integer = Insert(oService, "INSERT INTO SvcOrderBill (OrderBillCode,OBLInnerType,MBLCloseFlag,DepartmentNo,MBLNote) VALUES (@p0,@p1,1,'D01','')", strBillCode, lInnerType)
+        Dim lID As Integer = NewID(oService, "INSERT INTO SvcOrderBill (OrderBillCode,OBLInnerType,MBLCloseFlag,DepartmentNo,MBLNote) VALUES (@p0,@p1,1,'D01','')", strBillCode, lInnerType)
         oService.DB_Exec("INSERT INTO SvcOrderCustomer (OrderCustomerID,CustomerNo,CustomerCode) VALUES (@p0,'CU901',@p1)", lID, strCustomerCode)
         oService.DB_Exec("INSERT INTO SvcOrderStock (OrderStockID,StockCompanyNo,StockDate) VALUES (@p0,'WH901','2026-01-15')", lID)
         Return lID
@@ -74,7 +63,7 @@ Public Class WmsExchangeTests
         Dim strCode As String = NewKey("RCV"), strCargo As String = NewMaterial()
         Dim lOrder As Integer = NewOrder(oHS, 200, NewKey("B"), strCode)
         oHS.DB_Exec("INSERT INTO WMSInPreItem (OrderBillID,InPreItemCargoNo,InPreItemQty) VALUES (@p0,@p1,4)", lOrder, strCargo)
-        Dim lReceipt As Integer = Insert(oZT, "INSERT INTO WMSInMain (ConfirmFlag,InvoiceCode,WareHouseNo,InMainDate) VALUES (1,@p0,'WH901','2026-01-15 10:05:03')", strCode)
+        Dim lReceipt As Integer = NewID(oZT, "INSERT INTO WMSInMain (ConfirmFlag,InvoiceCode,WareHouseNo,InMainDate) VALUES (1,@p0,'WH901','2026-01-15 10:05:03')", strCode)
         oZT.DB_Exec("INSERT INTO WMSInItem (InMainID,InItemCargoNo,InItemQty,InItemPri) VALUES (@p0,@p1,4,2.5)", lReceipt, strCargo)
 
         Assert.Contains("""RetStatus"":""1""", Post(8701, "method=WMS.ExpReceived&keyid=" & lReceipt, ""))
@@ -104,9 +93,9 @@ Public Class WmsExchangeTests
         Dim strBill As String = NewKey("REL"), strCargo As String = NewMaterial()
         Dim lOrder As Integer = NewOrder(oHS, 250, strBill, NewKey("C"))
         oHS.DB_Exec("INSERT INTO WMSOutPreItem (OrderBillID,OutPreItemCargoNo,OutPreItemQty) VALUES (@p0,@p1,3)", lOrder, strCargo)
-        Dim lStockItem As Integer = Insert(oHS, "INSERT INTO WMSInItem (InItemCargoNo,InItemQty) VALUES (@p0,10)", strCargo)
-        Dim lPalletDtl As Integer = Insert(oHS, "INSERT INTO WMSPalletDtl (InItemID,PalletInCount) VALUES (@p0,10)", lStockItem)
-        Dim lPlan As Integer = Insert(oZT, "INSERT INTO WMSOutPreMain (OutMainID,TransportCode,WareHouseNo) VALUES (1,@p0,'WH901')", strBill)
+        Dim lStockItem As Integer = NewID(oHS, "INSERT INTO WMSInItem (InItemCargoNo,InItemQty) VALUES (@p0,10)", strCargo)
+        Dim lPalletDtl As Integer = NewID(oHS, "INSERT INTO WMSPalletDtl (InItemID,PalletInCount) VALUES (@p0,10)", lStockItem)
+        Dim lPlan As Integer = NewID(oZT, "INSERT INTO WMSOutPreMain (OutMainID,TransportCode,WareHouseNo) VALUES (1,@p0,'WH901')", strBill)
         oZT.DB_Exec("INSERT INTO WMSOutPreItem (OutPreMainID,OutPreItemCargoNo,OutPreItemQty) VALUES (@p0,@p1,3)", lPlan, strCargo)
 
         Assert.Contains("""RetStatus"":""1""", Post(8701, "method=WMS.ExpReleased&keyid=" & lPlan, ""))
