@@ -67,17 +67,7 @@ Namespace Global.Fennoza.AWSysBase
             Return oCmd
         End Function
 
-        Public Function DB_ExecSelectSQLTable(ByVal strSQL As String, ByVal bFlag As Boolean) As DataTable
-            Try
-                Return DB_Query(TranslateSQL(strSQL))
-            Catch ex As Exception
-                ErrorMessage = ex.Message
-                Sys_WriteDebug("DB_ExecSelectSQLTable", ex.Message & vbCrLf & strSQL)
-                Return New DataTable
-            End Try
-        End Function
-
-        ''' <summary>DB_ExecSelectSQLTable with the values passed as @p0, @p1, ... (the library's new queries).</summary>
+        ''' <summary>Runs a query of the code's; the library's new queries pass their values, as @p0, @p1, ...</summary>
         Public Function DB_ExecSelectSQLTable(ByVal strSQL As String, ByVal bFlag As Boolean, ByVal ParamArray vValues() As Object) As DataTable
             Try
                 Return DB_Query(TranslateSQL(strSQL), vValues)
