@@ -19,7 +19,7 @@ Module modMonitor
             If Not SubCheckOpenID(G_objService, strMyOpenID, oResult) Then Return False
 
             Dim strCustomerName As String = SubJsonText(G_objService, objJs, "CustomerName")
-            Dim lstPara As New List(Of Object) From {strMyOpenID}
+            Dim lstPara As New List(Of Object)
             Dim strSQL As String = ""
             strSQL += vbCrLf & "Select "
             strSQL += vbCrLf & "	MTObject.ObjectNo,"
@@ -27,7 +27,7 @@ Module modMonitor
             strSQL += vbCrLf & "	MTObject.CheckCode"
             strSQL += vbCrLf & "From "
             strSQL += vbCrLf & "	MTObject"
-            strSQL += vbCrLf & "Where MTObject.ObjectNo In (Select CustomerNo From MTAssociateUser Where OpenID=@p0)"
+            strSQL += vbCrLf & "Where MTObject.ObjectNo In (Select CustomerNo From (" & MakeUserAttSQL(strMyOpenID) & ") As UserAtt)"
             If strCustomerName <> "" Then SubAddFilter(strSQL, lstPara, "MTObject.ObjectNameC like @p", "%" & strCustomerName & "%")
             strSQL += vbCrLf & "Order By MTObject.ObjectNo"
 
@@ -70,7 +70,7 @@ Module modMonitor
             Dim strOrderBillCode As String = SubJsonText(G_objService, objJs, "OrderBillCode")
             Dim strStartMakingDate As String = SubJsonText(G_objService, objJs, "StartMakingDate")
             Dim strEndMakingDate As String = SubJsonText(G_objService, objJs, "EndMakingDate")
-            Dim lstPara As New List(Of Object) From {strMyOpenID, G_objService.SB_MyTrim(strFlowNo)}
+            Dim lstPara As New List(Of Object) From {G_objService.SB_MyTrim(strFlowNo)}
             Dim strSQL As String = ""
             strSQL += vbCrLf & "Select "
             strSQL += vbCrLf & "	SvcOrderBill.OrderBillID,"
@@ -85,8 +85,8 @@ Module modMonitor
             strSQL += vbCrLf & "From "
             strSQL += vbCrLf & "	SvcOrderBill"
             strSQL += vbCrLf & "	Inner Join SvcOrderCustomer On SvcOrderBill.OrderCustomerID = SvcOrderCustomer.OrderCustomerID"
-            strSQL += vbCrLf & "Where SvcOrderCustomer.CustomerNo In (Select CustomerNo From MTAssociateUser Where OpenID=@p0)"
-            strSQL += vbCrLf & "	And SvcOrderCustomer.CustomerNo=@p1"
+            strSQL += vbCrLf & "Where SvcOrderCustomer.CustomerNo In (Select CustomerNo From (" & MakeUserAttSQL(strMyOpenID) & ") As UserAtt)"
+            strSQL += vbCrLf & "	And SvcOrderCustomer.CustomerNo=@p0"
             If strOBLInnerType <> "" Then SubAddFilter(strSQL, lstPara, "SvcOrderBill.OBLInnerType=@p", CInt(G_objService.SB_MyVal(strOBLInnerType)))
             If strOrderBillCode <> "" Then SubAddFilter(strSQL, lstPara, "SvcOrderBill.OrderBillCode like @p", "%" & strOrderBillCode & "%")
             If strStartMakingDate <> "" Then SubAddFilter(strSQL, lstPara, "SvcOrderBill.MakingDate>=@p", strStartMakingDate)
