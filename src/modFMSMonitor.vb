@@ -42,12 +42,7 @@ Module modFMSMonitor
             If strEndMakingDate <> "" Then SubAddFilter(strSQL, lstPara, "SvcOrderBill.MakingDate<=@p", strEndMakingDate)
             strSQL += vbCrLf & "Order By SvcOrderBill.OrderBillID Desc"
 
-            Dim dt As DataTable = GetPagedTable(G_objService.DB_ExecSelectSQLTable(strSQL, False, lstPara.ToArray()), SubJsonInt(G_objService, objJs, "page"), SubJsonInt(G_objService, objJs, "pageSize"))
-            oResult.OK = True
-            oResult.MainKey = strOpenID
-            oResult.DataContent = JsonConvert.SerializeObject(dt)
-            oResult.MainID = 1
-            Return True
+            Return SubPagedResult(G_objService, strSQL, lstPara, objJs, strOpenID, oResult)
         Catch ex As Exception
             oResult.OK = False
             oResult.MainKey = ""

@@ -31,12 +31,7 @@ Module modMonitor
             If strCustomerName <> "" Then SubAddFilter(strSQL, lstPara, "MTObject.ObjectNameC like @p", "%" & strCustomerName & "%")
             strSQL += vbCrLf & "Order By MTObject.ObjectNo"
 
-            Dim dt As DataTable = GetPagedTable(G_objService.DB_ExecSelectSQLTable(strSQL, False, lstPara.ToArray()), SubJsonInt(G_objService, objJs, "page"), SubJsonInt(G_objService, objJs, "pageSize"))
-            oResult.OK = True
-            oResult.MainKey = strMyOpenID
-            oResult.DataContent = JsonConvert.SerializeObject(dt)
-            oResult.MainID = 1
-            Return True
+            Return SubPagedResult(G_objService, strSQL, lstPara, objJs, strMyOpenID, oResult)
         Catch ex As Exception
             oResult.OK = False
             oResult.MainKey = strMyOpenID
@@ -93,12 +88,7 @@ Module modMonitor
             If strEndMakingDate <> "" Then SubAddFilter(strSQL, lstPara, "SvcOrderBill.MakingDate<=@p", strEndMakingDate)
             strSQL += vbCrLf & "Order By SvcOrderBill.OrderBillID Desc"
 
-            Dim dt As DataTable = GetPagedTable(G_objService.DB_ExecSelectSQLTable(strSQL, False, lstPara.ToArray()), SubJsonInt(G_objService, objJs, "page"), SubJsonInt(G_objService, objJs, "pageSize"))
-            oResult.OK = True
-            oResult.MainKey = strMyOpenID
-            oResult.DataContent = JsonConvert.SerializeObject(dt)
-            oResult.MainID = 1
-            Return True
+            Return SubPagedResult(G_objService, strSQL, lstPara, objJs, strMyOpenID, oResult)
         Catch ex As Exception
             oResult.OK = False
             oResult.MainKey = strMyOpenID
@@ -126,6 +116,16 @@ Module modMonitor
 
     Friend Function SubJsonInt(ByVal G_objService As AWSysBase.SysServer, ByVal objJs As JObject, ByVal strKey As String) As Integer
         Return CInt(G_objService.SB_MyVal(SubJsonText(G_objService, objJs, strKey)))
+    End Function
+
+    '分页查询(page,pageSize)的结果写入oResult
+    Friend Function SubPagedResult(ByVal G_objService As AWSysBase.SysServer, ByVal strSQL As String, ByVal lstPara As List(Of Object), ByVal objJs As JObject, ByVal strMyOpenID As String, ByRef oResult As EDIResult) As Boolean
+        Dim dt As DataTable = GetPagedTable(G_objService.DB_ExecSelectSQLTable(strSQL, False, lstPara.ToArray()), SubJsonInt(G_objService, objJs, "page"), SubJsonInt(G_objService, objJs, "pageSize"))
+        oResult.OK = True
+        oResult.MainKey = strMyOpenID
+        oResult.DataContent = JsonConvert.SerializeObject(dt)
+        oResult.MainID = 1
+        Return True
     End Function
 
     '追加一个条件,其中的@p为下一个参数
