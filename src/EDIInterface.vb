@@ -170,7 +170,7 @@ Public Class EDIInterface
                 Case "TMS.OrderFee"
                     Return (ModTMSOrderFee.SubEDI_TMSToZTOrderFee(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.OrderPic"
-                    Return (modTMSAnnexPic.SubEDI_TMSToZTPic(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
+                    Return (modTMSAnnexPic.SubEDI_TMSToZTPic(oReceive.Method, G_objService, sMTCustomerNo, oReceive.KeyID, oResult, objMTType))
                 Case "TMS.SetDeliverybill"
                     ' The value of sConstSQL is never passed to a query in this method.
                     Dim sConstSQL As String = "select ConvertIdx,Language0 from SysConst"

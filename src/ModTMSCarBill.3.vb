@@ -341,12 +341,13 @@ Partial Module ModTMSCarBill
                     '开始更新相关单信息
                     strSQL = ""
                     strSQL += vbCrLf + "Select "
-                    strSQL += vbCrLf + "	AWCargoWebHS.dbo.TrkTransBill.OrderBillID,AWCargoWebHS.dbo.SvcOrderBill.StatusOrderBillType "
+                    strSQL += vbCrLf + "	AWCargoWebZT.dbo.SvcOrderBill.OrderBillID,AWCargoWebHS.dbo.SvcOrderBill.StatusOrderBillType "
                     strSQL += vbCrLf + "From "
                     strSQL += vbCrLf + "	AWCargoWebHS.dbo.TrkTransBill "
                     strSQL += vbCrLf + "	Inner Join AWCargoWebHS.dbo.SvcOrderBill On AWCargoWebHS.dbo.TrkTransBill.OrderBillID = AWCargoWebHS.dbo.SvcOrderBill.OrderBillID"
-                    ' Order ids and statuses come from AWCargoWebHS for the HS car bill, then are
-                    ' copied to AWCargoWebZT one order at a time.
+                    strSQL += vbCrLf + "	Inner Join AWCargoWebZT.dbo.SvcOrderBill On AWCargoWebZT.dbo.SvcOrderBill.OrderBillCode = AWCargoWebHS.dbo.SvcOrderBill.SubOrderBillCode"
+                    ' For each order of the HS car bill, the ZT order it was made from (its
+                    ' SubOrderBillCode) takes the HS status, one order at a time.
                     strSQL = strSQL + vbCrLf + "where AWCargoWebHS.dbo.TrkTransBill.TrkCarBillID=" + CStr(ilTrkCarBillID)
                     Dim dtOrder As DataTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                     If dtOrder.Rows.Count > 0 Then

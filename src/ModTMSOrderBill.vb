@@ -505,6 +505,7 @@ Module ModTMSOrderBill
                         End If
                     End If
 
+                    oJSValue = objCargoItemObj(SubMakeInKeyWord("MaterialNumbers"))
                     If oJSValue IsNot Nothing Then
                         oTrkCargoItem.MaterialNumbers = oJSValue.ToString
                     End If

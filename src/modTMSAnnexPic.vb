@@ -2,7 +2,7 @@ Imports System.Data
 Imports AWSysBase
 Module modTMSAnnexPic
     Public Function SubEDI_TMSToZTPic(ByVal strMethod As String, ByVal G_objService As SysServer, ByVal strCustomerNo As String, _
-        ByVal strMyOrderPicID As Integer, _
+        ByVal strMyOrderPicID As String, _
         ByVal oResult As EDIResult, _
         ByVal oEDIOpType As AWSysPrevlige.SysEDIOpMTType) As Boolean
         Dim oOrderPic As AWSvcMain.SvcOrderPic = New AWSvcMain.SvcOrderPic

@@ -49,6 +49,11 @@ Namespace Global.Fennoza.AWTruckMain
         Public Property CarBillOpType As Integer
         Public Property CarBillNote As String
         Public Property CarBillFlowNo As String
+        ''' <summary>Saves the bill; a new one first gets its number, CarBillFlowNo, from series 1310.</summary>
+        Public Overrides Function SaveToDB() As Boolean
+            If TrkCarBillID = 0 AndAlso CarBillFlowNo = "" Then CarBillFlowNo = G_objService.FL_GenerateFlowNo(1310, "")
+            Return MyBase.SaveToDB()
+        End Function
         ''' <summary>
         ''' Loads stock item lTrkStockItemID onto car bill lTrkCarBillID: the TrkTransBill of the bill and the
         ''' stock's order (made when missing), a TrkTransItem with the amounts, an outgoing TrkStockDetail

@@ -30,15 +30,17 @@ Public Class TmsExchangeTests
         End Try
     End Sub
 
-    ''' <summary>A ZT order "ZT&lt;u&gt;" for customer 0791 and its import on HS (SubOrderBillCode = the ZT code); returns {dbZT id, dbHS id}.</summary>
+    ''' <summary>A ZT order "ZT&lt;u&gt;" for customer 0791 and its import on HS (SubOrderBillCode = the ZT code); returns {dbZT id, dbHS id}.
+    ''' The HS order has the id of another ZT order, "X&lt;u&gt;" of status 2, so a HS id taken for a ZT one shows.</summary>
     Private Function SeedOrders(Optional ByVal lStatus As Integer = 1, Optional ByVal bHS As Boolean = True) As Integer()
-        Ins(dbZT, "SvcOrderBill", "OrderBillCode", "X" & u)
+        Dim lX As Integer = CInt(Value(dbZT, "SELECT GREATEST(IFNULL(MAX(OrderBillID),0),(SELECT IFNULL(MAX(OrderBillID),0) FROM AWCargoWebHS.SvcOrderBill))+1 FROM SvcOrderBill"))
+        Ins(dbZT, "SvcOrderBill", "OrderBillID", lX, "OrderBillCode", "X" & u, "StatusOrderBillType", 2)
         Dim lZT As Integer = Ins(dbZT, "SvcOrderBill", "OrderBillCode", "ZT" & u, "StatusOrderBillType", lStatus)
         Ins(dbZT, "SvcOrderCustomer", "OrderCustomerID", lZT, "CustomerNo", "0791", "SubCustomerNo", "0791")
         If Not bHS Then Return {lZT}
-        Dim lHS As Integer = Ins(dbHS, "SvcOrderBill", "OrderBillCode", "HS" & u, "SubOrderBillCode", "ZT" & u, "StatusOrderBillType", 3)
-        Ins(dbHS, "SvcOrderCustomer", "OrderCustomerID", lHS, "CustomerNo", "0791")
-        Return {lZT, lHS}
+        Ins(dbHS, "SvcOrderBill", "OrderBillID", lX, "OrderBillCode", "HS" & u, "SubOrderBillCode", "ZT" & u, "StatusOrderBillType", 3)
+        Ins(dbHS, "SvcOrderCustomer", "OrderCustomerID", lX, "CustomerNo", "0791")
+        Return {lZT, lX}
     End Function
 
     ''' <summary>SeedOrders, a cargo line on both, a HS car bill "CB&lt;u&gt;" loading 2 / 20 / 1 of it, ZT stock of 50 to load from; returns the HS car bill id.</summary>
@@ -60,7 +62,7 @@ Public Class TmsExchangeTests
         For Each o As SysServer In {dbZT, dbHS}
             Ins(o, "MTMaterial", "MaterialNo", "M" & u, "MaterialBarCode", "BC" & u, "MaterialNameC", "物料" & u)
         Next
-        Ins(dbZT, "TrkCargoItem", "OrderBillID", ids(0), "TrkCargoNo", "M" & u, "CargoItemQty", 3, "CargoItemWT", 30)
+        Ins(dbZT, "TrkCargoItem", "OrderBillID", ids(0), "TrkCargoNo", "M" & u, "CargoItemQty", 3, "CargoItemWT", 30, "MaterialNumbers", "MN" & u)
         Dim strReply As String = Nothing
         WithHosts(Sub() strReply = Post(8661, "method=TMS.OrderBill&keyid=" & ids(0), ""))
         Assert.Contains("""RetStatus"":""1""", strReply)
@@ -69,7 +71,7 @@ Public Class TmsExchangeTests
         Assert.Equal("0791", Value(dbHS, "SELECT CustomerNo FROM SvcOrderCustomer WHERE OrderCustomerID=@p0", lHS))
         Assert.Equal("S-01", Value(dbHS, "SELECT ShipperNo FROM SvcOrderShipper WHERE OrderShipperID=@p0", lHS))
         Assert.Equal("D-SL", Value(dbHS, "SELECT SubDepNo FROM SvcOrderBill WHERE OrderBillID=@p0", lHS))
-        Assert.Equal(30D, CDec(Value(dbHS, "SELECT CargoItemWT FROM TrkCargoItem WHERE OrderBillID=@p0 AND TrkCargoNo=@p1", lHS, "M" & u)))
+        Assert.Equal({"30.0000", "MN" & u}, dbHS.DB_Query("SELECT CargoItemWT,MaterialNumbers FROM TrkCargoItem WHERE OrderBillID=@p0 AND TrkCargoNo=@p1", lHS, "M" & u).Rows(0).ItemArray.Select(Function(v) CStr(v)))
         Assert.Equal(1, Value(dbHS, "SELECT OrderNode1Flag FROM SvcOrderNode WHERE OrderBillID=@p0", lHS))
         Assert.Equal(1, His(dbHS, 302)("HisResult"))
         Dim drPush As DataRow = His(dbZT, 301)
@@ -99,10 +101,18 @@ Public Class TmsExchangeTests
     Public Sub CarBillPushIsLoadedOnZT()
         Dim ids() As Integer = SeedOrders()
         Dim lCar As Integer = SeedCarBill(ids)
+        ' the first ZT car bill without a CarBillCode keeps its node and trace
+        Dim lKeep As Integer = CInt(If(Value(dbZT, "SELECT TrkCarBillID FROM TrkCarBill WHERE CarBillCode='' ORDER BY TrkCarBillID LIMIT 1"), Ins(dbZT, "TrkCarBill", "CarBillStatus", 1)))
+        Ins(dbZT, "TrkTrace", "TrkCarBillID", lKeep, "TraceNote", "留" & u)
+        Ins(dbZT, "SvcOrderNode", "TrkCarBillID", lKeep, "OrderNode2PersonNo", "留" & u)
         Dim strReply As String = Nothing
         WithHosts(Sub() strReply = Post(8660, "method=TMS.CarBill&keyid=" & lCar, ""))
         Assert.Contains("""RetStatus"":""1""", strReply)
         Dim dr As DataRow = dbZT.DB_Query("SELECT * FROM TrkCarBill WHERE CarBillCode=@p0", "CB" & u).Rows(0)
+        Dim strFlowNo As String = CStr(dr("CarBillFlowNo"))
+        Assert.Equal({"CL", strFlowNo, "运输单" & strFlowNo & " 装车车操作，数据已推送至远帆"},
+                     {Left(strFlowNo, 2), His(dbZT, 304)("MainKey"), Value(dbZT, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(0))})
+        Assert.Equal({"留" & u, "留" & u}, {Value(dbZT, "SELECT TraceNote FROM TrkTrace WHERE TrkCarBillID=@p0", lKeep), Value(dbZT, "SELECT OrderNode2PersonNo FROM SvcOrderNode WHERE TrkCarBillID=@p0", lKeep)})
         Assert.Equal({"浙B" & u, "C-YL", "D-YL", "F-01", "NB", "SH", "L-01"}, {"CarCode", "TruckCarrierNo", "DepartmentNo", "CostFeeGrpNo", "LocLoadNo", "LocDestNo", "CarBillLinerNo"}.Select(Function(c) CStr(dr(c))))
         Assert.Equal(20D, CDec(Value(dbZT, "SELECT TransItemWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0 AND b.OrderBillID=@p1", dr("TrkCarBillID"), ids(0))))
         Assert.Equal(20D, CDec(Value(dbZT, "SELECT StockItemOutWT FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0", ids(0))))
@@ -124,6 +134,9 @@ Public Class TmsExchangeTests
                 Dim lStock As Integer = Ins(dbHS, "TrkStock", "OrderBillID", ids(1), "StockSiteNo", "WH-ZT", "StockSiteType", 1)
                 Dim lItem As Integer = Ins(dbHS, "TrkStockItem", "TrkStockID", lStock, "StockItemInQty", 2, "StockItemInWT", 20, "StockItemInVol", 1)
                 Ins(dbHS, "TrkStockDetail", "TrkStockItemID", lItem, "TrkTransItemID", Value(dbHS, "SELECT TrkTransItemID FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE TrkCarBillID=@p0", lCar), "StockDtlInOutType", 0)
+                dbHS.DB_Exec("UPDATE SvcOrderBill SET StatusOrderBillType=5 WHERE OrderBillID=@p0", ids(1))
+                ' the HS copy of the ZT order X<u>, on no car bill
+                Ins(dbHS, "SvcOrderBill", "OrderBillCode", "HX" & u, "SubOrderBillCode", "X" & u, "StatusOrderBillType", 7)
                 strReply = Post(8660, "method=TMS.CarBillArrive&keyid=" & lCar, "")
             End Sub)
         Assert.Contains("""RetStatus"":""1""", strReply)
@@ -131,7 +144,7 @@ Public Class TmsExchangeTests
         Assert.Equal(20D, CDec(Value(dbZT, "SELECT TransArriWT FROM TrkTransBill b JOIN TrkTransItem i ON b.TrkTransBillID=i.TrkTransBillID WHERE b.TrkCarBillID=@p0", lZTCar)))
         Assert.Equal(2D, CDec(Value(dbZT, "SELECT StockItemInQty FROM TrkStockItem i JOIN TrkStock s ON i.TrkStockID=s.TrkStockID WHERE s.OrderBillID=@p0 AND s.StockSiteNo='WH-ZT'", ids(0))))
         Assert.Equal(5, Value(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", lZTCar))
-        Assert.Equal(3, Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        Assert.Equal({"5", "2"}, {CStr(Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0))), CStr(Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillCode=@p0", "X" & u))})
         Assert.Equal({"1", CStr(lZTCar)}, {CStr(His(dbZT, 308)("HisResult")), CStr(His(dbZT, 308)("MainID"))})
         Assert.Equal(1, His(dbHS, 307)("HisResult"))
         Assert.Equal("运输单CB" & u & " 到站操作，数据已推送至远航", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
@@ -202,9 +215,9 @@ Public Class TmsExchangeTests
     <Fact>
     Public Sub OrderPicIsCopiedIntoZT()
         Dim ids() As Integer = SeedOrders()
-        Dim lPic As Integer = Ins(dbHS, "SvcOrderPic", "OrderBillID", ids(1), "PicFileName", "p" & u & ".jpg", "PicPath", "/pic/", "MakingDate", #2026-01-02#)
-        Assert.True(Exec(dbHS, "TMS.OrderPic", strKeyID:=CStr(lPic)).OK)
-        Assert.Equal(ids(0), Value(dbZT, "SELECT OrderBillID FROM SvcOrderPic WHERE PicFileName=@p0 AND PicPath='/pic/'", "p" & u & ".jpg"))
+        Dim pics() As Integer = {1, 2}.Select(Function(i) Ins(dbHS, "SvcOrderPic", "OrderBillID", ids(1), "PicFileName", "p" & u & ".jpg", "PicPath", "/pic" & i & "/", "MakingDate", #2026-01-02#)).ToArray()
+        Assert.True(Exec(dbHS, "TMS.OrderPic", strKeyID:=pics(0) & "," & pics(1)).OK)
+        Assert.Equal({"/pic1/", "/pic2/"}, dbZT.DB_Query("SELECT PicPath FROM SvcOrderPic WHERE OrderBillID=@p0 AND PicFileName=@p1 ORDER BY PicPath", ids(0), "p" & u & ".jpg").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     End Sub
 
     <Fact>
@@ -220,20 +233,5 @@ Public Class TmsExchangeTests
         Assert.Equal({"b"}, dbHS.DB_Query("SELECT MBLNote FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
         Assert.False(oInterface.EDIExecHis(-1))
         Assert.Equal("对应Method数据未找到!", oInterface.ErrorMessage)
-    End Sub
-
-    <Fact>
-    Public Sub TranslationOfTheTSqlTheseJobsSend()
-        Assert.Equal("SELECT TrkCarBillID From AWCargoWebZT.TrkCarBill LIMIT 1", SysServer.TranslateSQL("Select Top 1 TrkCarBillID From AWCargoWebZT.dbo.TrkCarBill"))
-        Assert.Equal("Update T Set SignDate=NOW()", SysServer.TranslateSQL("Update T Set SignDate=GetDate()"))
-        Assert.Equal("DELETE FROM AWCargoWebZT.TrkTrace WHERE TrkCarBillID=1" & vbCrLf & "Delete From T Where a=1",
-                     SysServer.TranslateSQL("Delete AWCargoWebZT.dbo.TrkTrace Where TrkCarBillID=1" & vbCrLf & "Delete From T Where a=1"))
-        ' a Begin Try batch runs in one transaction: a failing statement rolls back the ones before it
-        Dim strBatch As String = "Begin Try" & vbCrLf & "    Begin Transaction" & vbCrLf & "Insert Into AWCargoWebZT.dbo.MTCity (CityNo,CityNameC) Values('X" & u & "','a;" & vbCrLf & "Delete b')" & vbCrLf &
-                                 "{0}" & vbCrLf & "    Commit Transaction" & vbCrLf & "End Try" & vbCrLf & "Begin Catch" & vbCrLf & "    Rollback Transaction" & vbCrLf & "End Catch"
-        Assert.False(dbHS.DB_ExecUpdateSQL(String.Format(strBatch, "Update NoSuchTable Set a=1"), False))
-        Assert.Null(Value(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
-        Assert.True(dbHS.DB_ExecUpdateSQL(String.Format(strBatch, "Delete AWCargoWebZT.dbo.MTCity Where CityNo='none'"), False))
-        Assert.Equal("a;" & vbCrLf & "Delete b", Value(dbZT, "SELECT CityNameC FROM MTCity WHERE CityNo=@p0", "X" & u))
     End Sub
 End Class

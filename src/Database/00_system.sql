@@ -78,9 +78,9 @@ INSERT INTO SysSystemValue (SystemValueID, SystemValue, SystemValueNote) VALUES
 INSERT INTO SysLoginPara (ParaIdx, ParaValue) VALUES
  (100, 'D01'), (101, 'SYS'), (110, 'WH01');
 
--- flow-number series: 1020 inbound orders, 1023 outbound orders, 1300 transport orders
+-- flow-number series: 1020 inbound orders, 1023 outbound orders, 1300 transport orders, 1310 car bills
 INSERT INTO SysFlowNo (FlowType, FlowPrefix, FlowLength, FlowCurrent) VALUES
- (1020, 'WI', 6, 0), (1023, 'WO', 6, 0), (1300, 'OB', 6, 0);
+ (1020, 'WI', 6, 0), (1023, 'WO', 6, 0), (1300, 'OB', 6, 0), (1310, 'CL', 6, 0);
 
 INSERT INTO MTEmployee (EmployeeNo, EmployeeNameC, MTCustomerNo) VALUES
  ('SYS', '系统操作员', 'C0001');
