@@ -99,6 +99,8 @@ End Class
 Module Program
     ''' <summary>Starts the host: FennozaHost.exe [Database=AWCargoWebHS] [Port=8610]; Enter stops it.</summary>
     Sub Main(ByVal args() As String)
+        ' The culture of the ERP's web service that loads the library: dates the code writes into SQL read as yyyy/M/d.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("zh-CN")
         Dim oSettings As New Specialized.NameValueCollection(System.Configuration.ConfigurationManager.AppSettings)
         For Each strArg As String In args
             Dim arr() As String = strArg.Split("="c)

@@ -116,23 +116,12 @@ Namespace Global.Fennoza.AWSysBase
             s = Regex.Replace(s, "\[?\bdbo\b\]?\.", "", RegexOptions.IgnoreCase)
             s = TranslateTop(s)
             s = Regex.Replace(s, "\bDELETE\s+(?!FROM\b)([\w.]+)\s+WHERE\b", "DELETE FROM $1 WHERE", RegexOptions.IgnoreCase)
-            s = TranslateLocalDate(s)
             s = TranslateStuffForXml(s)
             s = TranslateConvert(s)
             s = TranslateConcat(s)
             s = TranslateOuterJoin(s)
             s = TranslateBackslash(s)
             Return s
-        End Function
-
-        ''' <summary>A date literal written in the machine's own format (VB's Now() in SQL, e.g. '12/15/2026 18:55:12'), which SQL Server reads and MariaDB does not, becomes 'yyyy-MM-dd HH:mm:ss'.</summary>
-        Private Shared Function TranslateLocalDate(ByVal s As String) As String
-            Return Regex.Replace(s, "'(\d{1,4}/\d{1,2}/\d{1,4}(?: \d{1,2}:\d{2}(?::\d{2})?(?: ?[AP]M)?)?)'",
-                Function(m As Match)
-                    Dim d As Date
-                    If Not Date.TryParse(m.Groups(1).Value, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, d) Then Return m.Value
-                    Return "'" & d.ToString("yyyy-MM-dd HH:mm:ss") & "'"
-                End Function)
         End Function
 
         ''' <summary>True for a T-SQL batch "Begin Try / Begin Transaction ... Commit ... End Try / Begin Catch Rollback End Catch".</summary>

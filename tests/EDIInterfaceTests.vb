@@ -1,4 +1,9 @@
 Public Class EDIInterfaceTests
+    ''' <summary>A method with a type row and no Case in EDIExecMethod, which no shipped setting has.</summary>
+    Public Sub New()
+        Server().DB_Exec("INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod) SELECT 101, 'EDI.NoCase' WHERE NOT EXISTS (SELECT 1 FROM SysEDIOpMTType WHERE EDIOpMethod='EDI.NoCase')")
+    End Sub
+
     <Fact>
     Public Sub SetServiceTakesAConnectedServerOnly()
         Assert.True(New EDIInterface().SetService(Server()))

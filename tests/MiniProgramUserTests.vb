@@ -65,7 +65,7 @@ Public Class MiniProgramUserTests
     Public Sub AddUserAddsTheUserOnce()
         Dim oService As SysServer = Server()
         Dim strOpenID As String = Uid()
-        Dim strData As String = "[{""OpenID"":""" & strOpenID & """,""NickName"":""李四"",""Gender"":1,""Mobile"":""13900000001""}]"
+        Dim strData As String = "[{""OpenID"":""" & strOpenID & """,""NickName"":""12/25/2026"",""Gender"":1,""Mobile"":""13900000001""}]"
         Dim oResult As EDIResult = Exec(oService, "API.AddUser", strData)
         Assert.True(oResult.OK)
         Assert.Equal("新增成功", oResult.ErrorMessage)
@@ -74,9 +74,9 @@ Public Class MiniProgramUserTests
         Assert.Equal("已存在用户", oResult.ErrorMessage)
         Dim dt As DataTable = oService.DB_Query("SELECT NickName,Gender,Mobile,CreationTime FROM MP_User WHERE OpenId=@p0", strOpenID)
         Assert.Equal(1, dt.Rows.Count)
-        Assert.Equal("李四", dt.Rows(0)("NickName"))
+        Assert.Equal("12/25/2026", dt.Rows(0)("NickName"))
         Assert.Equal(1, CInt(dt.Rows(0)("Gender")))
-        Assert.Equal(Today, CDate(dt.Rows(0)("CreationTime")).Date)
+        Assert.InRange(CDate(dt.Rows(0)("CreationTime")), Now.AddMinutes(-1), Now)
     End Sub
 
     <Fact>
@@ -100,12 +100,12 @@ Public Class MiniProgramUserTests
     Public Sub UpUserChangesTheNames()
         Dim oService As SysServer = Server()
         Dim strOpenID As String = NewUser(oService)
-        Dim oResult As EDIResult = Exec(oService, "API.UpUser", "{""OpenID"":""" & strOpenID & """,""NickName"":""王师傅"",""RealName"":""王五""}")
+        Dim oResult As EDIResult = Exec(oService, "API.UpUser", "{""OpenID"":""" & strOpenID & """,""NickName"":""王师傅"",""RealName"":""3/4/5""}")
         Assert.True(oResult.OK)
         Assert.Equal("修改用户信息成功！", oResult.ErrorMessage)
         Dim dr As DataRow = oService.DB_Query("SELECT NickName,RealName FROM MP_User WHERE OpenId=@p0", strOpenID).Rows(0)
         Assert.Equal("王师傅", dr("NickName"))
-        Assert.Equal("王五", dr("RealName"))
+        Assert.Equal("3/4/5", dr("RealName"))
     End Sub
 
     <Fact>

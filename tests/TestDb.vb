@@ -5,6 +5,11 @@ Public Module TestDb
     Public Const HS As String = "AWCargoWebHS"
     Public Const ZT As String = "AWCargoWebZT"
 
+    ''' <summary>The tests run in the culture of the web service that loads the library, as the example host does.</summary>
+    Sub New()
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("zh-CN")
+    End Sub
+
     Public Function Server(Optional ByVal strDatabase As String = HS) As SysServer
         Return New SysServer(Host.EDIHost.ConnectionString(strDatabase))
     End Function

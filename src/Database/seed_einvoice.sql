@@ -8,10 +8,10 @@ INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTEDINote) VAL
  (334, 'baiwang.input.invoice.queryinvoicepool', 'http://127.0.0.1:8681/baiwang.input.invoice.queryinvoicepool?request_id=', '进项发票查询'),
  (335, 'ZT.PushInvoice', 'http://127.0.0.1:8681/ZT.PushInvoice', '推送发票信息');
 
--- The seller: the company's own account object 0791, with its tax number.
-INSERT INTO MTObject (ObjectNo, ObjectNameC, TaxCode, RMBBankName, RMBBankCode, EMail3)
- SELECT '0791', '示例物流有限公司', '91310000MA0000791X', '示例银行上海分行', '6222000000000791', '上海市示例路1号'
- WHERE NOT EXISTS (SELECT 1 FROM MTObject WHERE ObjectNo='0791');
+-- The seller: the company's own account object 0791, with its tax number. Its name is the fixed
+-- customer name the order push sends (seed_tms_exchange.sql).
+INSERT INTO MTObject (ObjectNo, ObjectNameC, TaxCode, RMBBankName, RMBBankCode, EMail3) VALUES
+ ('0791', '演示货主集团', '91310000MA0000791X', '示例银行上海分行', '6222000000000791', '上海市示例路1号');
 
 -- Transport tool types of the transport-service detail (SysConst 7000302).
 INSERT IGNORE INTO SysConst (ConvertIdx, ConstValue, Language0) VALUES

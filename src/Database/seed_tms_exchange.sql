@@ -29,9 +29,8 @@ INSERT IGNORE INTO SysMaintainField (MTType, FieldIdx, FieldName) VALUES
  (16, 0, 'MTShipper'), (16, 1, 'ShipperNo'), (16, 3, 'ShipperNameC');
 
 -- The partners under the names the pushes send: the customer 0791 of the car-bill pushes is the
--- order push's fixed customer name, the carrier group its fixed department, the sample carrier the
--- car-bill push's fixed carrier and department.
-INSERT INTO MTObject (ObjectNo, ObjectNameC) VALUES ('0791', '演示货主集团');
+-- order push's fixed customer name (its row is in seed_einvoice.sql), the carrier group its fixed
+-- department, the sample carrier the car-bill push's fixed carrier and department.
 INSERT INTO MTDepartment (DepartmentNo, DepartmentNameC) VALUES ('D-SL', '示例承运集团'), ('D-YL', '样例承运商');
 INSERT INTO MTCarrier (CarrierNo, CarrierNameC) VALUES ('C-YL', '样例承运商');
 INSERT INTO MTShipper (ShipperNo, ShipperNameC) VALUES ('S-01', '示例发货人');
