@@ -151,7 +151,8 @@ Module modTrkCarBill
 
             strSQL &= vbCrLf & "Where"
             strSQL &= vbCrLf & vbTab & "TrkCarBill.TrkCarBillID=" & CLng(Val(lMyTrkCarBillID))
-            objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
+            strSQL &= vbCrLf & vbTab & "And TrkCarBill.DriverMobile=@p0"
+            objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False, G_objService.SB_MyTrim(objTable.Rows(0)("Mobile")))
             oResult.OK = True
             oResult.MainKey = strMyOpenID
             oResult.DataContent = Newtonsoft.Json.JsonConvert.SerializeObject(objTable)
@@ -209,7 +210,7 @@ Module modTrkCarBill
             objOpenID = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
             If Not objOpenID Is Nothing AndAlso G_objService.SB_MyVal(objOpenID.ToString) > 0 Then
                 lMyTrkCarBillID = G_objService.SB_MyVal(objOpenID.ToString)
-                If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) Then
+                If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) OrElse G_objService.SB_MyTrim(objTrkCarBill.DriverMobile) <> G_objService.SB_MyTrim(objTable.Rows(0)("Mobile")) Then
                     oResult.OK = False
                     oResult.MainKey = strMyOpenID
                     oResult.ErrorMessage = "运单数据加载失败！请重新获取数据"
@@ -275,7 +276,17 @@ Module modTrkCarBill
                                 Next
                             End If
                             objTrkTrace.MakeTrace(-1, lMyTrkCarBillID, "微信小程序", -1, FMSTraceEventType.已收货, 1, strAddress, "", decLongitude, decLatitude, Now(), 1, 1)
+                        Else
+                            oResult.OK = False
+                            oResult.MainKey = strMyOpenID
+                            oResult.ErrorMessage = "运单状态保存失败！" & G_objService.ErrorMessage
+                            Exit Function
                         End If
+                    Else
+                        oResult.OK = False
+                        oResult.MainKey = strMyOpenID
+                        oResult.ErrorMessage = "运单节点保存失败！" & objSvcOrderNode.ErrorMessage
+                        Exit Function
                     End If
                 Case 50 '在途
                     If objTrkCarBill.CarBillStatus <> 30 Then
@@ -305,6 +316,11 @@ Module modTrkCarBill
                             Next
                         End If
                         objTrkTrace.MakeTrace(-1, lMyTrkCarBillID, "微信小程序", -1, FMSTraceEventType.已上站, 1, strAddress, "", decLongitude, decLatitude, Now(), 1, 1)
+                    Else
+                        oResult.OK = False
+                        oResult.MainKey = strMyOpenID
+                        oResult.ErrorMessage = "运单状态保存失败！" & G_objService.ErrorMessage
+                        Exit Function
                     End If
                 Case 80 '已到达
                     If objTrkCarBill.CarBillStatus <> 50 Then
@@ -330,6 +346,11 @@ Module modTrkCarBill
                             Next
                         End If
                         objTrkTrace.MakeTrace(-1, lMyTrkCarBillID, "微信小程序", -1, FMSTraceEventType.已到达, -1, strAddress, "", decLongitude, decLatitude, Now(), 1, 1)
+                    Else
+                        oResult.OK = False
+                        oResult.MainKey = strMyOpenID
+                        oResult.ErrorMessage = "运单状态保存失败！" & G_objService.ErrorMessage
+                        Exit Function
                     End If
             End Select
 
@@ -382,7 +403,7 @@ Module modTrkCarBill
             objOpenID = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
             If Not objOpenID Is Nothing AndAlso G_objService.SB_MyVal(objOpenID.ToString) > 0 Then
                 lMyTrkCarBillID = G_objService.SB_MyVal(objOpenID.ToString)
-                If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) Then
+                If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) OrElse G_objService.SB_MyTrim(objTrkCarBill.DriverMobile) <> G_objService.SB_MyTrim(objTable.Rows(0)("Mobile")) Then
                     oResult.OK = False
                     oResult.MainKey = strMyOpenID
                     oResult.ErrorMessage = "运单数据加载失败！请重新获取数据"

@@ -88,6 +88,20 @@ Public Class DriverTripTests
     End Sub
 
     <Fact>
+    Public Sub TripOfAnotherDriverIsNeitherShownNorMovedNorTraced()
+        Dim lTrip As Integer = SeedTrip(5, 1)
+        oService.DB_Exec("UPDATE TrkCarBill SET DriverMobile=@p1 WHERE TrkCarBillID=@p0", lTrip, "other" & strKey)
+        oService.DB_Exec("INSERT INTO SvcOrderNode (OrderBillID,TrkCarBillID) VALUES (-1,@p0)", lTrip)
+        Assert.DoesNotContain("CB" & strKey, Exec(oService, "API.TMSCarBillItem", "", "", strOpenID, CStr(lTrip)).DataContent)
+        For Each oResult As EDIResult In {Trip("API.TMSCarBillStatus", lTrip, ",""Status"":30"), Trip("API.TMSTransAdd", lTrip, ",""TraceNote"":""x""")}
+            Assert.False(oResult.OK)
+            Assert.Equal("运单数据加载失败！请重新获取数据", oResult.ErrorMessage)
+        Next
+        Assert.Equal(5, CInt(Value("SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", lTrip)))
+        Assert.Equal(0L, Value("SELECT COUNT(*) FROM TrkTrace WHERE TrkCarBillID=@p0 OR OrderBillID IN (SELECT OrderBillID FROM TrkTransBill WHERE TrkCarBillID=@p0)", lTrip))
+    End Sub
+
+    <Fact>
     Public Sub TMSTransAddTracesEachOrderAndTheTrip()
         Dim lTrip As Integer = SeedTrip(50, 2)
         Dim oResult As EDIResult = Trip("API.TMSTransAdd", lTrip, ",""TraceNote"":""服务区休息"",""ShowDate"":""2024-03-01 08:00:00""")
