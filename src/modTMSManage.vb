@@ -573,7 +573,10 @@ Module modTMSManage
             Return True
 
         Catch err As Exception
-            Exit Function
+            oResult.OK = False
+            oResult.MainKey = ""
+            oResult.ErrorMessage = "接口API.TMSOrderPick数据异常！" & err.Message
+            Return False
         End Try
 
     End Function

@@ -27,6 +27,11 @@ Module modWMSMonitor
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = strMyOpenID
+                oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
+                Return False
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerName"))
             Dim strCustomerName As String = ""
@@ -264,6 +269,9 @@ Module modWMSMonitor
                 Return True
             End If
         Catch ex As Exception
+            oResult.OK = False
+            oResult.MainKey = ""
+            oResult.ErrorMessage = "接口API.WMSInStockItem数据异常！" & ex.Message
         End Try
         Return False
     End Function
@@ -291,6 +299,11 @@ Module modWMSMonitor
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = strMyOpenID
+                oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
+                Return False
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerName"))
             Dim strCustomerName As String = ""
@@ -532,6 +545,9 @@ Module modWMSMonitor
                 Return True
             End If
         Catch ex As Exception
+            oResult.OK = False
+            oResult.MainKey = ""
+            oResult.ErrorMessage = "接口API.WMSOutStockItem数据异常！" & ex.Message
         End Try
         Return False
     End Function
@@ -559,6 +575,11 @@ Module modWMSMonitor
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = strMyOpenID
+                oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
+                Return False
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerName"))
             Dim strCustomerName As String = ""
@@ -695,6 +716,11 @@ Module modWMSMonitor
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = strMyOpenID
+                oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
+                Return False
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerName"))
             Dim strCustomerName As String = ""
@@ -821,6 +847,11 @@ Module modWMSMonitor
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = strMyOpenID
+                oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
+                Return False
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("OriginalShipper"))
             Dim strOriginalShipper As String = ""

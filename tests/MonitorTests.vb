@@ -166,15 +166,19 @@ Public Class MonitorTests
         ' without a valid contact the warehouse is still listed (old outer join: the condition limits the join only)
         o.DB_Exec("UPDATE MTContact SET ValidFlag=0 WHERE ObjectNo=@p0", s.WH)
         Assert.Equal("仓库路1号", CStr(Data(Exec(o, "API.TMSOrderPick", J("OpenID", s.OpenID, "CarCode", "沪C" & s.T))).Single()("Address")))
+        ' a body cut short is refused with the reason
+        Dim rCut As EDIResult = Exec(o, "API.TMSOrderPick", "{""OpenID"":")
+        Assert.False(rCut.OK)
+        Assert.StartsWith("接口API.TMSOrderPick数据异常！", rCut.ErrorMessage)
     End Sub
 
     <Fact>
     Public Sub WmsInStockListsInboundOrders()
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
-        Dim r = Data(Exec(o, "API.WMSInStock", J("CustomerName", "甲客户" & s.T, "InStockStatus", "0"))).Single()
+        Dim r = Data(Exec(o, "API.WMSInStock", J("OpenID", s.OpenID, "CustomerName", "甲客户" & s.T, "InStockStatus", "0"))).Single()
         Assert.Equal({CStr(s.WmsIn), "bolt,nut", "2023-01-05", "ICAR" & s.T, "WH" & s.T}, {CStr(r("OrderBillID")), CStr(r("InPreItemCargoName")), CStr(r("MakingDate")), CStr(r("TruckCode")), CStr(r("WareHouseNameC"))})
-        Assert.Single(Data(Exec(o, "API.WMSInStock", J("CargoItemName", "nut", "PoCode", "IPO" & s.T))))
-        Assert.Single(Data(Exec(o, "API.WMSInStock", J("page", 1, "pageSize", 1))))
+        Assert.Single(Data(Exec(o, "API.WMSInStock", J("OpenID", s.OpenID, "CargoItemName", "nut", "PoCode", "IPO" & s.T))))
+        Assert.Single(Data(Exec(o, "API.WMSInStock", J("OpenID", s.OpenID, "page", 1, "pageSize", 1))))
     End Sub
 
     <Fact>
@@ -190,9 +194,9 @@ Public Class MonitorTests
     <Fact>
     Public Sub WmsOutStockListsOutboundOrders()
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
-        Dim r = Data(Exec(o, "API.WMSOutStock", J("CustomerName", "乙客户" & s.T, "CargoItemName", "nut"))).Single()
+        Dim r = Data(Exec(o, "API.WMSOutStock", J("OpenID", s.OpenID, "CustomerName", "乙客户" & s.T, "CargoItemName", "nut"))).Single()
         Assert.Equal({CStr(s.WmsOut), "OOB" & s.T, "nut", "OCAR" & s.T}, {CStr(r("OrderBillID")), CStr(r("OrderBillCode")), CStr(r("OutPreItemCargoName")), CStr(r("TruckCode"))})
-        Assert.Single(Data(Exec(o, "API.WMSOutStock", J("page", 1, "pageSize", 1))))
+        Assert.Single(Data(Exec(o, "API.WMSOutStock", J("OpenID", s.OpenID, "page", 1, "pageSize", 1))))
     End Sub
 
     <Fact>
@@ -212,18 +216,18 @@ Public Class MonitorTests
     <Fact>
     Public Sub WmsStockOrderListsTheStockOfEachInboundLine()
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
-        Dim r = Data(Exec(o, "API.WMSStockOrder", J("CustomerName", "甲客户" & s.T))).Single()
+        Dim r = Data(Exec(o, "API.WMSStockOrder", J("OpenID", s.OpenID, "CustomerName", "甲客户" & s.T))).Single()
         Assert.Equal({"WH" & s.T, "螺丝", "中国", "箱", "2", "10", "2", "8", "2"}, {CStr(r("CheckCode")), CStr(r("MaterialNameC")), CStr(r("CountryNameC")), CStr(r("PackageNameC")),
                      CStr(CDec(r("StockQty"))), CStr(CDec(r("Stockweight"))), CStr(CDec(r("BeOutQty"))), CStr(CDec(r("EquippedWeight"))), CStr(CDec(r("EquippedQty")))})
-        Assert.Single(Data(Exec(o, "API.WMSStockOrder", J("page", 1, "pageSize", 1))))
+        Assert.Single(Data(Exec(o, "API.WMSStockOrder", J("OpenID", s.OpenID, "page", 1, "pageSize", 1))))
     End Sub
 
     <Fact>
     Public Sub WmsStockWarehouseListsTheStockByStyle()
         Dim o As SysServer = Server(), s As Seeded = Seed(o)
-        Dim r = Data(Exec(o, "API.WMSStockWarehouse", J("WareHouse", "仓库" & s.T, "PoCode", "PO" & s.T))).Single()
+        Dim r = Data(Exec(o, "API.WMSStockWarehouse", J("OpenID", s.OpenID, "WareHouse", "仓库" & s.T, "PoCode", "PO" & s.T))).Single()
         Assert.Equal({"S1", "2", "10", "8"}, {CStr(r("InItemStyleNo")), CStr(CDec(r("StockQty"))), CStr(CDec(r("StockWeight"))), CStr(CDec(r("EquippedWeight")))})
-        Assert.Single(Data(Exec(o, "API.WMSStockWarehouse", J("page", 1, "pageSize", 1))))
+        Assert.Single(Data(Exec(o, "API.WMSStockWarehouse", J("OpenID", s.OpenID, "page", 1, "pageSize", 1))))
     End Sub
 
     <Fact>
@@ -234,7 +238,7 @@ Public Class MonitorTests
         ' a second line of the same transfer is a row of its own
         o.DB_Exec("INSERT INTO WMSOutPreItem (OrderBillID,OutPreMainID,OutPreItemCargoNo,OutPreItemCargoName) SELECT OrderBillID,OutPreMainID,OutPreItemCargoNo,'washer' FROM WMSOutPreItem WHERE OrderBillID=@p0", s.WmsOut)
         Assert.Equal(2, Data(Exec(o, "API.WMSGoodsTransfer", J("OpenID", s.OpenID, "OriginalShipper", "甲客户" & s.T, "StartTransferDate", "2023-01-09"))).Count())
-        Assert.Single(Data(Exec(o, "API.WMSGoodsTransfer", J("page", 1, "pageSize", 1))))
+        Assert.Single(Data(Exec(o, "API.WMSGoodsTransfer", J("OpenID", s.OpenID, "page", 1, "pageSize", 1))))
     End Sub
 
     <Fact>
@@ -243,5 +247,11 @@ Public Class MonitorTests
         Assert.False(oResult.OK)
         Assert.Equal("获取OpenID数据错误。未查询到用户信息！", oResult.ErrorMessage)
         Assert.Equal("no-such-openid", oResult.MainKey)
+        ' the WMS lists refuse a request that leaves the OpenID out the same way
+        For Each strMethod As String In {"API.WMSInStock", "API.WMSOutStock", "API.WMSStockOrder", "API.WMSStockWarehouse", "API.WMSGoodsTransfer"}
+            oResult = Exec(Server(), strMethod, "{""page"":1}")
+            Assert.False(oResult.OK, strMethod)
+            Assert.Equal("获取OpenID数据错误。未查询到用户信息！", oResult.ErrorMessage)
+        Next
     End Sub
 End Class
