@@ -10,8 +10,8 @@ Module modMP_User
 
     Public Function SubAddUser(ByVal G_objService As SysServer, strMyOpenID As String, strEDI As String, ByRef oResult As EDIResult) As Boolean
         Try
-            strEDI = strEDI.Replace("[", "")
-            strEDI = strEDI.Replace("]", "")
+            strEDI = strEDI.Trim().TrimStart("["c)
+            strEDI = strEDI.TrimEnd("]"c)
             Dim result1 As JObject = JsonConvert.DeserializeObject(strEDI)
             If result1 Is Nothing Then
                 oResult.OK = False
@@ -426,13 +426,13 @@ Module modMP_User
 
             Dim strSqlContent As String = ""
             vValue = result1(SubMakeInKeyWord("ImgName"))
-            Dim strFilePath As String = G_objService.DB_GetSystemValue(10216) & G_objService.SB_MyTrim(vValue.ToString)
-            Dim strFilePath_db As String = G_objService.DB_GetSystemValue(10215) & G_objService.SB_MyTrim(vValue.ToString)
+            Dim strFilePath As String = G_objService.DB_GetSystemValue(10216) & G_objService.SB_MyTrim(vValue)
+            Dim strFilePath_db As String = G_objService.DB_GetSystemValue(10215) & G_objService.SB_MyTrim(vValue)
 
             Dim idimg As String = ""
             Dim aimg As String = ""
 
-            If Not vValue Is Nothing And vValue.ToString <> "" Then
+            If Not vValue Is Nothing AndAlso vValue.ToString <> "" Then
                 If Not SubPathInFolder(G_objService.DB_GetSystemValue(10216) & "", strFilePath) Then
                     oResult.OK = False
                     oResult.MainKey = crctmp
@@ -468,6 +468,11 @@ Module modMP_User
                     oResult.ErrorMessage = "未检测到路径文件！"
                     Return False
                 End If
+            Else
+                oResult.OK = False
+                oResult.MainKey = crctmp
+                oResult.ErrorMessage = "ImgName 不可为空！！"
+                Return False
             End If
 
         Catch ex As Exception
@@ -613,7 +618,9 @@ Module modMP_User
 
             Return True
         Catch ex As Exception
-
+            oResult.OK = False
+            oResult.MainKey = strMyOpenID
+            oResult.ErrorMessage = "接口:API.DriverInfo异常！" & ex.Message
         End Try
     End Function
     Public Function MakeDriverDelete(ByVal G_objService As SysServer, strMyOpenID As String, strMyDriverNo As String, ByRef oResult As EDIResult) As Boolean
@@ -653,7 +660,9 @@ Module modMP_User
             oResult.ErrorMessage = "删除成功！"
             Return True
         Catch ex As Exception
-
+            oResult.OK = False
+            oResult.MainKey = strMyOpenID
+            oResult.ErrorMessage = "接口:API.DriverDelete异常！" & ex.Message
         End Try
     End Function
 
