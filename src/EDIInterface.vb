@@ -486,6 +486,7 @@ Public Class EDIInterface
         End If
 
         myReceive.Method = G_objService.SB_MyTrim(oRS("EDIOpMethod").Value)
+        myReceive.KeyID = G_objService.SB_MyTrim(oRS("HisKey1").Value)
         ' Replays run under the account from system value 10217, not under the original sender.
         ' The carrier lookup in EDIExecMethod therefore uses that account.
         myReceive.ClientNo = G_objService.DB_GetSystemValue(10217)

@@ -305,7 +305,7 @@ Public Class EDIResult
             jtW.WritePropertyName("RetMsg")
             jtW.WriteValue(strErrorMsg)
             jtW.WritePropertyName("RetMsgCode")
-            jtW.WriteValue(strMainKey)
+            jtW.WriteValue(strErrCode)
             jtW.WriteEndObject()
         Else
             If strDataContent = "" Then
@@ -319,7 +319,7 @@ Public Class EDIResult
                 jtW.WritePropertyName("RetMsg")
                 jtW.WriteValue(strErrorMsg)
                 jtW.WritePropertyName("RetMsgCode")
-                jtW.WriteValue(strMainKey)
+                jtW.WriteValue(strErrCode)
                 jtW.WriteEndObject()
             Else
                 jtW.WriteRaw(strDataContent)
@@ -491,10 +491,10 @@ Public Class EDIResult
     Public Function MakeResult_Josn(ByVal G_objService As SysServer, ByVal strJson As String, ByVal lJObject As Integer) As String
         Try
             If lJObject = 1 Then
-                ' Every [ and ] is removed, including any inside string values or nested
-                ' arrays: [{"a":1}] becomes {"a":1}.
-                strJson = strJson.Replace("[", "")
-                strJson = strJson.Replace("]", "")
+                ' A table of one row is sent as that row: [{"a":1}] becomes {"a":1}. Other
+                ' JSON is sent as it is.
+                Dim oArray As Newtonsoft.Json.Linq.JArray = TryCast(Newtonsoft.Json.Linq.JToken.Parse(strJson), Newtonsoft.Json.Linq.JArray)
+                If oArray IsNot Nothing AndAlso oArray.Count = 1 Then strJson = strJson.Trim().Substring(1, strJson.Trim().Length - 2)
             End If
 
             Dim oStringWriter As New System.IO.StringWriter()
@@ -515,7 +515,7 @@ Public Class EDIResult
             strDataContent = strDataContent.Replace("""替换CaogoWeb""", strJson)
             Return bResult
         Catch ex As Exception
-            ' The logged JSON is the text after any bracket removal.
+            ' The logged JSON is the text after a one-row table is unwrapped.
             G_objService.Sys_WriteDebug("EDIResult-MakeLoadResult", ex.Message & " Json=" & strJson)
             Return False
         End Try

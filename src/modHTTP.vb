@@ -129,11 +129,13 @@ Module modHTTP
             Else
                 ByteToPost = System.Text.Encoding.UTF8.GetBytes(strEDI)
             End If
-            httpWebRequest.ContentLength = ByteToPost.Length
-            ' 开始写POST报文
-            Dim requestStream As IO.Stream = httpWebRequest.GetRequestStream()
-            requestStream.Write(ByteToPost, 0, ByteToPost.Length)
-            requestStream.Close()
+            If requestMethod <> "GET" Then
+                httpWebRequest.ContentLength = ByteToPost.Length
+                ' 开始写POST报文
+                Dim requestStream As IO.Stream = httpWebRequest.GetRequestStream()
+                requestStream.Write(ByteToPost, 0, ByteToPost.Length)
+                requestStream.Close()
+            End If
 
             '读返回报文
             Dim httpWebResponse As System.Net.HttpWebResponse = httpWebRequest.GetResponse()
@@ -151,6 +153,8 @@ Module modHTTP
             If httpWebResponse IsNot Nothing Then
                 Dim responseStream As IO.StreamReader = New IO.StreamReader(httpWebResponse.GetResponseStream(), System.Text.Encoding.GetEncoding("UTF-8"))
                 strResponseContent = responseStream.ReadToEnd
+                responseStream.Close()
+                httpWebResponse.Close()
             End If
             oSendResult.DataContent = strResponseContent
             oSendResult.ErrorMessage = strResponseContent
@@ -163,7 +167,7 @@ Module modHTTP
         Try
             Dim requestUri As New Uri(strURL)
 
-            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
             httpWebRequest = DirectCast(System.Net.WebRequest.Create(requestUri), System.Net.HttpWebRequest)
             httpWebRequest.Timeout = 60000

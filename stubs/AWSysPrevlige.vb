@@ -23,7 +23,8 @@ Namespace Global.Fennoza.AWSysPrevlige
 
         ''' <summary>
         ''' Records one exchange: the SysEDIOpMain row of (type, main id) -- a new one when there is no
-        ''' main id -- with its latest status, and a SysEDIOpHis row with the data, the reply and the note.
+        ''' main id -- with its latest status, and a SysEDIOpHis row with the main id as its key (HisKey1, the KeyID
+        ''' that EDIExecHis replays with), the data, the reply and the note.
         ''' </summary>
         Public Sub MakeEDIResult(lEDIOpTypeIdx As Integer, bFlag As Boolean, lStatus As Integer, strMsg As String, lMainID As Integer, lSubID As Integer, strMainKey As String, strHisData As String, strResult As String, strNote As String, lFlag2 As Integer)
             Dim dt As DataTable = G_objService.DB_Query("SELECT EDIOpMainID FROM SysEDIOpMain WHERE EDIType=@p0 AND MainID=@p1 AND MainID>0", lEDIOpTypeIdx, lMainID)
@@ -35,7 +36,7 @@ Namespace Global.Fennoza.AWSysPrevlige
                 lMyID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
             End If
             G_objService.DB_Exec("INSERT INTO SysEDIOpHis (EDIOpMainID,HisResult,HisMsg,HisKey1,HisData,HisResultData,HisNote,HisFlag,HisDate) VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,NOW())",
-                                 lMyID, lStatus, strMsg, strMainKey, strHisData, strResult, strNote, lFlag2)
+                                 lMyID, lStatus, strMsg, lMainID, strHisData, strResult, strNote, lFlag2)
             EDIOpHisID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
         End Sub
         Public Property EDIOpHisID As Integer

@@ -47,6 +47,7 @@ Public Class EInvoiceTests
         Dim oResult As EDIResult = Exec(oService, "baiwang.output.invoice.issue", strKeyID:=CStr(lID))
         Assert.True(oResult.OK)
         Assert.Equal("", oResult.ErrorMessage)
+        Assert.Equal(Net.SecurityProtocolType.Tls12, Net.ServicePointManager.SecurityProtocol)
         Dim dr As DataRow = Invoice(oService, lID)
         Assert.Matches("^\d{20}$", CStr(dr("AccountCode")))
         Assert.InRange(CDate(dr("InvoiceDate")), Now.AddMinutes(-1), Now.AddMinutes(1))

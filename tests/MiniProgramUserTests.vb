@@ -83,9 +83,11 @@ Public Class MiniProgramUserTests
     Public Sub GetUserReturnsTheRow()
         Dim oService As SysServer = Server()
         Dim strOpenID As String = NewUser(oService, "13900000002")
+        oService.DB_Exec("UPDATE MP_User SET NickName='[张三]' WHERE OpenId=@p0", strOpenID)
         Dim oResult As EDIResult = Exec(oService, "API.GetUser", strMainKey:=strOpenID)
         Assert.True(oResult.OK)
         Assert.Equal(strOpenID, CStr(RetData(oResult)("OpenId")))
+        Assert.Equal("[张三]", CStr(RetData(oResult)("NickName")))
         Assert.Equal("13900000002", CStr(RetData(oResult)("Mobile")))
     End Sub
 

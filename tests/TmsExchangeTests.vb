@@ -233,5 +233,11 @@ Public Class TmsExchangeTests
         Assert.Equal({"b"}, dbHS.DB_Query("SELECT MBLNote FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
         Assert.False(oInterface.EDIExecHis(-1))
         Assert.Equal("对应Method数据未找到!", oInterface.ErrorMessage)
+        ' A push is replayed on the record it was made for.
+        Dim lOrder As Integer = SeedOrders(0, False)(0)
+        Assert.False(Exec(dbZT, "TMS.OrderBill", strKeyID:=CStr(lOrder)).OK)
+        Dim oZTInterface As EDIInterface = NewInterface(dbZT)
+        Assert.False(oZTInterface.EDIExecHis(CInt(His(dbZT, 301)("EDIOpHisID"))))
+        Assert.Equal("订单不为受理，不允许推送", oZTInterface.ErrorMessage)
     End Sub
 End Class

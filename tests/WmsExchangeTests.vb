@@ -130,7 +130,7 @@ Public Class WmsExchangeTests
         Dim strFile As String = oHS.DB_GetSystemValue(10210) & CStr(drPic("PicFileName"))
         Assert.Equal(arrPic, IO.File.ReadAllBytes(strFile))
         IO.File.Delete(strFile)
-        Assert.Equal(strCode, LastHis(oHS)("HisKey1"))
+        Assert.Equal(strCode, LastHis(oHS)("MainKey"))
     End Sub
 
     <Fact>
