@@ -241,7 +241,7 @@ Module modTMSCBL
         Catch ex As Exception
             oResult.OK = False
             oResult.ErrorMessage = "json 数据包格式不正确，无法解析。" + ex.Message
-            objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + oResult.ErrorMessage, -1, -1, "", strEDI, "", strBatch, 0)
+            objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + oResult.ErrorMessage, -1, -1, strBatch, strEDI, "", strBatchAll, 0)
             Exit Sub
         End Try
 
@@ -262,7 +262,9 @@ Module modTMSCBL
             strSqlEDI = strSqlEDI + vbCrLf + "Update TrkCargoItem set CargoItemRow='" + strRow.Replace("'", "''") + "' where TrkCargoItemID=" & lngTMSID & ";"
         Next
         If G_objService.DB_ExecUpdateSQL(strSqlEDI, False) = False Then
-            objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + G_objService.ErrorMessage, -1, -1, "", strEDI, "", strBatch, 0)
+            oResult.OK = False
+            oResult.ErrorMessage = G_objService.ErrorMessage
+            objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + G_objService.ErrorMessage, -1, -1, strBatch, strEDI, "", strBatchAll, 0)
             Exit Sub
         End If
 OK0:
@@ -396,7 +398,10 @@ OK0:
         ' CarAirSeaType 2 marks the waybill as confirmed by the customer.
         Dim strSqlEDI = "Update TrkCarBill set CarAirSeaType=2 where TrkCarBillId=" & oResult.MainID & ";"
 
-        G_objService.DB_ExecUpdateSQL(strSqlEDI, False)
+        If Not G_objService.DB_ExecUpdateSQL(strSqlEDI, False) Then
+            oResult.OK = False
+            oResult.ErrorMessage = G_objService.ErrorMessage
+        End If
 OK0:
         objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, IIf(oResult.OK, 1, 0), oEDIOpType.MTEDINote & IIf(oResult.OK, "反馈成功", "反馈失败") & oResult.ErrorMessage, -1, -1, strBatch, strEDI, "", strBatchAll, 0)
     End Sub
@@ -462,6 +467,12 @@ OK0:
             objEDIC.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, False, 0, oEDIOpType.MTEDINote + oResult.ErrorMessage, -1, -1, strBatch, strEDI, "", dtmNow, 0)
             Exit Sub
         End Try
+        ' A code other than 1 is a refusal: info says why, and there are no rows.
+        If G_objService.SB_MyVal(CStr(objReceiveOBJ("code"))) <> 1 Then
+            oResult.OK = False
+            oResult.ErrorMessage = CStr(objReceiveOBJ("info"))
+            GoTo OK0
+        End If
         ' Expected shape: rows[].inStockMxList[] with deliveryNo and deliveryMx{matCode, wagonNum,
         ' signedQuantity}.
         Dim objRows As Newtonsoft.Json.Linq.JArray = objReceiveOBJ("rows")

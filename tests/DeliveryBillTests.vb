@@ -88,6 +88,12 @@ Public Class DeliveryBillTests
         Assert.Equal("token无效: NO-SUCH-TOKEN", oResult.ErrorMessage)
         Assert.Equal("", CStr(CarBill(oService, lCarBill)("CarBillCode")))
         Assert.Equal("客户运单推送行号更新失败token无效: NO-SUCH-TOKEN", CStr(LastHis(oService)("HisMsg")))
+        ' A sign request the API refuses (a date that does not exist) gets code 0, info and no rows.
+        WithApi(Sub() oResult = Exec(oService, "TMS.SignDeliverybill", strKeyID:="2026-02-01", strMainKey:="2026-02-30"))
+        Assert.False(oResult.OK)
+        Assert.Equal("日期格式不正确: 2026-02-01 - 2026-02-30", oResult.ErrorMessage)
+        Assert.Equal(323, CInt(LastHis(oService)("EDIType")))
+        Assert.Equal("客户签收数量反馈失败日期格式不正确: 2026-02-01 - 2026-02-30", CStr(LastHis(oService)("HisMsg")))
     End Sub
 
     <Fact>
