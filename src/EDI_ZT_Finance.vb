@@ -35,7 +35,7 @@ Module EDI_ZT_Finance
         Dim LDoubleTax As Double = G_objService.SB_MyVal(dt_Summary.Rows(0).Item("TotalTaxAmount")) '税金
         Dim LDoubleFeeTax As Double = G_objService.SB_MyVal(dt_Summary.Rows(0).Item("TaxAmount")) '价税
         Dim Invoice_Summary = New With {.gxCode = "01", .businessRangeCode = "", .caption = "", .remark = objMainData.InvoiceNote,
-                                        .amount = LDoubleTax, .tax = LDoubleFeeTax, .taxAmount = LDoubleFee, .corporationCode = "",
+                                        .amount = LDoubleFee, .tax = LDoubleTax, .taxAmount = LDoubleFeeTax, .corporationCode = "",
                                         .corporationName = "", .buyerCode = "", .buyerName = "", .invoiceType = 0}
 
         strSQL = "SELECT"

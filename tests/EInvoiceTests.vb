@@ -112,7 +112,8 @@ Public Class EInvoiceTests
         Dim drHis As DataRow = LastHis(oService)
         Assert.Equal(335, CInt(drHis("EDIType")))
         Assert.Equal(1, CInt(drHis("EDIStatus")))
-        Assert.Contains("""amount"":18.0,""tax"":218.0,""taxAmount"":200.0", CStr(drHis("HisData")))
+        ' amount is the net fee, tax the tax, taxAmount the total with tax (the invoice's 218).
+        Assert.Contains("""amount"":200.0,""tax"":18.0,""taxAmount"":218.0", CStr(drHis("HisData")))
         Assert.Contains("""sourceOrder"":""" & CStr(Invoice(oService, lID)("InvoiceCode")) & """", CStr(drHis("HisResultData")))
     End Sub
 
