@@ -155,11 +155,13 @@ Namespace Global.Fennoza.AWSysBase
             Return lst
         End Function
 
-        ''' <summary>Runs the statements of a Begin Try batch in one transaction; on an error rolls all back and returns False.</summary>
+        ''' <summary>Runs the statements of a Begin Try batch in one transaction; on an error rolls all back and, as SQL Server
+        ''' does, returns False only when the Catch part raises the error again (THROW or RAISERROR).</summary>
         Private Function ExecTryBatch(ByVal strSQL As String) As Boolean
+            Dim arrPart() As String = Regex.Split(strSQL, "\bBEGIN\s+CATCH\b", RegexOptions.IgnoreCase)
             oTrans = oConn.BeginTransaction()
             Try
-                For Each st As String In SplitTryBatch(strSQL)
+                For Each st As String In SplitTryBatch(arrPart(0))
                     DB_Exec(TranslateSQL(st))
                 Next
                 oTrans.Commit()
@@ -168,7 +170,7 @@ Namespace Global.Fennoza.AWSysBase
                 oTrans.Rollback()
                 ErrorMessage = ex.Message
                 Sys_WriteDebug("DB_ExecUpdateSQL", ex.Message & vbCrLf & strSQL)
-                Return False
+                Return arrPart.Length > 1 AndAlso Not Regex.IsMatch(arrPart(1), "\b(THROW|RAISERROR)\b", RegexOptions.IgnoreCase)
             Finally
                 oTrans = Nothing
             End Try

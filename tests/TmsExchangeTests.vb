@@ -137,6 +137,9 @@ Public Class TmsExchangeTests
                 dbHS.DB_Exec("UPDATE SvcOrderBill SET StatusOrderBillType=5 WHERE OrderBillID=@p0", ids(1))
                 ' the HS copy of the ZT order X<u>, on no car bill
                 Ins(dbHS, "SvcOrderBill", "OrderBillCode", "HX" & u, "SubOrderBillCode", "X" & u, "StatusOrderBillType", 7)
+                ' nodes of the car bill and of the order not reached yet: their dates are NULL
+                Ins(dbHS, "SvcOrderNode", "TrkCarBillID", lCar, "OrderNode5PersonNo", "A" & u, "OrderNode5ActualDate", Nothing)
+                Ins(dbHS, "SvcOrderNode", "OrderBillID", ids(1), "OrderNode6PersonNo", "A" & u, "OrderNode6ActualDate", Nothing)
                 strReply = Post(8660, "method=TMS.CarBillArrive&keyid=" & lCar, "")
             End Sub)
         Assert.Contains("""RetStatus"":""1""", strReply)
@@ -146,6 +149,8 @@ Public Class TmsExchangeTests
         Assert.Equal(5, Value(dbZT, "SELECT CarBillStatus FROM TrkCarBill WHERE TrkCarBillID=@p0", lZTCar))
         Assert.Equal({"5", "2"}, {CStr(Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0))), CStr(Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillCode=@p0", "X" & u))})
         Assert.Equal({"1", CStr(lZTCar)}, {CStr(His(dbZT, 308)("HisResult")), CStr(His(dbZT, 308)("MainID"))})
+        Assert.Equal({1, 1}, {CInt(Value(dbZT, "SELECT OrderNode5ActualDate IS NULL FROM SvcOrderNode WHERE TrkCarBillID=@p0", lZTCar)),
+                              CInt(Value(dbZT, "SELECT OrderNode6ActualDate IS NULL FROM SvcOrderNode WHERE OrderBillID=@p0", ids(0)))})
         Assert.Equal(1, His(dbHS, 307)("HisResult"))
         Assert.Equal("运输单CB" & u & " 到站操作，数据已推送至远航", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
     End Sub
@@ -165,7 +170,7 @@ Public Class TmsExchangeTests
     Private Function SeedCarBillCopy(ByVal ids() As Integer) As Integer()
         Dim lCar As Integer = Ins(dbHS, "TrkCarBill", "CarBillFlowNo", "CB" & u, "CarBillStatus", 4)
         Ins(dbHS, "TrkTransBill", "TrkCarBillID", lCar, "OrderBillID", ids(1))
-        Ins(dbHS, "SvcOrderNode", "TrkCarBillID", lCar, "OrderNode2Flag", 1, "OrderNode2PersonNo", "P" & u, "OrderNode2Date", #2026-01-02#)
+        Ins(dbHS, "SvcOrderNode", "TrkCarBillID", lCar, "OrderNode2Flag", 1, "OrderNode2PersonNo", "P" & u, "OrderNode2Date", #2026-01-02#, "OrderNode3ActualDate", Nothing)
         Ins(dbHS, "TrkTrace", "TrkCarBillID", lCar, "TraceNote", "车" & u, "ShowDate", #2026-01-02#)
         Return {lCar, Ins(dbZT, "TrkCarBill", "CarBillCode", "CB" & u, "CarBillStatus", 1)}
     End Function
@@ -174,7 +179,7 @@ Public Class TmsExchangeTests
     Public Sub CarBillDepCopiesTheBillAndItsOrdersIntoZT()
         Dim ids() As Integer = SeedOrders()
         Dim cars() As Integer = SeedCarBillCopy(ids)
-        Ins(dbHS, "SvcOrderNode", "OrderBillID", ids(1), "OrderNode3PersonNo", "N" & u)
+        Ins(dbHS, "SvcOrderNode", "OrderBillID", ids(1), "OrderNode3PersonNo", "N" & u, "OrderNode3ActualDate", Nothing)
         Ins(dbHS, "TrkTrace", "OrderBillID", ids(1), "TraceNote", "单" & u)
         Ins(dbHS, "SysAccLog", "OrderBillID", ids(1), "AccLogType", 5, "OperateNote", "费" & u, "OperateDate", Now)
         Ins(dbHS, "TrkAccident", "OrderBillID", ids(1), "AcdNote", "异常" & u)
@@ -184,11 +189,28 @@ Public Class TmsExchangeTests
         Assert.Equal("P" & u, Value(dbZT, "SELECT OrderNode2PersonNo FROM SvcOrderNode WHERE TrkCarBillID=@p0", cars(1)))
         Assert.Equal("车" & u, Value(dbZT, "SELECT TraceNote FROM TrkTrace WHERE TrkCarBillID=@p0", cars(1)))
         Assert.Equal(3, Value(dbZT, "SELECT StatusOrderBillType FROM SvcOrderBill WHERE OrderBillID=@p0", ids(0)))
+        ' a node date not reached yet (NULL) stays NULL in the copies of the car bill and of the order
+        Assert.Equal({1, 1}, {CInt(Value(dbZT, "SELECT OrderNode3ActualDate IS NULL FROM SvcOrderNode WHERE TrkCarBillID=@p0", cars(1))),
+                              CInt(Value(dbZT, "SELECT OrderNode3ActualDate IS NULL FROM SvcOrderNode WHERE OrderNode3PersonNo=@p0", "N" & u))})
         For Each c In {"SvcOrderNode WHERE OrderNode3PersonNo='N" & u & "'", "TrkTrace WHERE TraceNote='单" & u & "'", "SysAccLog WHERE OperateNote='费" & u & "'",
                        "TrkAccident WHERE AcdNote='异常" & u & "'", "SvcOrderPic WHERE PicFileName='p" & u & ".jpg'"}
             Assert.Equal(ids(0), Value(dbZT, "SELECT OrderBillID FROM " & c))
         Next
         Assert.Equal("运输单CB" & u & " 发车操作，数据已推送至远帆", Value(dbHS, "SELECT OperateNote FROM SysAccLog WHERE OrderBillID=@p0 AND AccLogType=182", ids(1)))
+    End Sub
+
+    ''' <summary>Runs a copy helper of ModTMSCarBill, whose result no job reads, and returns that result.</summary>
+    Private Shared Function CopyHelper(ByVal strName As String, ByVal ParamArray args() As Object) As Boolean
+        Return CBool(GetType(EDIInterface).Assembly.GetType("Fennoza.SysInterface.ModTMSCarBill").GetMethod(strName).Invoke(Nothing, args))
+    End Function
+
+    <Fact>
+    Public Sub CarBillCopyReportsAFailedStatement()
+        Dim cars() As Integer = SeedCarBillCopy(SeedOrders())
+        ' the caller's SQL fails on the key of the ZT car bill: each copy is rolled back and says so
+        Dim strAttSQL As String = "Insert Into AWCargoWebZT.dbo.TrkCarBill (TrkCarBillID) Values(" & cars(1) & ")"
+        Assert.Equal({False, False}, {CopyHelper("MakeEDIUpdateCarBillInfo", dbHS, cars(0), strAttSQL), CopyHelper("MakeEDIUpdateZTCarBillInfo", dbZT, cars(1), strAttSQL)})
+        Assert.Null(Value(dbZT, "SELECT SvcOrderNodeID FROM SvcOrderNode WHERE TrkCarBillID=@p0", cars(1)))
     End Sub
 
     <Fact>
