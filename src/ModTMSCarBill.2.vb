@@ -301,6 +301,7 @@ Partial Module ModTMSCarBill
                 objNode.SetService(G_objService)
                 objNode.MakeEachSave(-1, objCarBill.TrkCarBillID, AWSysPrevlige.SysAccLog.LogType.LTOpCBNew, Now(), "")
 
+                Dim bLoadFailed As Boolean = False
                 If Not oJArray Is Nothing Then  '如有配载
                     ' Items are read back by position, counting from 1, from the parallel lists
                     ' built above.
@@ -312,9 +313,11 @@ Partial Module ModTMSCarBill
                         Dim decIVol As Decimal = CDec(G_objService.SB_SeperateGetItem(strTrkVolListWill, i, ","))
 
                         ' A return of 0 means the loading failed. The error is logged and recorded
-                        ' in oResult, and the remaining items are still processed.
+                        ' in oResult, the remaining items are still processed, and the function
+                        ' returns False.
                         If objCarBill.SubMakeCarStockItem(objCarBill.TrkCarBillID, lTrkStockItemID, decIQty, decIWT, decIVol) = 0 Then
                             G_objService.Sys_WriteDebug(" 运单配载错误", objCarBill.ErrorMessage)
+                            bLoadFailed = True
 
                             oResult.OK = False
                             oResult.MainKey = objCarBill.CarBillFlowNo
@@ -369,6 +372,7 @@ Partial Module ModTMSCarBill
                 Else
                     Return False
                 End If
+                If bLoadFailed Then Return False
 
                 oResult.OK = True
                 oResult.ErrorMessage = "导入数据成功！"

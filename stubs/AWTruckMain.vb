@@ -57,13 +57,18 @@ Namespace Global.Fennoza.AWTruckMain
         ''' <summary>
         ''' Loads stock item lTrkStockItemID onto car bill lTrkCarBillID: the TrkTransBill of the bill and the
         ''' stock's order (made when missing), a TrkTransItem with the amounts, an outgoing TrkStockDetail
-        ''' (StockDtlInOutType 1), and the amounts added to the item's Out columns. Returns the TrkTransItemID, 0 on failure.
+        ''' (StockDtlInOutType 1), and the amounts added to the item's Out columns. Returns the TrkTransItemID, 0 on failure
+        ''' (also when the item has less weight left in stock than decWT).
         ''' </summary>
         Public Function SubMakeCarStockItem(lTrkCarBillID As Integer, lTrkStockItemID As Integer, decQty As Decimal, decWT As Decimal, decVol As Decimal) As Integer
             Try
-                Dim dt As DataTable = G_objService.DB_Query("SELECT TrkStockItem.TrkCargoItemID,TrkStock.OrderBillID FROM TrkStockItem JOIN TrkStock ON TrkStockItem.TrkStockID=TrkStock.TrkStockID WHERE TrkStockItemID=@p0", lTrkStockItemID)
+                Dim dt As DataTable = G_objService.DB_Query("SELECT TrkStockItem.TrkCargoItemID,TrkStock.OrderBillID,StockItemInWT-StockItemOutWT AS LeftWT FROM TrkStockItem JOIN TrkStock ON TrkStockItem.TrkStockID=TrkStock.TrkStockID WHERE TrkStockItemID=@p0", lTrkStockItemID)
                 If dt.Rows.Count = 0 Then
                     ErrorMessage = "TrkStockItem " & lTrkStockItemID & " not found"
+                    Return 0
+                End If
+                If CDec(dt.Rows(0)("LeftWT")) < decWT Then
+                    ErrorMessage = "TrkStockItem " & lTrkStockItemID & " has " & CDec(dt.Rows(0)("LeftWT")) & " left"
                     Return 0
                 End If
                 Dim lOrderBillID As Integer = CInt(dt.Rows(0)("OrderBillID"))

@@ -122,6 +122,16 @@ Public Class TmsExchangeTests
     End Sub
 
     <Fact>
+    Public Sub CarBillReceiveReportsALoadingThatFails()
+        SeedCarBill(SeedOrders())
+        ' two loadings of 30 from the ZT stock of 50: the second one fails
+        Dim strItem As String = "{""SubOrderBillCode"":""ZT" & u & """,""TrkCargoName"":""货" & u & """,""CargoItemStyleNo"":""S1"",""TransItemQty"":1,""TransItemWT"":30,""TransItemVol"":1}"
+        Dim oResult As EDIResult = Exec(dbZT, "TMS.CarBillReceive", "{""CarBillFlowNo"":""CR" & u & """,""TrkTransBillItem"":[" & strItem & "," & strItem & "]}")
+        Assert.Equal({"False", "0"}, {CStr(oResult.OK), CStr(His(dbZT, 304)("HisResult"))})
+        Assert.Contains("left", oResult.ErrorMessage)
+    End Sub
+
+    <Fact>
     Public Sub CarBillArrivePushIsBookedOnZT()
         Dim ids() As Integer = SeedOrders()
         Dim lCar As Integer = SeedCarBill(ids)
