@@ -604,30 +604,42 @@ Module ModTMSOrderBill
                 End If
             Next
 
-            ' 删除老的明细货物
-            If lstCargoItem.Count > 0 Then
-                If lOrderBillID > 0 Then
-                    ' 清掉老的明细
-                    Dim strSQL1 As String = "Select TrkCargoItemID,CargoItemGetQty From TrkCargoItem Where OrderBillID=" & lOrderBillID
-                    Dim Rdo As New ADODB.Recordset
-                    G_objService.DB_GetRecordSet(Rdo, strSQL1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly, -1)
-                    Dim objTrkCargoItem As New AWTruckMain.TrkCargoItem
-                    objTrkCargoItem.SetService(G_objService)
-                    If Rdo.EOF = False Then
-                        Do While Rdo.EOF = False
-                            If objTrkCargoItem.Delete(G_objService.SB_MyVal(Rdo.Fields("TrkCargoItemID").Value)) = False Then
-                                G_objService.Sys_WriteDebug("OrderBill Delete TrkCargoItem Error", objTrkCargoItem.ErrorMessage & " OrderBillID=" & lOrderBillID & " TrkCargoItemID=" & G_objService.SB_MyVal(Rdo.Fields("TrkCargoItemID").Value))
-                            End If
-                            Rdo.MoveNext()
-                        Loop
-                    End If
-
+            ' An order with a line already shipped from is not imported again: its lines stay.
+            If lstCargoItem.Count > 0 And lOrderBillID > 0 Then
+                If G_objService.DB_ExecSelectSQLTable("Select TrkCargoItemID From TrkCargoItem Where CargoItemGetQty>0 And OrderBillID=@p0", False, lOrderBillID).Rows.Count > 0 Then
+                    With oResult
+                        .OK = False
+                        .MainKey = objOrderBill.Obj_OrderBill.SubOrderBillCode
+                        .ErrorMessage = "示例承运集团订单已被出库，不允许再次传输！"
+                    End With
+                    Return False
                 End If
             End If
 
-            ' Deletion of old lines has already run by now. The new lines are written only after
-            ' the order itself saves, because they need its OrderBillID.
+            ' The order is saved first: the new lines need its OrderBillID, and the old lines are
+            ' deleted only once it has saved, so a failed save leaves them in place.
             If objOrderBill.SaveToDB() = True Then
+                ' 删除老的明细货物
+                If lstCargoItem.Count > 0 Then
+                    If lOrderBillID > 0 Then
+                        ' 清掉老的明细
+                        Dim strSQL1 As String = "Select TrkCargoItemID,CargoItemGetQty From TrkCargoItem Where OrderBillID=" & lOrderBillID
+                        Dim Rdo As New ADODB.Recordset
+                        G_objService.DB_GetRecordSet(Rdo, strSQL1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly, -1)
+                        Dim objTrkCargoItem As New AWTruckMain.TrkCargoItem
+                        objTrkCargoItem.SetService(G_objService)
+                        If Rdo.EOF = False Then
+                            Do While Rdo.EOF = False
+                                If objTrkCargoItem.Delete(G_objService.SB_MyVal(Rdo.Fields("TrkCargoItemID").Value)) = False Then
+                                    G_objService.Sys_WriteDebug("OrderBill Delete TrkCargoItem Error", objTrkCargoItem.ErrorMessage & " OrderBillID=" & lOrderBillID & " TrkCargoItemID=" & G_objService.SB_MyVal(Rdo.Fields("TrkCargoItemID").Value))
+                                End If
+                                Rdo.MoveNext()
+                            Loop
+                        End If
+
+                    End If
+                End If
+
                 Dim oSvcOrderNode As New AWTruckMain.SvcOrderNode
                 oSvcOrderNode.SetService(G_objService)
                 ' Runs only after a successful save, new or updated, and before the cargo lines

@@ -98,6 +98,18 @@ Public Class TmsExchangeTests
     End Sub
 
     <Fact>
+    Public Sub OrderBillReceiveOfAShippedOrderIsRefused()
+        Ins(dbHS, "MTMaterial", "MaterialNo", "M" & u, "MaterialBarCode", "BC" & u, "MaterialNameC", "物料" & u)
+        Dim strJson As String = "{""OrderBillCode"":""ZT" & u & """,""CustomerNo"":""演示货主集团"",""TrkCargoItem"":[{""MaterialBarCode"":""BC" & u & """,""CargoItemQty"":3}]}"
+        Assert.True(Exec(dbHS, "TMS.OrderBillReceive", strJson).OK)
+        Dim lHS As Integer = CInt(Value(dbHS, "SELECT OrderBillID FROM SvcOrderBill WHERE SubOrderBillCode=@p0", "ZT" & u))
+        ' once a line has been shipped from, the order is not imported again and keeps its lines
+        dbHS.DB_Exec("UPDATE TrkCargoItem SET CargoItemGetQty=1 WHERE OrderBillID=@p0", lHS)
+        Assert.False(Exec(dbHS, "TMS.OrderBillReceive", strJson).OK)
+        Assert.Equal({"1.0000"}, dbHS.DB_Query("SELECT CargoItemGetQty FROM TrkCargoItem WHERE OrderBillID=@p0", lHS).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
     Public Sub CarBillPushIsLoadedOnZT()
         Dim ids() As Integer = SeedOrders()
         Dim lCar As Integer = SeedCarBill(ids)
