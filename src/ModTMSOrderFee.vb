@@ -537,13 +537,12 @@ Module ModTMSOrderFee
 
                         ' Both inserts have already run by the time this is checked, and an ID of
                         ' zero or less counts as failure. If only one insert returned an ID, the
-                        ' row it created stays in the partner database unlinked and the function
-                        ' returns False. Nothing in this function removes that row.
+                        ' row it created is removed again below and the function returns False.
                         If lInsertOrderFeeID > 0 And lInsertAccountID > 0 Then
                             '再更新AccountID
                             strSQL = "Update AWCargoWebZT.dbo.SvcOrderFee Set AccountID=" & lInsertAccountID & " Where OrderFeeID=" & lInsertOrderFeeID
                             ' The log entry is written only after the link succeeds. If the update
-                            ' fails, the function returns False with both rows already inserted.
+                            ' fails, both rows are removed again below and the function returns False.
                             If G_objService.DB_ExecUpdateSQL(strSQL, False) Then
                                 ' 新增操作日志
                                 Dim objAccLog As New Fennoza.AWSysPrevlige.SysAccLog
@@ -565,6 +564,10 @@ Module ModTMSOrderFee
                         Else
 
                         End If
+                        ' A copy that did not complete is removed again, so a retry does not
+                        ' leave a second, unlinked fee or account in the partner database.
+                        If Not isSuccess And lInsertOrderFeeID > 0 Then G_objService.DB_ExecSelectSQLTable("Delete AWCargoWebZT.dbo.SvcOrderFee Where OrderFeeID=@p0", False, lInsertOrderFeeID)
+                        If Not isSuccess And lInsertAccountID > 0 Then G_objService.DB_ExecSelectSQLTable("Delete AWCargoWebZT.dbo.SvcAccount Where AccountID=@p0", False, lInsertAccountID)
                     Else
 
                     End If
