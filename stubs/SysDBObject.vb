@@ -91,12 +91,14 @@ Namespace Global.Fennoza.AWSysBase
                     lstValues.Add(lMyID)
                 End If
                 If Not KeyIsIdentity Then G_objService.DB_Exec("DELETE FROM " & TableName & " WHERE " & KeyName & "=@p0", lMyID)
+                ' As on SQL Server, a value too long or too large for its column fails the save (MariaDB would cut it).
+                Const strStrict As String = "SET STATEMENT sql_mode='MSSQL,STRICT_ALL_TABLES' FOR "
                 If lMyID > 0 AndAlso KeyIsIdentity Then
                     Dim strSet As String = String.Join(",", lstNames.Select(Function(n, i) n & "=@p" & i))
                     lstValues.Add(lMyID)
-                    G_objService.DB_Exec("UPDATE " & TableName & " SET " & strSet & " WHERE " & KeyName & "=@p" & lstNames.Count, lstValues.ToArray())
+                    G_objService.DB_Exec(strStrict & "UPDATE " & TableName & " SET " & strSet & " WHERE " & KeyName & "=@p" & lstNames.Count, lstValues.ToArray())
                 Else
-                    G_objService.DB_Exec("INSERT INTO " & TableName & " (" & String.Join(",", lstNames) & ") VALUES (" &
+                    G_objService.DB_Exec(strStrict & "INSERT INTO " & TableName & " (" & String.Join(",", lstNames) & ") VALUES (" &
                                          String.Join(",", lstNames.Select(Function(n, i) "@p" & i)) & ")", lstValues.ToArray())
                     If KeyIsIdentity Then lMyID = CInt(G_objService.DB_Query("SELECT LAST_INSERT_ID()").Rows(0)(0))
                     If pKey IsNot Nothing Then pKey.SetValue(Me, lMyID)
