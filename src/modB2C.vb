@@ -322,7 +322,11 @@ Module modB2C
                         ' Links the line to the header just saved; lines are written only after
                         ' the header save returned True.
                         oItem.ExpressID = oExpress.ExpressID
-                        oItem.SaveToDB()
+                        If oItem.SaveToDB() = False Then
+                            oResult.OK = False
+                            oResult.ErrorMessage = oItem.ErrorMessage
+                            Return False
+                        End If
                     Next i
                 End If
                 ' Runs once, after all goods lines are saved under the new ID, so it sees the

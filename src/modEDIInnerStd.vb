@@ -415,7 +415,11 @@ Module modEDIInnerStd
                     For iX = 0 To oLst.Count - 1
                         oPreItem = CType(oLst(iX), WMSInPreItem)
                         oPreItem.OrderBillID = oSvcWholeBill.Obj_OrderBill.OrderBillID
-                        oPreItem.SaveToDB()
+                        If Not oPreItem.SaveToDB() Then
+                            oResult.OK = False
+                            oResult.ErrorMessage = oPreItem.ErrorMessage
+                            Return False
+                        End If
                     Next
                 End If
                 oResult.OK = True
@@ -936,7 +940,11 @@ Module modEDIInnerStd
                     For iX = 0 To oLst.Count - 1
                         oItem = CType(oLst(iX), TrkCargoItem)
                         oItem.OrderBillID = oSvcWholeBill.Obj_OrderBill.OrderBillID
-                        oItem.SaveToDB()
+                        If Not oItem.SaveToDB() Then
+                            oResult.OK = False
+                            oResult.ErrorMessage = oItem.ErrorMessage
+                            Return False
+                        End If
                     Next
                 End If
                 oResult.OK = True

@@ -548,7 +548,12 @@ Module modWMSIn
                     For iIdx = 0 To listAws.Count - 1
                         objWMSItemCargoSvc = listAws(iIdx)
                         objWMSItemCargoSvc.OrderBillID = objOrderBillSvc.Obj_OrderBill.OrderBillID
-                        objWMSItemCargoSvc.SaveToDB()
+                        If Not objWMSItemCargoSvc.SaveToDB Then
+                            oResult.OK = False
+                            oResult.ErrorMessage = objWMSItemCargoSvc.ErrorMessage
+                            SubEDI_WMSImpOBLIn = False
+                            Exit Function
+                        End If
                     Next
                 End If
 

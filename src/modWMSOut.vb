@@ -386,7 +386,12 @@ Module modWMSOut
                     For iItemIdx = 0 To arrItems.Count - 1
                         MyWMSOutPreItem = arrItems.Item(iItemIdx)
                         MyWMSOutPreItem.OrderBillID = objCBLWholeBill.Obj_OrderBill.OrderBillID
-                        MyWMSOutPreItem.SaveToDB()
+                        If MyWMSOutPreItem.SaveToDB() = False Then
+                            oResult.OK = False
+                            oResult.ErrorMessage = MyWMSOutPreItem.ErrorMessage
+                            SubEDI_WMSImpOBLOut = False
+                            Exit Function
+                        End If
                     Next
                 End If
                 oResult.OK = True
@@ -754,9 +759,9 @@ Module modWMSOut
                                         objCBLWholeBill.ObjStatus = SysConst.SysObjStatusConstants.SysObj_New
                                         objCBLWholeBill.SaveToDB()
                                         lOrderBillID = objCBLWholeBill.Obj_OrderBill.OrderBillID
-                                        ' strOrderBillID is reset only when a new order is
-                                        ' created. It collects item codes that did not resolve to
-                                        ' a cargo number, and they are added to MBLNote at 704.
+                                        ' strOrderBillID holds the item code that did not resolve
+                                        ' to a cargo number; it is added to MBLNote after the
+                                        ' item's save and then emptied.
                                         strOrderBillID = ""
                                         ' Each new ID is appended after a comma, giving ",101,102"
                                         ' for two new orders. Any segment that does not parse to a
@@ -803,6 +808,7 @@ Module modWMSOut
 
                                         If strOrderBillID <> "" Then
                                             G_objService.DB_ExecUpdateSQL("Update SvcOrderBill Set MBLNote=MBLNote + '" & Replace(strOrderBillID, "'", "''") & "' Where OrderBillID=" & CStr(lOrderBillID), False)
+                                            strOrderBillID = ""
                                         End If
                                     Else
                                         Dim objOutPreItem As New WMSOutPreItem
@@ -851,9 +857,9 @@ Module modWMSOut
                                         ' only the last order handled.
                                         lInMainID = MyWMSFunMain.MakeOBLInMain(objCBLWholeBill.Obj_OrderBill.OrderBillID, False, False, False)
                                         If lInMainID <= 0 Then
-                                            G_objService.Sys_WriteDebug("入库订单生成实际入库失败！", "客户编号：" & objCBLWholeBill.Obj_Customer.CustomerCode & ",错误原因：" & objCBLWholeBill.ErrorMessage)
+                                            G_objService.Sys_WriteDebug("入库订单生成实际入库失败！", "客户编号：" & objCBLWholeBill.Obj_Customer.CustomerCode & ",错误原因：" & MyWMSFunMain.ErrorMessage)
                                             oResult.OK = False
-                                            oResult.ErrorMessage = objCBLWholeBill.ErrorMessage
+                                            oResult.ErrorMessage = MyWMSFunMain.ErrorMessage
                                         Else
                                             G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入入库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, objCBLWholeBill.Obj_OrderBill.OrderBillID)
                                             oResult.OK = True
@@ -866,9 +872,9 @@ Module modWMSOut
                                         Dim lOutMainID As Integer
                                         lOutMainID = MyWMSFunMain.MakeOBLOutPreMain(0, objCBLWholeBill.Obj_OrderBill.OrderBillID)
                                         If lOutMainID <= 0 Then
-                                            G_objService.Sys_WriteDebug("生成出库计划失败", "客户编号：" & objCBLWholeBill.Obj_Customer.CustomerCode & ",错误原因：" & objCBLWholeBill.ErrorMessage)
+                                            G_objService.Sys_WriteDebug("生成出库计划失败", "客户编号：" & objCBLWholeBill.Obj_Customer.CustomerCode & ",错误原因：" & MyWMSFunMain.ErrorMessage)
                                             oResult.OK = False
-                                            oResult.ErrorMessage = objCBLWholeBill.ErrorMessage
+                                            oResult.ErrorMessage = MyWMSFunMain.ErrorMessage
                                         Else
                                             G_MakeLogB2C(G_objService, SysLogType.Log_B2C_Express, "导入出库订单" & objCBLWholeBill.Obj_Customer.CustomerCode & "成功！", -1, -1, objCBLWholeBill.Obj_OrderBill.OrderBillID)
                                             oResult.OK = True

@@ -170,12 +170,14 @@ Module modWMSOutSource
                             End If
                             ' Every item is checked before any item is saved. One item with no
                             ' cargo number, or with no pre-advised match, therefore rejects the
-                            ' message with none of its items saved.
+                            ' message with none of its items saved, and removes the inbound main
+                            ' made above.
                             For k = 0 To arryItems.Count - 1
                                 objInItem = arryItems(k)
                                 If objInItem.InItemCargoNo.Length = 0 Then
                                     oResult.OK = False
                                     oResult.ErrorMessage = "商品" & objInItem.InItemCargoName & "编号不能为空！"
+                                    objInMain.Delete(lInMainId)
                                     ' This return comes before the final MakeEDIResult, so the
                                     ' outcome is reported through oResult only. The same holds for
                                     ' the other early returns in this function.
@@ -188,6 +190,7 @@ Module modWMSOutSource
                                 If rs.EOF Then
                                     oResult.OK = False
                                     oResult.ErrorMessage = "PO：" & objInMain.CustomerCode & "下没有此商品：" & objInItem.InItemCargoName & "！"
+                                    objInMain.Delete(lInMainId)
                                     Return False
                                 End If
                             Next
@@ -198,7 +201,11 @@ Module modWMSOutSource
                                     objInItem = arryItems(k)
                                     objInItem.InMainID = lInMainId
                                     objInItem.OrderBillID = lOBLID
-                                    objInItem.SaveToDB()
+                                    If Not objInItem.SaveToDB() Then
+                                        oResult.OK = False
+                                        oResult.ErrorMessage = strOrderCode & "收货失败！" & objInItem.ErrorMessage
+                                        Return False
+                                    End If
                                 Next
                             End If
                             ' Pallet default locations are assigned only after all items are
@@ -216,7 +223,7 @@ Module modWMSOutSource
                         End If
                     Else
                         oResult.OK = False
-                        oResult.ErrorMessage = strOrderCode & "收货失败！" & objInMain.ErrorMessage
+                        oResult.ErrorMessage = strOrderCode & "收货失败！" & objFun.ErrorMessage
                         Return False
                     End If
                 Else

@@ -127,6 +127,7 @@ Module modWMSStock
                         oMaterial.LoadFromDB(strCargoNo)
                         oWMSMTPackage.LoadFromDB(oMaterial.WMSPackageID)
                     Else
+                        oMaterial.ClearData() : oWMSMTPackage.ClearData()
                         oMaterial.ObjStatus = SysObjStatusConstants.conObjStatus_Add
                         oWMSMTPackage.ObjStatus = SysObjStatusConstants.conObjStatus_Add
                         oMaterial.MaterialNo = G_objService.SB_GetNextIndex("MTMaterial", "MaterialNo", "", "000001")
@@ -184,6 +185,10 @@ Module modWMSStock
                             SubEDI_WMSImpMateril = False : Exit Function
                         End If
 
+                    Else
+                        oResult.OK = False
+                        oResult.ErrorMessage = oWMSMTPackage.ErrorMessage
+                        SubEDI_WMSImpMateril = False : Exit Function
                     End If
                     modSysLog.G_MakeLogB2C(G_objService, modSysLog.SysLogType.Log_MT_Maintain, "导入物料信息" & strNodeValue & "成功！", CInt(oMaterial.MaterialNo), -1, -1)
 

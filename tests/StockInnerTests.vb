@@ -119,6 +119,29 @@ Public Class StockInnerTests
         Assert.Equal("订单号E" & u & "已经存在！", oResult.ErrorMessage)
     End Sub
 
+    <Theory>
+    <InlineData("B2C.ImpExpress", "OutPreItemNote")>
+    <InlineData("Inner.WMSImpOBLIn", "InPreItemNote")>
+    <InlineData("Inner.TMSImpOBL", "CargoItemNote")>
+    Public Sub ImportRefusesAnOrderWhoseLineCannotBeSaved(ByVal strMethod As String, ByVal strColumn As String)
+        Dim oService As SysServer = Server(), u As String = Uniq()
+        Dim strJson As String = "{""CustomerNo"":""C10A"",""WareHouseNo"":""WH01"",""OrderCode"":""L" & u & """,""CgoItems"":[{""CgoNo"":""M1"",""CgoQty"":""1""}," &
+            "{""CgoNo"":""M2"",""CgoQty"":""1"",""CgoNote"":""" & New String("n"c, 600) & """}]}"
+        Dim oResult As EDIResult = Exec(oService, strMethod, strJson)
+        Assert.False(oResult.OK)
+        Assert.Contains(strColumn, oResult.ErrorMessage)
+        Assert.Equal(0, CInt(LastHis(oService)("HisResult")))
+    End Sub
+
+    <Fact>
+    Public Sub MaterialWhosePackageCannotBeSavedIsRefused()
+        Dim oService As SysServer = Server(), u As String = "MAT" & Uniq()
+        Dim oResult As EDIResult = Exec(oService, "WMS.ImpMateril", "<xsd:schema xmlns:xsd=""http://www.w3.org/2001/XMLSchema""><MATMAS05><IDOC><E1MARAM><MATNR>" & u &
+            "</MATNR><MEINS>" & New String("C"c, 120) & "</MEINS></E1MARAM></IDOC></MATMAS05></xsd:schema>")
+        Assert.False(oResult.OK)
+        Assert.Contains("PackageStyle", oResult.ErrorMessage)
+    End Sub
+
     <Fact>
     Public Sub TMS2WMSInCarriesTheOrderIntoTheInboundPlanOnce()
         Dim oHS As SysServer = Server(HS), oZT As SysServer = Server(ZT), u As String = Uniq()

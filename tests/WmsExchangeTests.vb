@@ -77,6 +77,21 @@ Public Class WmsExchangeTests
     End Sub
 
     <Fact>
+    Public Sub OSImpReceivedThatFailsLeavesNoEmptyReceiptAndSaysWhy()
+        Dim strCode As String = NewKey("RCV"), strCargo As String = NewMaterial()
+        Dim lOrder As Integer = NewOrder(oHS, 200, NewKey("B"), strCode)
+        oHS.DB_Exec("INSERT INTO WMSInPreItem (OrderBillID,InPreItemCargoNo,InPreItemQty) VALUES (@p0,@p1,4)", lOrder, strCargo)
+        For Each strItem As String In {"{""CgoName"":""纸箱""}", "{""CgoNo"":""" & strCargo & """,""CgoMatch1No"":""L9""}"}
+            Assert.False(Exec(oHS, "WMS.OSImpReceived", "{""OrderCode"":""" & strCode & """,""CgoItems"":[" & strItem & "]}").OK)
+        Next
+        Assert.Equal(0, CInt(Value(oHS, "SELECT COUNT(*) FROM WMSInMain WHERE OrderBillID=@p0", lOrder)))
+        ' A note longer than its column: the line is not saved, and the receipt says so.
+        Dim oResult As EDIResult = Exec(oHS, "WMS.OSImpReceived", "{""OrderCode"":""" & strCode & """,""CgoItems"":[{""CgoNo"":""" & strCargo & """,""CgoNote"":""" & New String("n"c, 600) & """}]}")
+        Assert.False(oResult.OK)
+        Assert.StartsWith(strCode & "收货失败！", oResult.ErrorMessage)
+    End Sub
+
+    <Fact>
     Public Sub OSExpOBLOutCarriesTheOutboundOrderToImpOBLOut()
         Dim strBill As String = NewKey("OSO"), strCargo As String = NewMaterial()
         Dim lID As Integer = NewOrder(oHS, 250, strBill, NewKey("C"))
@@ -140,7 +155,7 @@ Public Class WmsExchangeTests
             "</SMBLN><SMBLP>1</SMBLP><MATNR>000{2}</MATNR><CHARG>0007</CHARG><ERFMG>{3}</ERFMG><ERFME>PC</ERFME></E1MBXYI>"
         Dim strXML As String = "<WMMBID02><IDOC><E1MBXYH><BUDAT>2026-01-15</BUDAT><BKTXT>2026-01-16</BKTXT>" &
             String.Format(strItem, "301", "S", strCargo, 6) & String.Format(strItem, "301", "S", strUnknown, 1) &
-            String.Format(strItem, "302", "H", strCargo, 2) & "</E1MBXYH></IDOC></WMMBID02>"
+            String.Format(strItem, "301", "S", strCargo, 1) & String.Format(strItem, "302", "H", strCargo, 2) & "</E1MBXYH></IDOC></WMMBID02>"
 
         Dim oResult As EDIResult = Exec(oZT, "WMS.ImpOBLInOut", strXML)
         Assert.True(oResult.OK, oResult.ErrorMessage)
@@ -149,7 +164,7 @@ Public Class WmsExchangeTests
         Assert.Equal(2, dtOrders.Rows.Count)
         Assert.Equal("2026-01-16/" & strUnknown, dtOrders.Rows(0)("MBLNote"))
         Assert.Equal(1, CInt(Value(oZT, "SELECT COUNT(*) FROM SysAccLog WHERE OrderBillID=@p0 AND B2CExpressID=-1", dtOrders.Rows(0)("OrderBillID"))))
-        Assert.Equal(7D, CDec(Value(oZT, "SELECT SUM(i.InItemQty) FROM WMSInMain m JOIN WMSInItem i ON i.InMainID=m.InMainID WHERE m.OrderBillID=@p0", dtOrders.Rows(0)("OrderBillID"))))
+        Assert.Equal(8D, CDec(Value(oZT, "SELECT SUM(i.InItemQty) FROM WMSInMain m JOIN WMSInItem i ON i.InMainID=m.InMainID WHERE m.OrderBillID=@p0", dtOrders.Rows(0)("OrderBillID"))))
         Assert.Equal(2D, CDec(Value(oZT, "SELECT i.OutPreItemQty FROM WMSOutPreMain m JOIN WMSOutPreItem i ON i.OutPreMainID=m.OutPreMainID WHERE m.OrderBillID=@p0 AND i.OutPreItemCargoNo=@p1 AND i.OutPreItemMatch1No='7'", dtOrders.Rows(1)("OrderBillID"), strCargo)))
     End Sub
 
@@ -178,6 +193,18 @@ Public Class WmsExchangeTests
         oResult = Exec(oZT, strMethod, strJson)
         Assert.False(oResult.OK)
         Assert.Equal("订单号" & strCode & "已经存在！", oResult.ErrorMessage)
+        Assert.Equal(0, CInt(LastHis(oZT)("HisResult")))
+    End Sub
+
+    <Theory>
+    <InlineData("WMS.ImpOBLIn", "InPreItemNote")>
+    <InlineData("WMS.ImpOBLOut", "OutPreItemNote")>
+    Public Sub ReceiveRefusesAnOrderWhoseLineCannotBeSaved(ByVal strMethod As String, ByVal strColumn As String)
+        Dim strJson As String = "{""WareHouseNo"":""Example Warehouse Co."",""CustomerNo"":""Sample Client Co."",""OrderCode"":""" & NewKey("LN") &
+            """,""CgoItems"":[{""CgoNo"":""M1""},{""CgoNo"":""M2"",""CgoNote"":""" & New String("n"c, 600) & """}]}"
+        Dim oResult As EDIResult = Exec(oZT, strMethod, strJson)
+        Assert.False(oResult.OK)
+        Assert.Contains(strColumn, oResult.ErrorMessage)
         Assert.Equal(0, CInt(LastHis(oZT)("HisResult")))
     End Sub
 End Class
