@@ -3,6 +3,11 @@ Imports Fennoza.AWTruckMain
 
 
 Partial Module ModTMSCarBill
+
+    ''' <summary>A date of a source row as an SQL value: quoted as yyyy-MM-dd HH:mm:ss, or Null where the row holds none.</summary>
+    Private Function SubSQLDate(ByVal vDate As Object) As String
+        Return If(IsDBNull(vDate), "Null", "'" & Format(vDate, "yyyy-MM-dd HH:mm:ss") & "'")
+    End Function
     
     '来自EDI的更新单证的附加信息
     Public Function MakeEDIUpdateCarBillInfo(G_objService As SysServer, lMyTrkCarBillID As Integer, strMyAttSQL As String) As Boolean
@@ -79,53 +84,53 @@ Partial Module ModTMSCarBill
             strSvcOrderNodeSQL &= lMyTrkCarBillIDInWebZT & ","
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode1Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode1PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode1Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode1Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNodeActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNodeActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode1Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNodeActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode2Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode2PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode2Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode2Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode2ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode2ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode2Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode2ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode3Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode3PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode3Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode3Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode3ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode3ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode3Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode3ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode4Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode4PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode4Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode4Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode4ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode4ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode4Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode4ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode5Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode5PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode5Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode5Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode5ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode5ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode5Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode5ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode6Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode6PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode6Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode6Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode6ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode6ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode6Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode6ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode7Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode7PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode7Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode7Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode7ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode7ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode7Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode7ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode8Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode8PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode8Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode8Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode8ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode8ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode8Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode8ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode9Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode9PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode9Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode9Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode9ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode9ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode9Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode9ActualDate")) & ","
 
             strSvcOrderNodeSQL &= G_objService.SB_MyVal(dtMyBill.Rows(0).Item("OrderNode10Flag")) & ","
             strSvcOrderNodeSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(0).Item("OrderNode10PersonNo"))) & "',"
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode10Date")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode10Date"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-            strSvcOrderNodeSQL &= If(IsDBNull(dtMyBill.Rows(0).Item("OrderNode10ActualDate")), "Null", "'" & Format(dtMyBill.Rows(0).Item("OrderNode10ActualDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ""
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode10Date")) & ","
+            strSvcOrderNodeSQL &= SubSQLDate(dtMyBill.Rows(0).Item("OrderNode10ActualDate")) & ""
 
             strSvcOrderNodeSQL &= ");"
 
@@ -163,8 +168,8 @@ Partial Module ModTMSCarBill
                 strTrkTraceSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(i).Item("TraceNote"))) & "',"
                 strTrkTraceSQL &= G_objService.SB_MyVal(dtMyBill.Rows(i).Item("TrcLongitude")) & ","
                 strTrkTraceSQL &= G_objService.SB_MyVal(dtMyBill.Rows(i).Item("TrcLatitude")) & ","
-                strTrkTraceSQL &= If(IsDBNull(dtMyBill.Rows(i).Item("ShowDate")), "Null", "'" & Format(dtMyBill.Rows(i).Item("ShowDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
-                strTrkTraceSQL &= If(IsDBNull(dtMyBill.Rows(i).Item("MakingDate")), "Null", "'" & Format(dtMyBill.Rows(i).Item("MakingDate"), "yyyy-MM-dd HH:mm:ss") & "'") & ","
+                strTrkTraceSQL &= SubSQLDate(dtMyBill.Rows(i).Item("ShowDate")) & ","
+                strTrkTraceSQL &= SubSQLDate(dtMyBill.Rows(i).Item("MakingDate")) & ","
                 strTrkTraceSQL &= "'" & G_objService.SB_FormatSQLString(CStr(dtMyBill.Rows(i).Item("MakingPersonNo"))) & "',"
                 strTrkTraceSQL &= G_objService.SB_MyVal(dtMyBill.Rows(i).Item("TraceVisType")) & ","
                 strTrkTraceSQL &= G_objService.SB_MyVal(dtMyBill.Rows(i).Item("GPSFromType")) & ""
