@@ -1,4 +1,4 @@
-''' <summary>Starts the stand-in of the e-invoicing platform on the port the seed rows of issue 8 name.</summary>
+''' <summary>Starts the stand-in of the e-invoicing platform on the port that seed_einvoice.sql names.</summary>
 Public Class EInvoicePlatformFixture
     Implements IDisposable
     Private ReadOnly oPlatform As New Global.Fennoza.Partners.EInvoicePlatform(8681)

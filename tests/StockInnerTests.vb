@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 10: WMS.ExpStockList, WMS.ImpMateril, B2C.ImpExpress and the inner EDI pairs
+''' WMS.ExpStockList, WMS.ImpMateril, B2C.ImpExpress and the inner EDI pairs
 ''' Inner.TMS2WMSIn → Inner.WMSImpOBLIn (HS host 8710 → ZT host 8711) and Inner.WMS2TMS → Inner.TMSImpOBL
 ''' (ZT → HS). The stock list goes to the stand-in on 8712 (stubs/Partners/StockListServer.vb).
 ''' </summary>

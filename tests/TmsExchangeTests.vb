@@ -1,5 +1,5 @@
 ''' <summary>
-''' TMS exchange between AWCargoWebHS and AWCargoWebZT (issue 6). The push/receive pairs run on two
+''' TMS exchange between AWCargoWebHS and AWCargoWebZT. The push/receive pairs run on two
 ''' example hosts, HS on 8660 and ZT on 8661, where the SysEDIOpMTType rows of seed_tms_exchange.sql post.
 ''' </summary>
 Public Class TmsExchangeTests

@@ -14,7 +14,7 @@ Public Class WmsHosts
     End Sub
 End Class
 
-''' <summary>WMS exchange (issue 9): modWMSIn, modWMSOut, modWMSOutSource.</summary>
+''' <summary>WMS exchange: modWMSIn, modWMSOut, modWMSOutSource.</summary>
 Public Class WmsExchangeTests
     Implements IClassFixture(Of WmsHosts)
 

@@ -1,4 +1,4 @@
--- The customer's TMS delivery-bill API (issue 7): the stand-in DeliveryBillServer on 127.0.0.1:8670
+-- The customer's TMS delivery-bill API: the stand-in DeliveryBillServer on 127.0.0.1:8670
 -- (stubs/Partners/DeliveryBillServer.vb). MTEDIUid is the customer's token, the one its
 -- MTObject.CustomerToken carries too.
 INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTEDINote, MTEDIUid) VALUES

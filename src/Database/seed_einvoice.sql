@@ -1,4 +1,4 @@
--- E-invoicing (issue 8): the methods that talk to the e-invoicing platform, whose stand-in
+-- E-invoicing: the methods that talk to the e-invoicing platform, whose stand-in
 -- (stubs/Partners/EInvoicePlatform.vb) listens on 127.0.0.1:8681. The platform's methods take the
 -- request id (a GUID) the code appends to MTSendURL. ZT.PushInvoice posts to the same stand-in.
 INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTEDINote) VALUES

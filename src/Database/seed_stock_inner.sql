@@ -1,4 +1,4 @@
--- Issue 10 (stock list, material master, B2C parcels, inner EDI between the TMS and WMS sides).
+-- Stock list, material master, B2C parcels, inner EDI between the TMS and WMS sides.
 -- The host of AWCargoWebHS listens on 8710, that of AWCargoWebZT on 8711; the stand-in that receives
 -- the stock list (stubs/Partners/StockListServer.vb) on 8712. Inner.TMS2WMSIn is run on HS and answered
 -- by ZT, Inner.WMS2TMS is run on ZT and answered by HS. The push handlers hard-code 510 and 500.

@@ -1,4 +1,4 @@
--- TMS exchange between AWCargoWebHS and AWCargoWebZT (issue 6). Loaded into both databases.
+-- TMS exchange between AWCargoWebHS and AWCargoWebZT. Loaded into both databases.
 -- The pushes post to the example host of the other side: HS on 127.0.0.1:8660, ZT on 127.0.0.1:8661.
 INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTSendParaOther, MTSendParaData, MTEDINote) VALUES
  (301, 'TMS.OrderBill', 'http://127.0.0.1:8660/', 'method=TMS.OrderBillReceive', 'data_content', '订单推送(ZT→HS)'),

@@ -1,4 +1,4 @@
--- WMS exchange (issue 9): the methods of modWMSIn, modWMSOut and modWMSOutSource, and the settings they read.
+-- WMS exchange: the methods of modWMSIn, modWMSOut and modWMSOutSource, and the settings they read.
 -- The outsourcing side (WMS.OS*) runs on AWCargoWebHS (host port 8700), the warehouse side on AWCargoWebZT
 -- (port 8701); each push posts to the other side's host, which answers with the receive named in MTSendParaOther.
 INSERT INTO SysEDIOpMTType (EDIOpTypeIdx, EDIOpMethod, MTSendURL, MTSendParaOther, MTSendParaData, MTEDINote) VALUES
