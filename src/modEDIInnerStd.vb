@@ -21,7 +21,6 @@ Module modEDIInnerStd
         ' oResult and returns True only when the bill is saved. Every rejection returns False with
         ' oResult.OK False and a message in oResult.ErrorMessage.
         Try
-            Dim sKey As String = ""
             ' A top-level JSON value that is not an object fails this cast and is reported by the
             ' Catch block. The Nothing check below covers a payload that deserializes to no value.
             Dim oDef As JObject = CType(JsonConvert.DeserializeObject(oReceive.DataContent), JObject)
@@ -456,7 +455,6 @@ Module modEDIInnerStd
     ''' </summary>
     Function SubInnerStd_TMSImpOBL(ByVal G_objService As AWSysBase.SysServer, ByVal oReceive As EDIReceive, ByVal oResult As EDIResult, ByVal oEDIOpType As SysEDIOpMTType) As Boolean
         Try
-            Dim sKey As String = ""
             ' A top-level value that is not an object fails the cast and lands in the Catch block.
             Dim oDef As JObject = CType(JsonConvert.DeserializeObject(oReceive.DataContent), JObject)
             If oDef Is Nothing Then
