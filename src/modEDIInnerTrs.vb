@@ -35,7 +35,6 @@ Module modEDIInnerTrs
             ' reuse them as source code and InnerKey.
             oReceive.FlowNo = oTrkBill.Obj_OrderBill.OrderBillCode
             oReceive.MainKey = oTrkBill.Obj_Customer.CustomerCode
-            Dim iCount As Integer = 0
             writer.WriteStartObject()
             writer.WritePropertyName(SubMakeOutKeyWord("WareHouseNo"))
             ' The warehouse number comes from system parameter 110, not from the order.
@@ -78,7 +77,6 @@ Module modEDIInnerTrs
             writer.WriteValue(oTrkBill.Obj_OrderBill.OrderBillNote)
             writer.WritePropertyName(SubMakeOutKeyWord("CgoItems"))
             writer.WriteStartArray()
-            iCount = 0
             ' Cargo lines are matched on OrderBillID, which is the same id the bill was loaded
             ' with. An order with no lines sends an empty CgoItems array.
             SQLString = "Select * From TrkCargoItem Where OrderBillID=" & oReceive.KeyID
@@ -214,7 +212,6 @@ Module modEDIInnerTrs
             ' The linked transport order supplies SalesNo, OpNo and SubCustomerNo below. Its load
             ' result is not checked.
             oTrkBill.LoadFromDB(oWMSIn.OrderBillID)
-            Dim iCount As Integer = 0
             writer.WriteStartObject()
             writer.WritePropertyName(SubMakeOutKeyWord("LoadDepNo"))
             writer.WriteValue("")
@@ -325,7 +322,6 @@ Module modEDIInnerTrs
 
             writer.WritePropertyName(SubMakeOutKeyWord("CgoItems"))
             writer.WriteStartArray()
-            iCount = 0
             ' Plan lines are matched on OutPreMainID equal to the plan id. A plan with no lines
             ' sends an empty CgoItems array.
             SQLString = "Select * From WMSOutPreItem where OutPreMainID=" & oReceive.KeyID
