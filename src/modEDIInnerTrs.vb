@@ -198,31 +198,31 @@ Module modEDIInnerTrs
         End If
         Dim oEDIOpMain As New AWSysPrevlige.SysEDIOpMain
         oEDIOpMain.SetService(G_objService)
-        Dim oWMSIn As New Fennoza.AWWMSMain.WMSOutPreMain
-        oWMSIn.SetService(G_objService)
+        Dim oWMSOutPre As New Fennoza.AWWMSMain.WMSOutPreMain
+        oWMSOutPre.SetService(G_objService)
         Dim oTrkBill As New AWSvcMain.SvcCBWholeBill
         oTrkBill.SetService(G_objService)
         Dim sw As IO.StringWriter = New IO.StringWriter()
         Dim writer As JsonTextWriter = New JsonTextWriter(sw)
         ' If the outbound plan cannot be loaded, the function returns False without touching
         ' oResult and without writing history.
-        If oWMSIn.LoadFromDB(oReceive.KeyID) Then
-            oReceive.FlowNo = oWMSIn.OutPreMainFlowNo
-            oReceive.MainKey = oWMSIn.CustomerCode
+        If oWMSOutPre.LoadFromDB(oReceive.KeyID) Then
+            oReceive.FlowNo = oWMSOutPre.OutPreMainFlowNo
+            oReceive.MainKey = oWMSOutPre.CustomerCode
             ' The linked transport order supplies SalesNo, OpNo and SubCustomerNo below. Its load
             ' result is not checked.
-            oTrkBill.LoadFromDB(oWMSIn.OrderBillID)
+            oTrkBill.LoadFromDB(oWMSOutPre.OrderBillID)
             writer.WriteStartObject()
             writer.WritePropertyName(SubMakeOutKeyWord("LoadDepNo"))
             writer.WriteValue("")
             writer.WritePropertyName(SubMakeOutKeyWord("DestDepNo"))
             writer.WriteValue("")
             writer.WritePropertyName(SubMakeOutKeyWord("DepartmentNo"))
-            writer.WriteValue(oWMSIn.DepartmentNo) '可能要变化
+            writer.WriteValue(oWMSOutPre.DepartmentNo) '可能要变化
             writer.WritePropertyName(SubMakeOutKeyWord("WareHouseNo"))
-            writer.WriteValue(oWMSIn.WareHouseNo)
+            writer.WriteValue(oWMSOutPre.WareHouseNo)
             writer.WritePropertyName(SubMakeOutKeyWord("OrderCode"))
-            writer.WriteValue(oWMSIn.CustomerCode)
+            writer.WriteValue(oWMSOutPre.CustomerCode)
             writer.WritePropertyName(SubMakeOutKeyWord("OrderType"))
             writer.WriteValue("0")
             writer.WritePropertyName(SubMakeOutKeyWord("SalesNo"))
@@ -230,25 +230,25 @@ Module modEDIInnerTrs
             writer.WritePropertyName(SubMakeOutKeyWord("OpNo"))
             writer.WriteValue(oTrkBill.Obj_OrderBill.OPNo)
             writer.WritePropertyName(SubMakeOutKeyWord("OrderNote"))
-            writer.WriteValue(oWMSIn.OutPreMainNote)
+            writer.WriteValue(oWMSOutPre.OutPreMainNote)
             writer.WritePropertyName(SubMakeOutKeyWord("CustomerNo"))
-            writer.WriteValue(oWMSIn.PreOutCustomerNo)
+            writer.WriteValue(oWMSOutPre.PreOutCustomerNo)
 
             writer.WritePropertyName(SubMakeOutKeyWord("CustomerContactor"))
-            writer.WriteValue(oWMSIn.CustomerContactor)
+            writer.WriteValue(oWMSOutPre.CustomerContactor)
             writer.WritePropertyName(SubMakeOutKeyWord("CustomerTel"))
-            writer.WriteValue(oWMSIn.CustomerTel)
+            writer.WriteValue(oWMSOutPre.CustomerTel)
             writer.WritePropertyName(SubMakeOutKeyWord("CustomerFax"))
-            writer.WriteValue(oWMSIn.CustomerFax)
+            writer.WriteValue(oWMSOutPre.CustomerFax)
             writer.WritePropertyName(SubMakeOutKeyWord("CustomerEmail"))
-            writer.WriteValue(oWMSIn.CustomerEmail)
+            writer.WriteValue(oWMSOutPre.CustomerEmail)
             writer.WritePropertyName(SubMakeOutKeyWord("SubCustomerNo"))
             writer.WriteValue(oTrkBill.Obj_Customer.SubCustomerNo)
             ' Picks an address of the warehouse whose AddressType has bit 0 set (POWER(2,0) = 1).
             ' For example, AddressType 5 (binary 101) matches and 4 (binary 100) does not. Single
             ' quotes are doubled to keep the literal intact. If several rows match, the first one
             ' returned is used; if none match, an empty string is sent.
-            SQLString = "Select ObjAddressID from TsObjAddress Where ObjectNo='" & Replace(oWMSIn.WareHouseNo, "'", "''") & "' And (AddressType & POWER(2,0))!=0"
+            SQLString = "Select ObjAddressID from TsObjAddress Where ObjectNo='" & Replace(oWMSOutPre.WareHouseNo, "'", "''") & "' And (AddressType & POWER(2,0))!=0"
             loResult = G_objService.DB_ExecSelectSQL(SQLString, False)
             If Not loResult.EOF Then
                 writer.WritePropertyName(SubMakeOutKeyWord("LoadAddrNo"))
@@ -304,13 +304,13 @@ Module modEDIInnerTrs
             writer.WritePropertyName(SubMakeOutKeyWord("DestAddress"))
             ' On the destination side, only address, contact, phone and email come from the plan.
             ' The rest are sent empty.
-            writer.WriteValue(oWMSIn.PreSendAddr)
+            writer.WriteValue(oWMSOutPre.PreSendAddr)
             writer.WritePropertyName(SubMakeOutKeyWord("DestContactor"))
-            writer.WriteValue(oWMSIn.BuyAgentContactorName)
+            writer.WriteValue(oWMSOutPre.BuyAgentContactorName)
             writer.WritePropertyName(SubMakeOutKeyWord("DestTel"))
-            writer.WriteValue(oWMSIn.BuyAgentTel)
+            writer.WriteValue(oWMSOutPre.BuyAgentTel)
             writer.WritePropertyName(SubMakeOutKeyWord("DestEmail"))
-            writer.WriteValue(oWMSIn.BuyAgentEmail)
+            writer.WriteValue(oWMSOutPre.BuyAgentEmail)
             writer.WritePropertyName(SubMakeOutKeyWord("DestCgoType"))
             writer.WriteValue("")
             writer.WritePropertyName(SubMakeOutKeyWord("DestNote"))
@@ -391,7 +391,7 @@ Module modEDIInnerTrs
             oResult.MainID = oReceive.KeyID
             ' The plan's customer code is reported as the main key, the same value stored as
             ' InnerKey.
-            oResult.MainKey = oWMSIn.CustomerCode
+            oResult.MainKey = oWMSOutPre.CustomerCode
             Dim oNewResult As New EDIResult
             Dim bResult As Boolean
             bResult = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, WMSPara, oNewResult)
