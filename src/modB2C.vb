@@ -13,7 +13,6 @@ Module modB2C
                                    ByVal strEDI As String, _
                                    ByVal oResult As EDIResult) As Boolean
         Try
-            Dim strErrKey As String = ""
             '处理数据包strEDI
             Dim objJson As JObject
             Dim objValue As JToken

@@ -510,10 +510,8 @@ Module modWMSOut
 
             writerJSon.WritePropertyName(SubMakeOutKeyWord("OrderNote"))
             writerJSon.WriteValue(objOrder.OutPreMainNote)
-            Dim irsInIdx As Integer
             writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoItems"))
             writerJSon.WriteStartArray()
-            irsInIdx = 0
             ' These are inner joins, so a line whose cargo number has no MTMaterial row, or whose
             ' warehouse has no MTObject row, is left out of CgoItems. lMyOutPreMainID is an
             ' Integer, so only digits are concatenated into the SQL.
@@ -639,7 +637,6 @@ Module modWMSOut
         ' an inbound or outbound order, and new orders are then sent to receiving or release
         ' planning.
         Try
-            Dim strTemp As String = ""
             Dim objCBLWholeBill As New SvcCBWholeBill
             Dim MyWMSFunMain As New WMSFunMain
             objCBLWholeBill.SetService(G_objService)
