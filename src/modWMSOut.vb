@@ -519,10 +519,10 @@ Module modWMSOut
             sSQL = sSQL & " From WMSOutPreItem,WMSOutPreMain,MTMaterial,MTObject Where WMSOutPreItem.OutPreMainID=WMSOutPreMain.OutPreMainID And WMSOutPreItem.OutPreItemCargoNo=MTMaterial.MaterialNo"
             sSQL = sSQL & " And WMSoutpremain.WareHouseNo=MTObject.ObjectNo And WMSOutPreMain.OutPreMainID=" & lMyOutPreMainID
 
-            Dim rsInItem As ADODB.Recordset
-            rsInItem = G_objService.DB_ExecSelectSQL(sSQL, False)
+            Dim rsOutPreItem As ADODB.Recordset
+            rsOutPreItem = G_objService.DB_ExecSelectSQL(sSQL, False)
             ' A plan with no matching lines produces an empty CgoItems array.
-            Do While Not rsInItem.EOF
+            Do While Not rsOutPreItem.EOF
 
                 writerJSon.WriteStartObject()
 
@@ -532,76 +532,76 @@ Module modWMSOut
                 writerJSon.WriteValue("")
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoName"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("MaterialNameC").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("MaterialNameC").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoBarCode"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("MaterialBarCode").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("MaterialBarCode").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoQty"))
                 ' Numeric fields are sent as trimmed strings, not as JSON numbers.
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemQty").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemQty").Value))
 
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoWt"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemWeight").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemWeight").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoVol"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemVolumn").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemVolumn").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoPrice"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemPri").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemPri").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoAmount"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemAmount").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemAmount").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoCodeNo"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemCodeNo").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemCodeNo").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoStyleNo"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemStyleNo").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemStyleNo").Value))
 
 
                 writerJSon.WritePropertyName("CgoMatch1Type")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemMatch1Type").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemMatch1Type").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoMatch1No"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemMatch1No").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemMatch1No").Value))
 
                 '型号
                 writerJSon.WritePropertyName("CgoModel")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemCargoModel").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemCargoModel").Value))
 
                 '颜色
                 writerJSon.WritePropertyName("CgoColor")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemColor").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemColor").Value))
 
                 writerJSon.WritePropertyName("CgoMatch3No")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemMatch3No").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemMatch3No").Value))
 
                 writerJSon.WritePropertyName("CgoMatch4No")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemMatch4No").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemMatch4No").Value))
 
                 writerJSon.WritePropertyName("CgoMatch5No")
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemMatch5No").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemMatch5No").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoPkgQty"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPrePackageQty").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPrePackageQty").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoPackage"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("PackageName").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("PackageName").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoQtyPerPkg"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreQtyPerPackage").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreQtyPerPackage").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoNote"))
-                writerJSon.WriteValue(G_objService.SB_MyTrim(rsInItem.Fields("OutPreItemNote").Value))
+                writerJSon.WriteValue(G_objService.SB_MyTrim(rsOutPreItem.Fields("OutPreItemNote").Value))
 
                 writerJSon.WritePropertyName(SubMakeOutKeyWord("CgoType"))
                 ' CgoType is always "0".
                 writerJSon.WriteValue("0")
 
                 writerJSon.WriteEndObject()
-                rsInItem.MoveNext()
+                rsOutPreItem.MoveNext()
             Loop
             writerJSon.WriteEndArray()
             writerJSon.WriteEndObject()
@@ -645,9 +645,9 @@ Module modWMSOut
             Dim xmlRoot As XmlElement
             Dim xmlNode As XmlNode, xmlNode2 As XmlNode
             Dim xmlIdx As Integer
-            Dim strOrderBillID As String = ""
+            Dim strUnmatchedCodes As String = ""
             Dim lOrderBillID As Integer
-            Dim strWMMBID02 As String = ""
+            Dim strNewOrderIDs As String = ""
             '先解析主体
             XMLDoc.LoadXml(strEDI)
             xmlRoot = XMLDoc.SelectSingleNode("WMMBID02")
@@ -716,7 +716,7 @@ Module modWMSOut
                                     Rs = G_objService.DB_ExecSelectSQL("Select svcorderbill.OrderBillID from SvcOrderBill,SvcOrderCustomer,SvcOrderStock where SvcOrderBill.OrderCustomerID=SvcOrderCustomer.OrderCustomerID and SvcOrderBill.OrderStockID=SvcOrderStock.OrderStockID and CustomerNo='0203' and OBLInnerType=" & objCBLWholeBill.Obj_OrderBill.OBLInnerType & " and CustomerCode='" & Replace(objCBLWholeBill.Obj_Customer.CustomerCode, "'", "''") & "' and StockDate='" & objCBLWholeBill.Obj_Stock.StockDate & "'", False)
                                     If Not Rs.EOF Then
                                         ' An order found by this lookup is not added to
-                                        ' strWMMBID02, so the planning loop below runs only for
+                                        ' strNewOrderIDs, so the planning loop below runs only for
                                         ' orders created by this call.
                                         lOrderBillID = G_objService.SB_MyVal(Rs.Fields("OrderBillID").Value)
                                     Else
@@ -756,14 +756,14 @@ Module modWMSOut
                                         objCBLWholeBill.ObjStatus = SysConst.SysObjStatusConstants.SysObj_New
                                         objCBLWholeBill.SaveToDB()
                                         lOrderBillID = objCBLWholeBill.Obj_OrderBill.OrderBillID
-                                        ' strOrderBillID holds the item code that did not resolve
+                                        ' strUnmatchedCodes holds the item code that did not resolve
                                         ' to a cargo number; it is added to MBLNote after the
                                         ' item's save and then emptied.
-                                        strOrderBillID = ""
+                                        strUnmatchedCodes = ""
                                         ' Each new ID is appended after a comma, giving ",101,102"
                                         ' for two new orders. Any segment that does not parse to a
                                         ' positive number is skipped at 738.
-                                        strWMMBID02 = strWMMBID02 & "," & lOrderBillID
+                                        strNewOrderIDs = strNewOrderIDs & "," & lOrderBillID
                                     End If
                                     Dim strItemCode As String
                                     ' Leading zeros are stripped, so "000012345" becomes "12345".
@@ -783,7 +783,7 @@ Module modWMSOut
                                         ' the code did not resolve. The code is kept as "/12345"
                                         ' for MBLNote.
                                         If objInPreItem.InPreItemCargoNo = "" Then
-                                            strOrderBillID = strOrderBillID + "/" + strItemCode
+                                            strUnmatchedCodes = strUnmatchedCodes + "/" + strItemCode
                                         End If
                                         objInPreItem.InPreItemMatch1No = ReadXMLNodeValue(XMLDoc, xmlNode2, "CHARG").TrimStart("0"c)
                                         objInPreItem.InPreItemQty = G_objService.SB_MyVal(ReadXMLNodeValue(XMLDoc, xmlNode2, "ERFMG"))
@@ -803,9 +803,9 @@ Module modWMSOut
                                             G_objService.Sys_WriteDebug("入库货物信息新增失败！", "订单号：" & objCBLWholeBill.Obj_Customer.CustomerCode & "下的物料号：" & strItemCode)
                                         End If
 
-                                        If strOrderBillID <> "" Then
-                                            G_objService.DB_ExecUpdateSQL("Update SvcOrderBill Set MBLNote=MBLNote + '" & Replace(strOrderBillID, "'", "''") & "' Where OrderBillID=" & CStr(lOrderBillID), False)
-                                            strOrderBillID = ""
+                                        If strUnmatchedCodes <> "" Then
+                                            G_objService.DB_ExecUpdateSQL("Update SvcOrderBill Set MBLNote=MBLNote + '" & Replace(strUnmatchedCodes, "'", "''") & "' Where OrderBillID=" & CStr(lOrderBillID), False)
+                                            strUnmatchedCodes = ""
                                         End If
                                     Else
                                         Dim objOutPreItem As New WMSOutPreItem
@@ -835,12 +835,12 @@ Module modWMSOut
                         Next
                         ' Planning starts only after every item has been saved, so each order is
                         ' planned with all its lines.
-                        If strWMMBID02 <> "" Then
+                        If strNewOrderIDs <> "" Then
                             Dim xIdx As Integer
                             Dim nCount As Integer
-                            nCount = G_objService.SB_SeperateGetCount(strWMMBID02, ",")
+                            nCount = G_objService.SB_SeperateGetCount(strNewOrderIDs, ",")
                             For xIdx = 1 To nCount
-                                lOrderBillID = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strWMMBID02, xIdx, ","))
+                                lOrderBillID = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strNewOrderIDs, xIdx, ","))
                                 If lOrderBillID > 0 Then
                                     ' Reloading from the database makes OBLInnerType and
                                     ' CustomerCode reflect each stored order rather than the last
@@ -866,9 +866,9 @@ Module modWMSOut
                                         End If
                                     Else
                                         '出库订单生成出库计划
-                                        Dim lOutMainID As Integer
-                                        lOutMainID = MyWMSFunMain.MakeOBLOutPreMain(0, objCBLWholeBill.Obj_OrderBill.OrderBillID)
-                                        If lOutMainID <= 0 Then
+                                        Dim lOutPreMainID As Integer
+                                        lOutPreMainID = MyWMSFunMain.MakeOBLOutPreMain(0, objCBLWholeBill.Obj_OrderBill.OrderBillID)
+                                        If lOutPreMainID <= 0 Then
                                             G_objService.Sys_WriteDebug("生成出库计划失败", "客户编号：" & objCBLWholeBill.Obj_Customer.CustomerCode & ",错误原因：" & MyWMSFunMain.ErrorMessage)
                                             oResult.OK = False
                                             oResult.ErrorMessage = MyWMSFunMain.ErrorMessage
