@@ -464,7 +464,7 @@ Module modWMSOutSource
         Try
             Dim jso As JObject
             Dim jst As JToken
-            Dim lOutMainId As Integer
+            Dim lOutPreMainId As Integer
             Dim lOBLID As Integer = -1
             Dim strOrderCode As String = ""
             Dim strErr As String = ""
@@ -488,10 +488,10 @@ Module modWMSOutSource
                 Dim rs As Recordset = G_objService.DB_ExecSelectSQL("select OrderBillID from SvcOrderBill where OBLInnerType=250 and OrderBillCode='" & Replace(strOrderCode, "'", "''") & "'", False)
                 If Not rs.EOF Then
                     lOBLID = G_objService.SB_MyVal(rs.Fields("OrderBillID").Value)
-                    lOutMainId = objFun.MakeOBLOutPreMain(0, lOBLID)
+                    lOutPreMainId = objFun.MakeOBLOutPreMain(0, lOBLID)
                     ' An id of 0 or less means the plan was not created.
-                    If lOutMainId > 0 Then
-                        If objOutPre.MakeAllocateAuto(0, lOutMainId, "", "", "") Then
+                    If lOutPreMainId > 0 Then
+                        If objOutPre.MakeAllocateAuto(0, lOutPreMainId, "", "", "") Then
                             oResult.OK = True
                             oResult.ErrorMessage = strOrderCode & "自动配货成功!"
                         Else
@@ -499,7 +499,7 @@ Module modWMSOutSource
                             oResult.ErrorMessage = "生成出库计划成功，自动配货失败!" & objOutPre.ErrorMessage
                             ' Only the allocation is cancelled here. The plan id is still logged
                             ' below.
-                            objOutPre.MakeAllocateCancel(lOutMainId)
+                            objOutPre.MakeAllocateCancel(lOutPreMainId)
                         End If
                     Else
                         oResult.OK = False
@@ -518,7 +518,7 @@ Module modWMSOutSource
             End If
             ' Logs the outbound plan id with result 1 or 0 from oResult.OK; after an allocation
             ' failure this is still the created plan.
-            oEDIOp.MakeEDIResult(lEDIOpTypeIdx, True, IIf(oResult.OK, 1, 0), strErr, lOutMainId, -1, strOrderCode, strEDI, oResult.MakeResult(0), strNote, 1)
+            oEDIOp.MakeEDIResult(lEDIOpTypeIdx, True, IIf(oResult.OK, 1, 0), strErr, lOutPreMainId, -1, strOrderCode, strEDI, oResult.MakeResult(0), strNote, 1)
             Return oResult.OK
         Catch ex As Exception
             G_objService.Sys_WriteDebug("SubEDI_WMSImpReceived", ex.Message & "  " & strEDI)
