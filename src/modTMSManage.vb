@@ -25,9 +25,7 @@ Module modTMSManage
     '    ClosingDateEndDate: 截单日期结束
     Public Function SubGetTMSOrder(ByVal G_objService As AWSysBase.SysServer, ByVal strEDI As String, ByRef oResult As EDIResult) As Boolean
         Dim strSQL As String
-        Dim pRS, pRSTemp, pRSTable As DataTable
-        Dim objFields As ADODB.Fields
-        Dim jsonResult As String
+        Dim pRS As DataTable
 
         Dim cContent As JObject
         Dim objToken As JToken
@@ -41,13 +39,6 @@ Module modTMSManage
         Dim strArriveSite_ As String
         Dim strStartMakingDate_ As String
         Dim strEndMakingDate_ As String
-        Dim strReferenceNo_ As String
-        Dim strCreateUser_ As String
-        Dim strGoodsStatus_ As String
-        Dim strClosingDateStartDate_ As String
-        Dim strClosingDateEndDate_ As String
-        Dim strOrderBy_ As String
-        Dim lMyWMSPreMainCode As String
 
 
         Try
@@ -269,8 +260,6 @@ Module modTMSManage
         Dim strSQL As String
         Dim pRS, pRSTemp As DataTable
 
-        Dim jsonResult As String
-
         Try
             strSQL = ""
             pRS = Nothing
@@ -485,9 +474,7 @@ Module modTMSManage
     '	4、仓库电话 Tel1
     Public Function SubGetTMSOrderPickUp(ByVal G_objService As AWSysBase.SysServer, ByVal strEDI As String, ByRef oResult As EDIResult) As Boolean
         Dim strSQL As String
-        Dim pRS, pRSTemp, pRSTable As DataTable
-        Dim objFields As ADODB.Fields
-        Dim jsonResult As String
+        Dim pRS As DataTable
 
         Dim cContent As JObject
         Dim objToken As JToken
