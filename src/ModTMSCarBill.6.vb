@@ -31,21 +31,21 @@ Partial Module ModTMSCarBill
 
         ' A zero or negative id returns before any database access.
         If lMyTrkCarBillID <= 0 Then Return False
-        Dim m_objCarBill As New Fennoza.AWTruckMain.TrkCarBill
-        m_objCarBill.SetService(G_objService)
+        Dim objCarBill As New Fennoza.AWTruckMain.TrkCarBill
+        objCarBill.SetService(G_objService)
 
         Dim strSQL As String = ""
         Dim objMyData As DataTable = Nothing
         Dim lEDICarBillID As Integer
 
-        If m_objCarBill.LoadFromDB(lMyTrkCarBillID) = False Then
+        If objCarBill.LoadFromDB(lMyTrkCarBillID) = False Then
             Return False
         End If
         Dim strOrderNode As String = ""
         Dim strTraceNote As String = ""
         '----------------------------------------------------------------------------------------------
         strSQL = "Select TrkCarBillID From AWCargoWebHS.dbo.TrkCarBill " &
-                " Where CarBillFlowNo='" & G_objService.SB_FormatSQLString(m_objCarBill.CarBillCode) & "'"
+                " Where CarBillFlowNo='" & G_objService.SB_FormatSQLString(objCarBill.CarBillCode) & "'"
         objMyData = G_objService.DB_ExecSelectSQLTable(strSQL, False)
         If objMyData.Rows.Count > 0 Then
 
