@@ -250,8 +250,7 @@ Module modTMSCBL
         ' CarAirSeaType 1 marks the waybill as sent. oResult.MainID must still hold the
         ' TrkCarBillID set by the caller.
         Dim strSqlEDI As String = "Update TrkCarBill set CarBillCode='" + strTMSID.Replace("'", "''") + "',CarAirSeaType=1 where TrkCarBillId=" & oResult.MainID & ";"
-        For Each objRowB In datRows
-            Dim dic = objRowB
+        For Each dic In datRows
             '客户行号
             Dim strRow As String = G_objService.SB_MyTrim(dic("purOrdMxNo"))
             'TMSID
