@@ -39,8 +39,6 @@ Module modBaiWang
             ' Not BOF means the invoice row exists. Without it the request is never sent, and
             ' oResult keeps OK False and the default message.
             If Not rsMain.BOF Then
-                Dim decTotalTax As Integer = 0
-                Dim decTotalPriceTax As Integer = 0
                 Dim discountid As Integer = 0
                 Dim rsdisc As ADODB.Recordset
                 ' Only the first fee line with a negative FeeAmount in the returned rows becomes
@@ -93,12 +91,10 @@ Module modBaiWang
                     Dim strsql As String = "Select SvcInvoiceServiceDetail.TransportType,SysConst.Language0,SvcInvoiceServiceDetail.TransportNumberPlate,SvcInvoiceServiceDetail.DeparturePlace," _
                                       & "SvcInvoiceServiceDetail.ArrivePlace,SvcInvoiceServiceDetail.FreightTransName From SvcInvoiceServiceDetail left join SysConst on ConvertIdx = 7000302 and ConstValue= SvcInvoiceServiceDetail.TransportType" _
                                       & " Where InvoiceID=" & lInvoiceID & ""
-                    Dim j As Integer = 0
                     Dim rs As ADODB.Recordset
                     rs = G_objService.DB_ExecSelectSQL(strsql, False)
                     While Not rs.EOF
                         jWriter.WriteStartObject()
-                        j = j + 1
                         jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("transport_departure"))
                         jWriter.WriteValue(G_objService.SB_MyTrim(rs.Fields("DeparturePlace").Value))
                         jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("transport_arrive"))
@@ -856,13 +852,11 @@ Module modBaiWang
                     Dim strsql As String = "Select SvcInvoiceServiceDetail.TransportType,SysConst.Language0,SvcInvoiceServiceDetail.TransportNumberPlate,SvcInvoiceServiceDetail.DeparturePlace," _
                                       & "SvcInvoiceServiceDetail.ArrivePlace,SvcInvoiceServiceDetail.FreightTransName From SvcInvoiceServiceDetail left join SysConst on ConvertIdx = 7000302 and ConstValue= SvcInvoiceServiceDetail.TransportType" _
                                       & " Where InvoiceID=" & lInvoiceID & ""
-                    Dim j As Integer = 0
 
                     Dim rs As ADODB.Recordset
                     rs = G_objService.DB_ExecSelectSQL(strsql, False)
                     While Not rs.EOF
                         jWriter.WriteStartObject()
-                        j = j + 1
                         jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("transport_departure"))
                         jWriter.WriteValue(G_objService.SB_MyTrim(rs.Fields("DeparturePlace").Value))
                         jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("transport_arrive"))
