@@ -214,12 +214,12 @@ Module modBaiWang
                 rsDetail = G_objService.DB_ExecSelectSQL(strsqlDetail, False)
                 While Not rsDetail.EOF
                     jWriter.WriteStartObject()
-                    Dim decWhet As Integer = 0
+                    Dim iLineNature As Integer = 0
                     Dim InvoiceFeeID As Integer = G_objService.SB_MyVal(rsDetail.Fields("InvoiceFeeID").Value)
                     If discountid > 0 And InvoiceFeeID = (discountid - 1) Then
-                        decWhet = 2
+                        iLineNature = 2
                     ElseIf discountid > 0 And discountid = InvoiceFeeID Then
-                        decWhet = 1
+                        iLineNature = 1
                     End If
 
 
@@ -227,7 +227,7 @@ Module modBaiWang
                     jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("goods_line_no"))
                     jWriter.WriteValue(i)
                     jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("invoice_line_nature"))
-                    jWriter.WriteValue(decWhet)
+                    jWriter.WriteValue(iLineNature)
                     Dim code_temp As String = ""
                     Dim rs_code As ADODB.Recordset
                     ' An unmatched PrintFeeName sends goods_code as an empty string.
@@ -295,11 +295,11 @@ Module modBaiWang
                 oResult.MainID = lInvoiceID
                 oResult.MainKey = G_objService.SB_MyTrim(rsMain.Fields("InvoiceCode").Value)
 
-                Dim strHTTPGuid As Guid = Guid.NewGuid
+                Dim oHTTPGuid As Guid = Guid.NewGuid
                 Dim oResultHTTP As New EDIResult
                 ' A new Guid is appended to the configured URL on every call. The same URL is
                 ' written to the log, so a log entry can be matched to its request.
-                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & strHTTPGuid.ToString, postContent, oResultHTTP)
+                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & oHTTPGuid.ToString, postContent, oResultHTTP)
 
                 If blnResult = True Then
                     Dim result As Object
@@ -321,7 +321,7 @@ Module modBaiWang
                         ' several entries the last one's number and date remain. Each entry with a
                         ' non-empty einvoice_no triggers its own link request.
                         For Each item As JToken In modelrs
-                            Dim request_id_line As String = item("einvoice_no")
+                            Dim strEInvoiceNo As String = item("einvoice_no")
                             Dim ddate As String = item("invoice_date")
 
                             Dim invdate As DateTime
@@ -336,8 +336,8 @@ Module modBaiWang
                             End If
                             ' AccountCode must be stored before format_create runs, because that
                             ' function reads einvoice_no back from SvcInvoice.AccountCode.
-                            G_objService.DB_ExecUpdateSQL("update SvcInvoice set AccountCode='" & Replace(request_id_line, "'", "''") & "',InvoiceDate='" & invoicedate & "' where InvoiceID=" & lInvoiceID & "", False)
-                            If request_id_line.Length > 0 Then
+                            G_objService.DB_ExecUpdateSQL("update SvcInvoice set AccountCode='" & Replace(strEInvoiceNo, "'", "''") & "',InvoiceDate='" & invoicedate & "' where InvoiceID=" & lInvoiceID & "", False)
+                            If strEInvoiceNo.Length > 0 Then
                                 Dim oResultEdi As New EDIResult
                                 Dim objEDIFormat As New AWSysPrevlige.SysEDIOpMTType
                                 objEDIFormat.SetService(G_objService)
@@ -369,10 +369,10 @@ Module modBaiWang
                     ' The log records status 1 whenever the HTTP post succeeded, even if the
                     ' service reported a business error. Its message is appended to the log text.
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!" & return_message, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 1)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 1)
                 Else
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "上传数据失败!" & oResultHTTP.ErrorMessage, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 0)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 0)
                 End If
                 ' False here means the HTTP post failed. When the invoice row is missing, False is
                 ' returned below without any request or log entry.
@@ -441,9 +441,9 @@ Module modBaiWang
                 oResult.MainID = lInvoiceID
                 oResult.MainKey = G_objService.SB_MyTrim(rsMain.Fields("InvoiceCode").Value)
 
-                Dim strHTTPGuid As Guid = Guid.NewGuid
+                Dim oHTTPGuid As Guid = Guid.NewGuid
                 Dim oResultHTTP As New EDIResult
-                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & strHTTPGuid.ToString, postContent, oResultHTTP)
+                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & oHTTPGuid.ToString, postContent, oResultHTTP)
 
                 If blnResult = True Then
                     Dim result As Object
@@ -470,10 +470,10 @@ Module modBaiWang
                     End If
                     ' As in the issue call, status 1 records only that the HTTP post succeeded.
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!" & return_message, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 1)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 1)
                 Else
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "上传数据失败!" & oResultHTTP.ErrorMessage, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 0)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 0)
                 End If
                 Return blnResult
             Else
@@ -502,7 +502,7 @@ Module modBaiWang
             Dim strTaxNO = ""
             Dim scontactname As String = ""
             Dim decTotalTax As Double = 0
-            Dim decTotalPriceTax As Double = 0
+            Dim decTotalPrice As Double = 0
             Dim rsTemp As ADODB.Recordset
             rsTemp = G_objService.DB_ExecSelectSQL("select TaxCode,ObjectNameC from MTObject where ObjectNo=0791", False)
             If Not rsTemp.EOF Then
@@ -596,17 +596,17 @@ Module modBaiWang
                     jWriter.WriteValue(Math.Round(G_objService.SB_MyVal(rsDetail.Fields("TaxMount").Value), 2))
                     jWriter.WriteEndObject()
 
-                    ' decTotalPriceTax sums NoTaxMount, the net amounts, and decTotalTax sums
+                    ' decTotalPrice sums NoTaxMount, the net amounts, and decTotalTax sums
                     ' TaxMount. Both are already rounded per line, and rounding the sums again
                     ' removes float drift: 0.1 + 0.2 = 0.30000000000000004 becomes 0.3.
-                    decTotalPriceTax = decTotalPriceTax + G_objService.SB_MyVal(rsDetail.Fields("NoTaxMount").Value)
+                    decTotalPrice = decTotalPrice + G_objService.SB_MyVal(rsDetail.Fields("NoTaxMount").Value)
                     decTotalTax = decTotalTax + G_objService.SB_MyVal(rsDetail.Fields("TaxMount").Value)
                     rsDetail.MoveNext()
                 End While
                 jWriter.WriteEndArray()
 
                 Dim decTotalTax1 As Double = Math.Round(decTotalTax, 2)
-                Dim decTotalPriceTax1 As Double = Math.Round(decTotalPriceTax, 2)
+                Dim decTotalPrice1 As Double = Math.Round(decTotalPrice, 2)
 
                 jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("original_invoice_no"))
                 jWriter.WriteValue(G_objService.SB_MyTrim(rsMain.Fields("OldAccountCode").Value))  '蓝字发票电子发票号
@@ -634,7 +634,7 @@ Module modBaiWang
                 jWriter.WriteValue(decTotalTax1)
 
                 jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("invoice_total_price"))
-                jWriter.WriteValue(decTotalPriceTax1)
+                jWriter.WriteValue(decTotalPrice1)
                 Dim strBillingDate As String = ""
                 ' The original invoice date is read from the invoice whose AccountCode equals this
                 ' invoice's OldAccountCode. If none is found, an empty string is sent.
@@ -670,7 +670,7 @@ Module modBaiWang
                 jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("origin_invoice_total_price"))
                 ' Math.Abs makes the origin totals positive whatever sign the fee lines carry. The
                 ' invoice totals above keep their sign.
-                jWriter.WriteValue(Math.Abs((decTotalPriceTax1)))
+                jWriter.WriteValue(Math.Abs((decTotalPrice1)))
                 jWriter.WritePropertyName(modEDICommon.SubMakeOutKeyWord("origin_invoice_total_tax"))
                 jWriter.WriteValue(Math.Abs((decTotalTax1)))
 
@@ -702,9 +702,9 @@ Module modBaiWang
                 oResult.MainID = lInvoiceID
                 oResult.MainKey = G_objService.SB_MyTrim(rsMain.Fields("InvoiceCode").Value)
 
-                Dim strHTTPGuid As Guid = Guid.NewGuid
+                Dim oHTTPGuid As Guid = Guid.NewGuid
                 Dim oResultHTTP As New EDIResult
-                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & strHTTPGuid.ToString, postContent, oResultHTTP)
+                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & oHTTPGuid.ToString, postContent, oResultHTTP)
 
                 If blnResult = True Then
                     Dim result As Object
@@ -725,15 +725,15 @@ Module modBaiWang
 
                         For Each item As JToken In modelrs
                             Dim red_confirm_no As String = item("red_confirm_no")
-                            Dim type As String = item("red_confirm_serial_no")
+                            Dim strRedConfirmSerialNo As String = item("red_confirm_serial_no")
                             Dim uuid As String = item("red_confirm_uuid")
-                            Dim advice As String = item("confirm_state")
+                            Dim strConfirmState As String = item("confirm_state")
                             Dim red_einvoice_no As String = item("red_invoice_no")
                             ' Each entry overwrites AccountCode with the red invoice number and
                             ' ServiceRedCode with the confirmation number on the same invoice row.
                             G_objService.DB_ExecUpdateSQL("update SvcInvoice set AccountCode='" & Replace(red_einvoice_no, "'", "''") & "',ServiceRedCode='" & Replace(red_confirm_no, "'", "''") & "' where InvoiceID=" & lInvoiceID & "", False)
                             oResult.ErrorMessage = ""
-                            If advice = "01" Or advice = "04" Then  '01 --> 发票开具成功 04 -->已开具 允许开票
+                            If strConfirmState = "01" Or strConfirmState = "04" Then  '01 --> 发票开具成功 04 -->已开具 允许开票
                                 '自动审核开具
                                 Dim oResultEdi As New EDIResult
                                 Dim objEDIFormat As New AWSysPrevlige.SysEDIOpMTType
@@ -765,11 +765,11 @@ Module modBaiWang
                     End If
 
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!" & return_message, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 1)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 1)
 
                 Else
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "上传数据失败!" & oResultHTTP.ErrorMessage, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 0)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 0)
                 End If
 
                 Return blnResult
@@ -1030,9 +1030,9 @@ Module modBaiWang
                 oResult.MainID = lInvoiceID
                 oResult.MainKey = G_objService.SB_MyTrim(rsMain.Fields("InvoiceCode").Value)
 
-                Dim strHTTPGuid As Guid = Guid.NewGuid
+                Dim oHTTPGuid As Guid = Guid.NewGuid
                 Dim oResultHTTP As New EDIResult
-                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & strHTTPGuid.ToString, postContent, oResultHTTP)
+                Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & oHTTPGuid.ToString, postContent, oResultHTTP)
 
                 If blnResult = True Then
                     Dim result As Object
@@ -1047,7 +1047,7 @@ Module modBaiWang
                         modelrs = JsonConvert.DeserializeObject(return_model)("success")
 
                         For Each item As JToken In modelrs
-                            Dim request_id_line As String = item("einvoice_no")
+                            Dim strEInvoiceNo As String = item("einvoice_no")
                             Dim ddate As String = item("invoice_date")
 
                             Dim invdate As DateTime
@@ -1058,8 +1058,8 @@ Module modBaiWang
                             End If
                             ' As in the normal issue, AccountCode must be stored before
                             ' format_create reads it back.
-                            G_objService.DB_ExecUpdateSQL("update SvcInvoice set AccountCode='" & Replace(request_id_line, "'", "''") & "',InvoiceDate='" & invoicedate & "' where InvoiceID=" & lInvoiceID & "", False)
-                            If request_id_line.Length > 0 Then
+                            G_objService.DB_ExecUpdateSQL("update SvcInvoice set AccountCode='" & Replace(strEInvoiceNo, "'", "''") & "',InvoiceDate='" & invoicedate & "' where InvoiceID=" & lInvoiceID & "", False)
+                            If strEInvoiceNo.Length > 0 Then
                                 Dim oResultEdi As New EDIResult
                                 Dim objEDIFormat As New AWSysPrevlige.SysEDIOpMTType
                                 objEDIFormat.SetService(G_objService)
@@ -1083,10 +1083,10 @@ Module modBaiWang
                     End If
 
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!" & return_message, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 1)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 1)
                 Else
                     objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "上传数据失败!" & oResultHTTP.ErrorMessage, lInvoiceID, -1, oResult.MainKey,
-                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 0)
+                                         postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 0)
                 End If
                 Return blnResult
             Else
@@ -1149,9 +1149,9 @@ Module modBaiWang
             oResult.DataContent = postContent
             oResult.MainID = -1
             oResult.MainKey = ""
-            Dim strHTTPGuid As Guid = Guid.NewGuid
+            Dim oHTTPGuid As Guid = Guid.NewGuid
             Dim oResultHTTP As New EDIResult
-            Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & strHTTPGuid.ToString, postContent, oResultHTTP)
+            Dim blnResult As Boolean = modHTTP.SubBaiwangHTTPPost(oEDIOpType.MTSendURL & oHTTPGuid.ToString, postContent, oResultHTTP)
 
             If blnResult = True Then
                 Dim result As Object
@@ -1232,10 +1232,10 @@ Module modBaiWang
                 ' Query logs carry −1 as the record ID, since they are not tied to a single
                 ' invoice.
                 objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "查询数据成功!" & return_message, -1, -1, oResult.MainKey,
-                                     postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 1)
+                                     postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 1)
             Else
                 objEDI.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "查询数据失败!" & oResultHTTP.ErrorMessage, -1, -1, oResult.MainKey,
-                                     postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & strHTTPGuid.ToString, 0)
+                                     postContent, oResultHTTP.DataContent, "URL:" & oEDIOpType.MTSendURL & oHTTPGuid.ToString, 0)
             End If
             Return blnResult
 
@@ -1292,9 +1292,9 @@ Module modBaiWang
     ''' Maps a decimal rate string such as "0.13" to a percent label such as "13%". Anything not
     ''' listed, including an empty string, returns "0%".
     ''' </summary>
-    Public Function GetTaxRateName(ByVal InvoiceType As String) As String
+    Public Function GetTaxRateName(ByVal strTaxRate As String) As String
         GetTaxRateName = "0%"
-        Select Case InvoiceType
+        Select Case strTaxRate
             Case "0.06"
                 GetTaxRateName = "6%"
             Case "0.09"
