@@ -222,7 +222,6 @@ Module modMP_User
     End Function
 
     Public Function MakeUpUser(ByVal G_objService As SysServer, strEDI As String, ByRef oResult As EDIResult) As Boolean
-        Dim strMyFileName As String = ""
         Dim strMyFileFullName As String = modWxOpen.WXMakePicFileName(".jpg")
         Dim strFilePath As String = G_objService.DB_GetSystemValue(10216) & strMyFileFullName
 
@@ -424,12 +423,10 @@ Module modMP_User
                 Return False
             End If
 
-            Dim strSqlContent As String = ""
             vValue = result1(SubMakeInKeyWord("ImgName"))
             Dim strFilePath As String = G_objService.DB_GetSystemValue(10216) & G_objService.SB_MyTrim(vValue)
             Dim strFilePath_db As String = G_objService.DB_GetSystemValue(10215) & G_objService.SB_MyTrim(vValue)
 
-            Dim idimg As String = ""
             Dim aimg As String = ""
 
             If Not vValue Is Nothing AndAlso vValue.ToString <> "" Then
