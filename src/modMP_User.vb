@@ -58,9 +58,9 @@ Module modMP_User
             End If
             '性别(gender)
             vValue = result1(SubMakeInKeyWord("Gender"))
-            Dim strMyGender As Integer = 0
+            Dim iMyGender As Integer = 0
             If Not vValue Is Nothing Then
-                strMyGender = G_objService.SB_MyVal(vValue.ToString)
+                iMyGender = G_objService.SB_MyVal(vValue.ToString)
             End If
             '手机号(Mobile)
             vValue = result1(SubMakeInKeyWord("Mobile"))
@@ -89,7 +89,7 @@ Module modMP_User
             strSql1 = strSql1 + vbCrLf + "	('" & SubSqlText(strMyOpenID) & "',"
             strSql1 = strSql1 + vbCrLf + "	'" & SubSqlText(strMyNickName) & "',"
             strSql1 = strSql1 + vbCrLf + "	'" & SubSqlText(strMyAvatar) & "',"
-            strSql1 = strSql1 + vbCrLf + "	'" & strMyGender & "',"
+            strSql1 = strSql1 + vbCrLf + "	'" & iMyGender & "',"
             strSql1 = strSql1 + vbCrLf + "	'" & SubSqlText(strMyMobile) & "',"
             strSql1 = strSql1 + vbCrLf + "	'False',"
             strSql1 = strSql1 + vbCrLf + "	'" & Now() & "',"
@@ -236,15 +236,15 @@ Module modMP_User
             End If
             '检测数据完整性
             Dim vValue As JToken = result1(SubMakeInKeyWord("OpenID"))
-            Dim crctmp As String = ""
+            Dim strOpenID As String = ""
             If Not vValue Is Nothing Then
-                crctmp = vValue.ToString
-                strSql = "Select * From MP_User Where Openid='" & SubSqlText(crctmp) & "'"
+                strOpenID = vValue.ToString
+                strSql = "Select * From MP_User Where Openid='" & SubSqlText(strOpenID) & "'"
                 oTmpDt = G_objService.DB_ExecSelectSQLTable(strSql, False)
 
                 If oTmpDt.Rows.Count <= 0 Then
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
@@ -317,20 +317,20 @@ Module modMP_User
 
 
             If strSqlContent <> "" Then
-                If G_objService.DB_ExecUpdateSQL("Update MP_User Set " & strSqlContent & " Where OpenId='" & SubSqlText(crctmp) & "'", False) Then
+                If G_objService.DB_ExecUpdateSQL("Update MP_User Set " & strSqlContent & " Where OpenId='" & SubSqlText(strOpenID) & "'", False) Then
                     oResult.OK = True
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "修改用户信息成功！"
                     Return True
                 Else
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "修改用户信息失败！"
                     Return False
                 End If
             Else
                 oResult.OK = False
-                oResult.MainKey = crctmp
+                oResult.MainKey = strOpenID
                 oResult.ErrorMessage = "修改用户信息失败！"
                 Return False
             End If
@@ -403,16 +403,16 @@ Module modMP_User
                 oResult.ErrorMessage = "解析Json错误！"
                 Return False
             End If
-            Dim crctmp As String = ""
+            Dim strOpenID As String = ""
             Dim vValue As JToken = result1(SubMakeInKeyWord("OpenID"))
             If Not vValue Is Nothing Then
-                crctmp = vValue.ToString
-                strSql = "Select * From MP_User Where Openid='" & SubSqlText(crctmp) & "'"
+                strOpenID = vValue.ToString
+                strSql = "Select * From MP_User Where Openid='" & SubSqlText(strOpenID) & "'"
                 oTmpDt = G_objService.DB_ExecSelectSQLTable(strSql, False)
 
                 If oTmpDt.Rows.Count <= 0 Then
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
@@ -432,15 +432,15 @@ Module modMP_User
             If Not vValue Is Nothing AndAlso vValue.ToString <> "" Then
                 If Not SubPathInFolder(G_objService.DB_GetSystemValue(10216) & "", strFilePath) Then
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "未检测到路径文件！"
                     Return False
                 End If
                 If Dir(strFilePath) <> "" Then
                     Kill(strFilePath)
                     If G_objService.SB_MyTrim(oTmpDt.Rows(0)("IDPhoto")) <> "" Then
-                        Dim IImgArrt As Integer = G_objService.SB_SeperateGetCount(oTmpDt.Rows(0)("IDPhoto"), ",")
-                        For i As Integer = 1 To IImgArrt
+                        Dim iImgCount As Integer = G_objService.SB_SeperateGetCount(oTmpDt.Rows(0)("IDPhoto"), ",")
+                        For i As Integer = 1 To iImgCount
                             Dim id_img As String = G_objService.SB_SeperateGetItem(oTmpDt.Rows(0)("IDPhoto"), i, ",")
                             If strFilePath_db = id_img Then
 
@@ -452,22 +452,22 @@ Module modMP_User
                                 End If
                             End If
                         Next
-                        G_objService.DB_ExecUpdateSQL("Update MP_User Set IDPhoto='" & SubSqlText(aimg) & "' Where OpenId='" & SubSqlText(crctmp) & "'", False)
+                        G_objService.DB_ExecUpdateSQL("Update MP_User Set IDPhoto='" & SubSqlText(aimg) & "' Where OpenId='" & SubSqlText(strOpenID) & "'", False)
                     End If
 
                     oResult.OK = True
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "删除文件成功！"
                     Return True
                 Else
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "未检测到路径文件！"
                     Return False
                 End If
             Else
                 oResult.OK = False
-                oResult.MainKey = crctmp
+                oResult.MainKey = strOpenID
                 oResult.ErrorMessage = "ImgName 不可为空！！"
                 Return False
             End If
@@ -492,16 +492,16 @@ Module modMP_User
             Dim oTmpDt As DataTable = Nothing
             '检测openID是否存在
             Dim vValue As JToken
-            Dim crctmp As String = ""
+            Dim strOpenID As String = ""
             vValue = result1(SubMakeInKeyWord("OpenID"))
             If Not vValue Is Nothing Then
-                crctmp = vValue.ToString
-                strSql = "Select * From MP_User Where Openid='" & SubSqlText(crctmp) & "'"
+                strOpenID = vValue.ToString
+                strSql = "Select * From MP_User Where Openid='" & SubSqlText(strOpenID) & "'"
                 oTmpDt = G_objService.DB_ExecSelectSQLTable(strSql, False)
 
                 If oTmpDt.Rows.Count <= 0 Then
                     oResult.OK = False
-                    oResult.MainKey = crctmp
+                    oResult.MainKey = strOpenID
                     oResult.ErrorMessage = "获取OpenID数据错误。未查询到用户信息！"
                     Return False
                 End If
