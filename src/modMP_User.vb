@@ -665,9 +665,7 @@ Module modMP_User
 
     '通过STR返回一个数组所做的SQL条件
     Public Function MakeUserAttSQL(ByVal strMyOpenID As String) As String
-        Dim rtSQL As String = ""
-        rtSQL = "Select * from MTAssociateUser Where OpenID='" & SubSqlText(strMyOpenID) & "'"
-        Return rtSQL
+        Return "Select * from MTAssociateUser Where OpenID='" & SubSqlText(strMyOpenID) & "'"
     End Function
 
     '判断文件路径是否位于指定目录之内
