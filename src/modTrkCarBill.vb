@@ -14,13 +14,13 @@ Module modTrkCarBill
                 Exit Function
             End If
 
-            Dim objOpenID As Newtonsoft.Json.Linq.JToken = Nothing
+            Dim objToken As Newtonsoft.Json.Linq.JToken = Nothing
             Dim strSQL As String = ""
             Dim objTable As DataTable = Nothing
-            objOpenID = objEDI.Item(SubMakeInKeyWord("OpenID"))
+            objToken = objEDI.Item(SubMakeInKeyWord("OpenID"))
             Dim strMyOpenID As String = ""
-            If Not objOpenID Is Nothing AndAlso objOpenID.ToString <> "" Then
-                strMyOpenID = objOpenID.ToString
+            If Not objToken Is Nothing AndAlso objToken.ToString <> "" Then
+                strMyOpenID = objToken.ToString
                 strSQL = "Select * From MP_User Where Openid='" & Replace(strMyOpenID, "'", "''") & "'"
                 objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 If objTable.Rows.Count <= 0 Then
@@ -37,9 +37,9 @@ Module modTrkCarBill
             End If
 
             Dim iCarBillStatus As Integer = 0
-            objOpenID = objEDI.Item(SubMakeInKeyWord("CarBillStatus"))
-            If Not objOpenID Is Nothing AndAlso objOpenID.ToString <> "" Then
-                iCarBillStatus = G_objService.SB_MyVal(objOpenID.ToString)
+            objToken = objEDI.Item(SubMakeInKeyWord("CarBillStatus"))
+            If Not objToken Is Nothing AndAlso objToken.ToString <> "" Then
+                iCarBillStatus = G_objService.SB_MyVal(objToken.ToString)
             Else
                 oResult.OK = False
                 oResult.MainKey = strMyOpenID
@@ -77,13 +77,13 @@ Module modTrkCarBill
                 Case 4 '已完成
                     strSQL &= vbCrLf & "    And TrkCarBill.CarBillStatus >=200"
             End Select
-            objOpenID = objEDI.Item(SubMakeInKeyWord("page"))
+            objToken = objEDI.Item(SubMakeInKeyWord("page"))
             Dim iPage As Integer = 0
-            If Not objOpenID Is Nothing Then iPage = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing Then iPage = G_objService.SB_MyVal(objToken.ToString)
 
-            objOpenID = objEDI.Item(SubMakeInKeyWord("pageSize"))
+            objToken = objEDI.Item(SubMakeInKeyWord("pageSize"))
             Dim iPageSize As Integer = 0
-            If Not objOpenID Is Nothing Then iPageSize = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing Then iPageSize = G_objService.SB_MyVal(objToken.ToString)
 
             objTable = Fennoza.SysInterface.GetPagedTable(G_objService.DB_ExecSelectSQLTable(strSQL, False), iPage, iPageSize)
             oResult.OK = True
@@ -184,13 +184,13 @@ Module modTrkCarBill
                 Exit Function
             End If
 
-            Dim objOpenID As Newtonsoft.Json.Linq.JToken = Nothing
+            Dim objToken As Newtonsoft.Json.Linq.JToken = Nothing
             Dim strSQL As String = ""
             Dim objTable As DataTable = Nothing
-            objOpenID = objEDI.Item(SubMakeInKeyWord("OpenID"))
+            objToken = objEDI.Item(SubMakeInKeyWord("OpenID"))
             Dim strMyOpenID As String = ""
-            If Not objOpenID Is Nothing AndAlso objOpenID.ToString <> "" Then
-                strMyOpenID = objOpenID.ToString
+            If Not objToken Is Nothing AndAlso objToken.ToString <> "" Then
+                strMyOpenID = objToken.ToString
                 strSQL = "Select * From MP_User Where Openid='" & Replace(strMyOpenID, "'", "''") & "'"
                 objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 If objTable.Rows.Count <= 0 Then
@@ -207,9 +207,9 @@ Module modTrkCarBill
             End If
             '运单ID
             Dim lMyTrkCarBillID As Integer = 0
-            objOpenID = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyVal(objOpenID.ToString) > 0 Then
-                lMyTrkCarBillID = G_objService.SB_MyVal(objOpenID.ToString)
+            objToken = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyVal(objToken.ToString) > 0 Then
+                lMyTrkCarBillID = G_objService.SB_MyVal(objToken.ToString)
                 If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) OrElse G_objService.SB_MyTrim(objTrkCarBill.DriverMobile) <> G_objService.SB_MyTrim(objTable.Rows(0)("Mobile")) Then
                     oResult.OK = False
                     oResult.MainKey = strMyOpenID
@@ -224,29 +224,29 @@ Module modTrkCarBill
             End If
 
             Dim iStatus As Integer = 0
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Status"))
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyVal(objOpenID.ToString) > 0 Then
-                iStatus = G_objService.SB_MyVal(objOpenID.ToString)
+            objToken = objEDI.Item(SubMakeInKeyWord("Status"))
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyVal(objToken.ToString) > 0 Then
+                iStatus = G_objService.SB_MyVal(objToken.ToString)
             Else
                 oResult.OK = False
                 oResult.MainKey = strMyOpenID
                 oResult.ErrorMessage = "Status 字段，不可为空！"
                 Exit Function
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Address"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Address"))
             Dim strAddress As String = ""
-            If Not objOpenID Is Nothing Then
-                strAddress = G_objService.SB_MyTrim(objOpenID.ToString)
+            If Not objToken Is Nothing Then
+                strAddress = G_objService.SB_MyTrim(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Longitude"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Longitude"))
             Dim decLongitude As Decimal = 0
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyTrim(objOpenID.ToString) <> "" Then
-                decLongitude = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyTrim(objToken.ToString) <> "" Then
+                decLongitude = G_objService.SB_MyVal(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Latitude"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Latitude"))
             Dim decLatitude As Decimal = 0
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyTrim(objOpenID.ToString) <> "" Then
-                decLatitude = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyTrim(objToken.ToString) <> "" Then
+                decLatitude = G_objService.SB_MyVal(objToken.ToString)
             End If
             Select Case iStatus
                 Case 30 '已安排计划
@@ -377,13 +377,13 @@ Module modTrkCarBill
                 Exit Function
             End If
 
-            Dim objOpenID As Newtonsoft.Json.Linq.JToken = Nothing
+            Dim objToken As Newtonsoft.Json.Linq.JToken = Nothing
             Dim strSQL As String = ""
             Dim objTable As DataTable = Nothing
-            objOpenID = objEDI.Item(SubMakeInKeyWord("OpenID"))
+            objToken = objEDI.Item(SubMakeInKeyWord("OpenID"))
             Dim strMyOpenID As String = ""
-            If Not objOpenID Is Nothing AndAlso objOpenID.ToString <> "" Then
-                strMyOpenID = objOpenID.ToString
+            If Not objToken Is Nothing AndAlso objToken.ToString <> "" Then
+                strMyOpenID = objToken.ToString
                 strSQL = "Select * From MP_User Where Openid='" & Replace(strMyOpenID, "'", "''") & "'"
                 objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 If objTable.Rows.Count <= 0 Then
@@ -400,9 +400,9 @@ Module modTrkCarBill
             End If
 
             Dim lMyTrkCarBillID As Integer = 0
-            objOpenID = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyVal(objOpenID.ToString) > 0 Then
-                lMyTrkCarBillID = G_objService.SB_MyVal(objOpenID.ToString)
+            objToken = objEDI.Item(SubMakeInKeyWord("TrkCarBillID"))
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyVal(objToken.ToString) > 0 Then
+                lMyTrkCarBillID = G_objService.SB_MyVal(objToken.ToString)
                 If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) OrElse G_objService.SB_MyTrim(objTrkCarBill.DriverMobile) <> G_objService.SB_MyTrim(objTable.Rows(0)("Mobile")) Then
                     oResult.OK = False
                     oResult.MainKey = strMyOpenID
@@ -415,30 +415,30 @@ Module modTrkCarBill
                 oResult.ErrorMessage = "TrkCarBillID 字段，不可为空！"
                 Exit Function
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Address"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Address"))
             Dim strAddress As String = ""
-            If Not objOpenID Is Nothing Then
-                strAddress = G_objService.SB_MyTrim(objOpenID.ToString)
+            If Not objToken Is Nothing Then
+                strAddress = G_objService.SB_MyTrim(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Longitude"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Longitude"))
             Dim decLongitude As Decimal = 0
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyTrim(objOpenID.ToString) <> "" Then
-                decLongitude = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyTrim(objToken.ToString) <> "" Then
+                decLongitude = G_objService.SB_MyVal(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("Latitude"))
+            objToken = objEDI.Item(SubMakeInKeyWord("Latitude"))
             Dim decLatitude As Decimal = 0
-            If Not objOpenID Is Nothing AndAlso G_objService.SB_MyTrim(objOpenID.ToString) <> "" Then
-                decLatitude = G_objService.SB_MyVal(objOpenID.ToString)
+            If Not objToken Is Nothing AndAlso G_objService.SB_MyTrim(objToken.ToString) <> "" Then
+                decLatitude = G_objService.SB_MyVal(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("TraceNote"))
+            objToken = objEDI.Item(SubMakeInKeyWord("TraceNote"))
             Dim strTraceNote As String = ""
-            If Not objOpenID Is Nothing Then
-                strTraceNote = G_objService.SB_MyTrim(objOpenID.ToString)
+            If Not objToken Is Nothing Then
+                strTraceNote = G_objService.SB_MyTrim(objToken.ToString)
             End If
-            objOpenID = objEDI.Item(SubMakeInKeyWord("ShowDate"))
+            objToken = objEDI.Item(SubMakeInKeyWord("ShowDate"))
             Dim strShowDate As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
-            If Not objOpenID Is Nothing AndAlso G_objService.DB_MyDate(objOpenID.ToString) > "1900-01-01" Then
-                strShowDate = G_objService.SB_MyTrim(objOpenID.ToString)
+            If Not objToken Is Nothing AndAlso G_objService.DB_MyDate(objToken.ToString) > "1900-01-01" Then
+                strShowDate = G_objService.SB_MyTrim(objToken.ToString)
             End If
             strSQL = "Select OrderBillID From TrkTransBill Where TrkCarBillID = " & lMyTrkCarBillID
             objTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
