@@ -73,7 +73,6 @@ Public Class EDIInterface
         Dim sResult As String = ""
         Dim sqlMTSQL As String = ""
         Dim rsMT As ADODB.Recordset
-        Dim sEDinote As String = oReceive.Note
         Dim sMTCustomerNo As String = ""
         '由司机帐号获取承运商编码
         If oReceive.ClientNo.Length > 0 Then

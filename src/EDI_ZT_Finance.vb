@@ -8,7 +8,6 @@ Module EDI_ZT_Finance
     ''推送发票信息
     Public Function PushInvoice(ByVal strMethod As String, ByVal G_objService As SysServer, ByVal strCustomerNo As String,
                         ByVal lInvoiceId As Integer, ByVal oResult As EDIResult, ByVal oEDIOpType As SysEDIOpMTType) As Boolean
-        Dim CompanyNameNsrsbhZczqdz = New With {.token = "", .interfaceCode = "", .corporationCode = ""}
         Dim objMainData As New AWFinMain.SvcInvoice
         objMainData.SetService(G_objService)
         If objMainData.LoadFromDB(lInvoiceId) = False Then

@@ -64,12 +64,10 @@ Module modHTTP
 
             strFileName = G_objService.DB_GetSystemValue(10210) & strFileNameInDB
             Dim fs As IO.FileStream = New IO.FileStream(strFileName, IO.FileMode.Create)
-            Dim numBytesRead As Integer = 0
             Dim arr() As Byte = New [Byte](1024) {}
             Dim size As Integer
             size = httpWebResponse.GetResponseStream().Read(arr, 0, 1024)
             While size > 0
-                numBytesRead += 1
                 fs.Write(arr, 0, size)
                 size = httpWebResponse.GetResponseStream().Read(arr, 0, 1024)
             End While
