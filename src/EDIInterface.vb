@@ -109,7 +109,7 @@ Public Class EDIInterface
                 oResult.ErrorMessage = "未找到对应的接口参数，请检查!"
                 ' Failures found before a type is resolved are logged under type 100 with status 0
                 ' and -1 for both ids, because no main record exists yet.
-                objEDI.MakeEDIResult(100, True, 0, "Method=" & oReceive.Method & "未找到,请检查表SysEDIOpMTType设置!", -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
+                objEDI.MakeEDIResult(conEDITypeError, True, 0, "Method=" & oReceive.Method & "未找到,请检查表SysEDIOpMTType设置!", -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
                 Return (False)
             End If
 
@@ -118,7 +118,7 @@ Public Class EDIInterface
             oResult.OK = False
             oResult.ErrorCode = "001"
             oResult.ErrorMessage = "Method参数不能为空!"
-            objEDI.MakeEDIResult(100, True, 0, "Method参数不能为空!", -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
+            objEDI.MakeEDIResult(conEDITypeError, True, 0, "Method参数不能为空!", -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
             Return (False)
         End If
 
@@ -427,7 +427,7 @@ Public Class EDIInterface
                     oResult.OK = False
                     oResult.ErrorMessage = "方法类型错误"
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(100, True, 0, "Method=" & oReceive.Method & "未找到!", -1, -1, "", oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Call objEDI.MakeEDIResult(conEDITypeError, True, 0, "Method=" & oReceive.Method & "未找到!", -1, -1, "", oReceive.DataContent, sResult, oReceive.Note, 0)
                     Return (False)
             End Select
 
@@ -435,7 +435,7 @@ Public Class EDIInterface
             ' Any handler exception ends here. It is written to the debug log and to the history,
             ' and MainID is reset to -1 so callers do not act on a partial id.
             G_objService.Sys_WriteDebug("EDIImportData", "EDI操作导入数据错误!" & ex.Message)
-            Call objEDI.MakeEDIResult(100, True, 0, "EDI操作导入数据错误! Exception=" & ex.Message, -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
+            Call objEDI.MakeEDIResult(conEDITypeError, True, 0, "EDI操作导入数据错误! Exception=" & ex.Message, -1, -1, "", oReceive.DataContent, "", oReceive.Note, 0)
             oResult.OK = False
             oResult.ErrorMessage = "EDI操作导入数据错误!" & ex.Message
             oResult.MainID = -1
