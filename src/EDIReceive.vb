@@ -418,11 +418,11 @@ Public Class EDIResult
                 jtW.WriteValue(rs.Item("openid").ToString)
 
                 jtW.WritePropertyName("FlagStatus")
-                Dim strWhere As String = ""
+                Dim strSQL As String = ""
                 Dim dt As DataTable = Nothing
                 ' Single quotes are doubled so the openid stays inside the SQL string literal.
-                strWhere = "Select * From MP_User Where Openid='" & rs.Item("openid").ToString.Replace("'", "''") & "'"
-                dt = G_objService.DB_ExecSelectSQLTable(strWhere, False)
+                strSQL = "Select * From MP_User Where Openid='" & rs.Item("openid").ToString.Replace("'", "''") & "'"
+                dt = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 ' FlagStatus is "1" when an MP_User row already exists for this openid,
                 ' otherwise "0".
                 If dt.Rows.Count > 0 Then
