@@ -336,9 +336,9 @@ Public Class EDIResult
     ''' </summary>
     Public Function MakeLoadResult(ByVal G_objService As SysServer, ByVal strJson As String, ByVal strAttKeys As String) As Boolean
         Try
-            Dim rs As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
+            Dim objJson As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
             Dim jToken As Newtonsoft.Json.Linq.JToken
-            jToken = rs.Item("RetStatus")
+            jToken = objJson.Item("RetStatus")
             If Not jToken Is Nothing Then
                 ' Any value above zero counts as success, so "1" is True and "0" or
                 ' non-numeric text is False.
@@ -349,27 +349,27 @@ Public Class EDIResult
                 End If
             End If
 
-            jToken = rs.Item("RetMsg")
+            jToken = objJson.Item("RetMsg")
             If Not jToken Is Nothing Then
                 strErrorMsg = jToken.ToString
             End If
 
-            jToken = rs.Item("RetMsgCode")
+            jToken = objJson.Item("RetMsgCode")
             If Not jToken Is Nothing Then
                 strErrCode = jToken.ToString
             End If
 
-            jToken = rs.Item("RetOrderCode")
+            jToken = objJson.Item("RetOrderCode")
             If Not jToken Is Nothing Then
                 strMainKey = jToken.ToString
             End If
 
-            jToken = rs.Item("RetFlowNo")
+            jToken = objJson.Item("RetFlowNo")
             If Not jToken Is Nothing Then
                 strFlowNo = jToken.ToString
             End If
 
-            jToken = rs.Item("RetID")
+            jToken = objJson.Item("RetID")
             If Not jToken Is Nothing Then
                 lMainID = G_objService.SB_MyVal(jToken.ToString)
             End If
@@ -386,16 +386,16 @@ Public Class EDIResult
     ''' </summary>
     Public Function MakeResult_CodeLogin(ByVal G_objService As SysServer, ByVal strJson As String) As String
         Try
-            Dim rs As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
+            Dim objJson As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
             Dim jToken As Newtonsoft.Json.Linq.JToken
-            jToken = rs.Item("errcode")
+            jToken = objJson.Item("errcode")
             ' Any answer that carries errcode takes this path, even errcode 0, and then OK
             ' stays unchanged and DataContent is not built.
             If Not jToken Is Nothing Then
                 If G_objService.SB_MyVal(jToken.ToString) > 0 Then
                     bResult = False
                 End If
-                jToken = rs.Item("errmsg")
+                jToken = objJson.Item("errmsg")
                 If Not jToken Is Nothing Then
                     strErrorMsg = jToken.ToString
                 End If
@@ -413,15 +413,15 @@ Public Class EDIResult
                 jtW.WritePropertyName("session_key")
                 ' session_key and openid must both be present; a missing one throws, is
                 ' caught, and the call returns False.
-                jtW.WriteValue(rs.Item("session_key").ToString)
+                jtW.WriteValue(objJson.Item("session_key").ToString)
                 jtW.WritePropertyName("openid")
-                jtW.WriteValue(rs.Item("openid").ToString)
+                jtW.WriteValue(objJson.Item("openid").ToString)
 
                 jtW.WritePropertyName("FlagStatus")
                 Dim strSQL As String = ""
                 Dim dt As DataTable = Nothing
                 ' Single quotes are doubled so the openid stays inside the SQL string literal.
-                strSQL = "Select * From MP_User Where Openid='" & rs.Item("openid").ToString.Replace("'", "''") & "'"
+                strSQL = "Select * From MP_User Where Openid='" & objJson.Item("openid").ToString.Replace("'", "''") & "'"
                 dt = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 ' FlagStatus is "1" when an MP_User row already exists for this openid,
                 ' otherwise "0".
@@ -447,14 +447,14 @@ Public Class EDIResult
     '获取手机号
     Public Function MakeResult_GetPhoneNumber(ByVal G_objService As SysServer, ByVal strJson As String) As String
         Try
-            Dim rs As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
+            Dim objJson As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(strJson)
             Dim jToken As Newtonsoft.Json.Linq.JToken
-            jToken = rs.Item("errcode")
+            jToken = objJson.Item("errcode")
             If Not jToken Is Nothing Then
                 If G_objService.SB_MyVal(jToken.ToString) > 0 Then
                     bResult = False
                 End If
-                jToken = rs.Item("errmsg")
+                jToken = objJson.Item("errmsg")
                 If Not jToken Is Nothing Then
                     strErrorMsg = jToken.ToString
                 End If
@@ -470,11 +470,11 @@ Public Class EDIResult
                 jtW.WritePropertyName("RetData") : jtW.WriteStartObject()
 
                 jtW.WritePropertyName("phoneNumber")
-                jtW.WriteValue(rs.Item("phoneNumber").ToString)
+                jtW.WriteValue(objJson.Item("phoneNumber").ToString)
                 jtW.WritePropertyName("purePhoneNumber")
-                jtW.WriteValue(rs.Item("purePhoneNumber").ToString)
+                jtW.WriteValue(objJson.Item("purePhoneNumber").ToString)
                 jtW.WritePropertyName("countryCode")
-                jtW.WriteValue(rs.Item("countryCode").ToString)
+                jtW.WriteValue(objJson.Item("countryCode").ToString)
 
                 jtW.WriteEndObject()
                 jtW.WriteEndObject()
