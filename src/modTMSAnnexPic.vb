@@ -111,15 +111,15 @@ Module modTMSAnnexPic
         If lMyHSOrderBillID < 0 Then
             Return -1
         End If
-        Dim strOrderBillCode As String = ""
+        Dim strSQL As String = ""
         Dim oTable As DataTable = Nothing
-        strOrderBillCode = "Select SubOrderBillCode From SvcOrderBill where OrderBillID=" & lMyHSOrderBillID
-        oTable = G_objService.DB_ExecSelectSQLTable(strOrderBillCode, False)
+        strSQL = "Select SubOrderBillCode From SvcOrderBill where OrderBillID=" & lMyHSOrderBillID
+        oTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
         Dim strOutOrderBillCode As String = ""
         If (oTable.Rows.Count > 0) Then
             strOutOrderBillCode = G_objService.SB_MyTrim(oTable.Rows(0)("SubOrderBillCode"))
-            strOrderBillCode = "Select OrderBillID From AWCargoWebZT.dbo.SvcOrderBill Where OrderBillCode='" & G_objService.SB_FormatSQLString(strOutOrderBillCode) & "'"
-            oTable = G_objService.DB_ExecSelectSQLTable(strOrderBillCode, False)
+            strSQL = "Select OrderBillID From AWCargoWebZT.dbo.SvcOrderBill Where OrderBillCode='" & G_objService.SB_FormatSQLString(strOutOrderBillCode) & "'"
+            oTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
             If (oTable.Rows.Count > 0) Then
                 Return G_objService.SB_MyVal(oTable.Rows(0)("OrderBillID"))
             Else
@@ -131,15 +131,15 @@ Module modTMSAnnexPic
         If lMyHSCarBillID < 0 Then
             Return -1
         End If
-        Dim strCarBillCode As String = ""
+        Dim strSQL As String = ""
         Dim oTable As DataTable = Nothing
-        strCarBillCode = "Select CarBillFlowNo From TrkCarBill where TrkCarBillID=" & lMyHSCarBillID
-        oTable = G_objService.DB_ExecSelectSQLTable(strCarBillCode, False)
+        strSQL = "Select CarBillFlowNo From TrkCarBill where TrkCarBillID=" & lMyHSCarBillID
+        oTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
         Dim strOutCarBillCode As String = ""
         If (oTable.Rows.Count > 0) Then
             strOutCarBillCode = G_objService.SB_MyTrim(oTable.Rows(0)("CarBillFlowNo"))
-            strCarBillCode = "Select TrkCarBillID From AWCargoWebZT.dbo.TrkCarBill Where CarBillCode='" & G_objService.SB_FormatSQLString(strOutCarBillCode) & "'"
-            oTable = G_objService.DB_ExecSelectSQLTable(strCarBillCode, False)
+            strSQL = "Select TrkCarBillID From AWCargoWebZT.dbo.TrkCarBill Where CarBillCode='" & G_objService.SB_FormatSQLString(strOutCarBillCode) & "'"
+            oTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
             If (oTable.Rows.Count > 0) Then
                 Return G_objService.SB_MyVal(oTable.Rows(0)("TrkCarBillID"))
             Else
