@@ -8,7 +8,7 @@ Module modSysLog
         Dim oLog As New SysAccLog
         oLog.SetService(G_objService)
         oLog.OperateDate = Now
-        oLog.OperatePersonNo = G_objService.LG_GetParaStr(AWSysBase.SysConst.ParaMenuDataConstants.ConstPersonNo)
+        oLog.OperatePersonNo = G_objService.LG_GetParaStr(101)
         oLog.AccLogType = lLogType
         oLog.OperateNote = strOperateNote
         oLog.MTKeyNo = strMTKeyNo
@@ -19,7 +19,7 @@ Module modSysLog
         Dim oLog As New SysAccLog
         oLog.SetService(G_objService)
         oLog.OperateDate = Now
-        oLog.OperatePersonNo = G_objService.LG_GetParaStr(AWSysBase.SysConst.ParaMenuDataConstants.ConstPersonNo)
+        oLog.OperatePersonNo = G_objService.LG_GetParaStr(101)
         If oLog.OperatePersonNo.Length = 0 Then oLog.OperatePersonNo = "EDI"
         oLog.AccLogType = lLogType
         oLog.OperateNote = strOperateNote
