@@ -124,7 +124,7 @@ Public Class EDIInterface
 
         ' For receive cases this is overwritten by the handler's return value and then written to
         ' the history as 1 or 0.
-        Dim bDebug As Boolean = True
+        Dim bOK As Boolean = True
 
         Try
             Select Case G_objService.SB_MyTrim(oReceive.Method)
@@ -136,34 +136,34 @@ Public Class EDIInterface
                     Call ModTMSOrderBill.SubEDI_TMSToHSOrderBillPush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType)
                     Return (oResult.OK)
                 Case "TMS.OrderBillReceive"
-                    bDebug = ModTMSOrderBill.SubEDI_TMSToHSOrderBillReceive(G_objService, oReceive.DataContent, oResult)
+                    bOK = ModTMSOrderBill.SubEDI_TMSToHSOrderBillReceive(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
                     ' The history keeps both the received content and the reply built from
                     ' oResult, so a receive can be re-run from its stored HisData.
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "TMS.CarBill"  '二、TMS推送车次数据
                     Call ModTMSCarBill.SubEDI_TMSToZTCarBillPush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType)
                     Return (oResult.OK)
                 Case "TMS.CarBillReceive"
-                    bDebug = ModTMSCarBill.SubEDI_TMSToZTCarBillReceive(G_objService, oReceive.DataContent, oResult)
+                    bOK = ModTMSCarBill.SubEDI_TMSToZTCarBillReceive(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "TMS.CarBillDep"
                     Return (ModTMSCarBill.SubEDI_TMSToZTCarBillDepPush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.CarBillDepReceive"
-                    bDebug = ModTMSCarBill.SubEDI_TMSToZTCarBillDepReceive(G_objService, oReceive.DataContent, oResult)
+                    bOK = ModTMSCarBill.SubEDI_TMSToZTCarBillDepReceive(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "TMS.CarBillArrive"
                     Return (ModTMSCarBill.SubEDI_TMSToZTCarBillArrivePush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.CarBillArriveReceive"
-                    bDebug = ModTMSCarBill.SubEDI_TMSToZTCarBillArriveReceive(G_objService, oReceive.DataContent, oResult)
+                    bOK = ModTMSCarBill.SubEDI_TMSToZTCarBillArriveReceive(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "TMS.CarBillSign"
                     Return (ModTMSCarBill.SubEDI_TMSToZTCarBillSignPush(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.OrderFee"
@@ -171,9 +171,6 @@ Public Class EDIInterface
                 Case "TMS.OrderPic"
                     Return (modTMSAnnexPic.SubEDI_TMSToZTPic(oReceive.Method, G_objService, sMTCustomerNo, oReceive.KeyID, oResult, objMTType))
                 Case "TMS.SetDeliverybill"
-                    ' The value of sConstSQL is never passed to a query in this method.
-                    Dim sConstSQL As String = "select ConvertIdx,Language0 from SysConst"
-                    Dim dtFPSME As DataTable = G_objService.DB_ExecSelectSQLTable(sqlMTSQL, False)
                     Return (modTMSCBL.SubEDI_TMSSetCBL(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "TMS.DleDeliverybill"
                     Return (modTMSCBL.SubEDI_TMSSetCBLDtl(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
@@ -368,50 +365,50 @@ Public Class EDIInterface
                 Case "WMS.ExpStockList"
                     Return (modWMSStock.SubEDI_WMSExpStockList(oReceive.Method, G_objService, sMTCustomerNo, "", oResult, objMTType))
                 Case "WMS.ImpMateril"
-                    bDebug = modWMSStock.SubEDI_WMSImpMateril(G_objService, oReceive.DataContent, oResult)
+                    bOK = modWMSStock.SubEDI_WMSImpMateril(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "B2C.ImpExpress"
-                    bDebug = modB2C.SubEDI_B2CImpExpress(G_objService, oReceive.DataContent, oResult)
+                    bOK = modB2C.SubEDI_B2CImpExpress(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "Inner.WMSImpOBLIn"
-                    bDebug = modEDIInnerStd.SubInnerStd_WMSImpOBLIn(G_objService, oReceive, oResult, objMTType)
+                    bOK = modEDIInnerStd.SubInnerStd_WMSImpOBLIn(G_objService, oReceive, oResult, objMTType)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "Inner.TMSImpOBL"
-                    bDebug = modEDIInnerStd.SubInnerStd_TMSImpOBL(G_objService, oReceive, oResult, objMTType)
+                    bOK = modEDIInnerStd.SubInnerStd_TMSImpOBL(G_objService, oReceive, oResult, objMTType)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "Inner.TMS2WMSIn"
                     Return (modEDIInnerTrs.SubInner_TMS2WMSIn(G_objService, oReceive, oResult, objMTType))
                 Case "Inner.WMS2TMS"
                     Return (modEDIInnerTrs.SubInner_WMS2TMS(G_objService, oReceive, oResult, objMTType))
                 Case "WMS.ImpOBLIn"
-                    bDebug = modWMSIn.SubEDI_WMSImpOBLIn(G_objService, oReceive.DataContent, oResult)
+                    bOK = modWMSIn.SubEDI_WMSImpOBLIn(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "WMS.ExpReceived"
                     Return (modWMSIn.SubEDI_WMSExpReceived(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "WMS.OrderImpPic"
                     Return (modWMSIn.SubEDI_OrderImpPic(G_objService, oReceive.DataContent, oResult, objMTType.EDIOpTypeIdx, oReceive.Note))
                 Case "WMS.ImpOBLOut"
-                    bDebug = modWMSOut.SubEDI_WMSImpOBLOut(G_objService, oReceive.DataContent, oResult)
+                    bOK = modWMSOut.SubEDI_WMSImpOBLOut(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "WMS.ExpReleased"
                     Return (modWMSOut.SubEDI_WMSExpReleased(oReceive.Method, G_objService, sMTCustomerNo, CInt(G_objService.SB_MyVal(oReceive.KeyID)), oResult, objMTType))
                 Case "WMS.ImpOBLInOut"
-                    bDebug = modWMSOut.SubEDI_WMSImpOBLInOut(G_objService, oReceive.DataContent, oResult)
+                    bOK = modWMSOut.SubEDI_WMSImpOBLInOut(G_objService, oReceive.DataContent, oResult)
                     sResult = oResult.MakeResult(0)
-                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bDebug, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
-                    Return (bDebug)
+                    Call objEDI.MakeEDIResult(objMTType.EDIOpTypeIdx, True, CInt(IIf(bOK, 1, 0)), oResult.ErrorMessage, oResult.MainID, -1, oResult.MainKey, oReceive.DataContent, sResult, oReceive.Note, 0)
+                    Return (bOK)
                 Case "WMS.OSImpReceived"
                     Return (modWMSOutSource.SubEDI_WMSOSImpReceived(G_objService, oReceive.DataContent, oResult, objMTType.EDIOpTypeIdx, oReceive.Note))
                 Case "WMS.OSExpOBLIn"
