@@ -20,10 +20,6 @@ Module modWMSIn
         ' True only when the order header was saved. On every failure path oResult.OK is False and
         ' ErrorMessage is set. Nothing is written to the database until all checks have passed.
         Try
-            Dim strDebug As String
-
-            strDebug = ""
-
             ' An empty message gives Nothing and is caught just below. A JSON array or a bare
             ' value cannot be assigned to a JObject, so it throws and ends up in the Catch block.
             Dim objProduct As JObject = JsonConvert.DeserializeObject(strEDI)
@@ -70,13 +66,9 @@ Module modWMSIn
                 objOrderBillSvc.Obj_OrderBill.DepartmentNo = vueIn.ToString
             End If
 
-            Dim strInvoHead As String
-
-            strInvoHead = ""
             vueIn = objProduct(SubMakeInKeyWord("OrderCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.InvoHead = vueIn.ToString
-                strInvoHead = objOrderBillSvc.Obj_Customer.InvoHead
                 ' MainKey is set as soon as the order code is read, so error replies returned
                 ' after this point still carry the partner's order code.
                 oResult.MainKey = objOrderBillSvc.Obj_Customer.InvoHead
@@ -103,10 +95,6 @@ Module modWMSIn
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.SubPayModeType = G_objService.SB_MyVal(vueIn.ToString)
             End If
-
-            Dim strName As String
-            Dim strCompanyCode As String
-            Dim strMemo As String
 
             '客户信息
             '委托客户
@@ -680,9 +668,6 @@ Module modWMSIn
         jsonWriter.WritePropertyName(SubMakeOutKeyWord("CgoItems"))
         jsonWriter.WriteStartArray()
 
-        Dim iIdx As Integer
-        iIdx = 0
-
         Dim strSQL As String
         strSQL = "Select WMSInMain.WareHouseNo,MTObject.ObjectNameC,MaterialBarCode,MaterialNameC,WMSInItem.*  "
         strSQL = strSQL & " From WMSInItem,WMSInMain,MTMaterial,MTObject Where WMSInItem.InMainID=WMSInMain.InMainID And WMSInItem.InItemCargoNo=MTMaterial.MaterialNo"
@@ -798,8 +783,6 @@ Module modWMSIn
             jsonWriter.WriteValue(G_objService.SB_MyTrim(rsGoods.Fields("InItemStatus").Value))
 
             jsonWriter.WriteEndObject()
-
-            iIdx = iIdx + 1
 
             rsGoods.MoveNext()
         End While
