@@ -24,7 +24,6 @@ Module modWMSStock
         strAttSQL = " And WMSInMain.InCustomerNo='" & strCustomerNo.Replace("'", "''") & "' " & strAttSQL
 
         writer.WriteStartArray()
-        Dim I As Integer = 0
         Dim strSQL As String
 
         strSQL = "Select WMSInMain.WareHouseNo,MTObject.ObjectNameC,InItemCargoNo,MaterialBarCode,MaterialNameC,SUM(WMSInItem.InItemQty-WMSInItem.InItemOutQty) AS StkQty,WMSInItem.InItemStyleNo ,WMSInItem.InItemCodeNo ,WMSInItem.InItemMatch1No ,WMSInItem.InItemMatch2No  "
@@ -79,7 +78,6 @@ Module modWMSStock
 
     Public Function SubEDI_WMSImpMateril(ByVal G_objService As AWSysBase.SysServer, ByVal strEDI As String, ByVal oResult As EDIResult) As Boolean
         Try
-            Dim strMaterialNo As String = ""
             Dim oMaterial As New AWWMSMain.MTMaterial
             Dim oWMSMTPackage As New AWWMSMain.WMSMTPackage
 
