@@ -22,8 +22,8 @@ Module modWMSIn
         Try
             ' An empty message gives Nothing and is caught just below. A JSON array or a bare
             ' value cannot be assigned to a JObject, so it throws and ends up in the Catch block.
-            Dim objProduct As JObject = JsonConvert.DeserializeObject(strEDI)
-            If objProduct Is Nothing Then
+            Dim objOrderJson As JObject = JsonConvert.DeserializeObject(strEDI)
+            If objOrderJson Is Nothing Then
                 oResult.OK = False
                 oResult.ErrorMessage = "解析Json错误！"
                 SubEDI_WMSImpOBLIn = False
@@ -53,7 +53,7 @@ Module modWMSIn
             objOrderBillSvc.Obj_OrderBill.ShippingDate = Now
 
             Dim vueIn As JToken
-            vueIn = objProduct(SubMakeInKeyWord("WareHouseNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("WareHouseNo"))
             If vueIn IsNot Nothing Then
                 ' The last argument of CvtNameCToNo is True for every lookup here. If a name does
                 ' not resolve and the result is empty, the warehouse check further down rejects
@@ -61,12 +61,12 @@ Module modWMSIn
                 objOrderBillSvc.Obj_Stock.StockCompanyNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.EnumCUSTOMER, vueIn.ToString, True)
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("DepartmentNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("DepartmentNo"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.DepartmentNo = vueIn.ToString
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderCode"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.InvoHead = vueIn.ToString
                 ' MainKey is set as soon as the order code is read, so error replies returned
@@ -74,91 +74,91 @@ Module modWMSIn
                 oResult.MainKey = objOrderBillSvc.Obj_Customer.InvoHead
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderInDate"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderInDate"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Stock.StockDate = G_objService.DB_MyDate(vueIn.ToString)
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderInType"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderInType"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Stock.StkGetType = G_objService.SB_MyVal(vueIn.ToString)
                 objOrderBillSvc.Obj_Stock.StkGetType = 13
             End If
 
             '起运地到装卸地的运费支付方式         0-现付 1-到付 2-月结 3-第三方付款
-            vueIn = objProduct(SubMakeInKeyWord("RegulatoryType"))
+            vueIn = objOrderJson(SubMakeInKeyWord("RegulatoryType"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Air.FreightPayType = G_objService.SB_MyVal(vueIn.ToString)
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("SubPayModeType"))
+            vueIn = objOrderJson(SubMakeInKeyWord("SubPayModeType"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.SubPayModeType = G_objService.SB_MyVal(vueIn.ToString)
             End If
 
             '客户信息
             '委托客户
-            vueIn = objProduct(SubMakeInKeyWord("CustomerNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomerNo"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.CustomerNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.EnumCUSTOMER, vueIn.ToString, True)
             End If
 
             '子委托客户
-            vueIn = objProduct(SubMakeInKeyWord("SubCustomerNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("SubCustomerNo"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.SubCustomerNo = vueIn.ToString
             End If
 
             '委托联系人
-            vueIn = objProduct(SubMakeInKeyWord("CustomerContactor"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomerContactor"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.Contactor = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.EnumUSER, vueIn.ToString, True)
             End If
 
             '联系电话
-            vueIn = objProduct(SubMakeInKeyWord("CustomerTel"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomerTel"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.Tel = vueIn.ToString
             End If
 
             '传真
-            vueIn = objProduct(SubMakeInKeyWord("CustomerFax"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomerFax"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Customer.Fax = vueIn.ToString
             End If
 
             '邮箱
-            vueIn = objProduct(SubMakeInKeyWord("CustomerEmail"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomerEmail"))
             If vueIn IsNot Nothing Then
             End If
 
             '司机信息
             '支持车队
-            vueIn = objProduct(SubMakeInKeyWord("TruckCompanyNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("TruckCompanyNo"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Truck.TruckCompanyNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.EnumCUSTOMER, vueIn.ToString, True)
             End If
 
             '司机电话
-            vueIn = objProduct(SubMakeInKeyWord("DriverTel"))
+            vueIn = objOrderJson(SubMakeInKeyWord("DriverTel"))
             If vueIn IsNot Nothing Then
             End If
 
             '司机名字
-            vueIn = objProduct(SubMakeInKeyWord("DriverName"))
+            vueIn = objOrderJson(SubMakeInKeyWord("DriverName"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Truck.TruckDriverName = vueIn.ToString
             End If
 
             '提货车牌
-            vueIn = objProduct(SubMakeInKeyWord("CarCode"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CarCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Truck.TruckCode = vueIn.ToString
             End If
 
 
             '提货车型
-            vueIn = objProduct(SubMakeInKeyWord("CarType"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CarType"))
             If vueIn IsNot Nothing Then
                 ' Numeric fields go through SB_MyVal, so text that is not a number is stored as
                 ' whatever SB_MyVal returns instead of raising an error.
@@ -167,109 +167,109 @@ Module modWMSIn
 
 
             '司机手机
-            vueIn = objProduct(SubMakeInKeyWord("DriverMobile"))
+            vueIn = objOrderJson(SubMakeInKeyWord("DriverMobile"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Truck.TruckCompanyTel = vueIn.ToString
             End If
 
             '提单信息
             'FMS单号（订舱单号）
-            vueIn = objProduct(SubMakeInKeyWord("FMSCode"))
+            vueIn = objOrderJson(SubMakeInKeyWord("FMSCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.SubOrderBillCode = vueIn.ToString
             End If
 
             'BL号
-            vueIn = objProduct(SubMakeInKeyWord("BLCode"))
+            vueIn = objOrderJson(SubMakeInKeyWord("BLCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.DRCode = vueIn.ToString
             End If
 
             '报关单号
-            vueIn = objProduct(SubMakeInKeyWord("CustomCode"))
+            vueIn = objOrderJson(SubMakeInKeyWord("CustomCode"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Custom.DocGetContactor = vueIn.ToString
             End If
 
             '船名
-            vueIn = objProduct(SubMakeInKeyWord("VesselName"))
+            vueIn = objOrderJson(SubMakeInKeyWord("VesselName"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.VessleName = vueIn.ToString
             End If
 
             '截关时间
-            vueIn = objProduct(SubMakeInKeyWord("ShippingDate"))
+            vueIn = objOrderJson(SubMakeInKeyWord("ShippingDate"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.ShippingDate = G_objService.DB_MyDate(vueIn.ToString)
             End If
 
             '入货码头
-            vueIn = objProduct(SubMakeInKeyWord("PortRegionNo"))
+            vueIn = objOrderJson(SubMakeInKeyWord("PortRegionNo"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Port.PortRegionNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.EnumCUSTOMER, vueIn.ToString, True)
             End If
 
             '柜型柜量
-            vueIn = objProduct(SubMakeInKeyWord("AllContainerChar"))
+            vueIn = objOrderJson(SubMakeInKeyWord("AllContainerChar"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Sea.AllContainerChar = vueIn.ToString
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderQty"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderQty"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Quantity.QuantityCount = G_objService.SB_MyVal(vueIn.ToString)
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderWt"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderWt"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Quantity.WeightCount = G_objService.SB_MyVal(vueIn.ToString)
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderVol"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderVol"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_Quantity.VolumnCount = G_objService.SB_MyVal(vueIn.ToString)
             End If
 
             '提单备注
-            vueIn = objProduct(SubMakeInKeyWord("OrderNote"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderNote"))
             If vueIn IsNot Nothing Then
                 objOrderBillSvc.Obj_OrderBill.MBLNote = vueIn.ToString
             End If
 
             '特殊安排，重要的几个字段1,2,3
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepType1"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepType1"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepType2"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepType2"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepType3"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepType3"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNo1"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNo1"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNo2"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNo2"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNo3"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNo3"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNote1"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNote1"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNote2"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNote2"))
             If vueIn IsNot Nothing Then
             End If
 
-            vueIn = objProduct(SubMakeInKeyWord("OrderKeepNote3"))
+            vueIn = objOrderJson(SubMakeInKeyWord("OrderKeepNote3"))
             If vueIn IsNot Nothing Then
             End If
 
@@ -323,7 +323,7 @@ Module modWMSIn
             Dim iIdx As Integer
             ' When CgoItems is absent the order is saved with no goods lines. If CgoItems is
             ' present but is not an array, the cast throws and the Catch block handles it.
-            Dim objGoodArray As JArray = objProduct(SubMakeInKeyWord("CgoItems"))
+            Dim objGoodArray As JArray = objOrderJson(SubMakeInKeyWord("CgoItems"))
             If objGoodArray IsNot Nothing Then
                 For iIdx = 0 To objGoodArray.Count - 1
                     '每一个都是一个新的
