@@ -312,7 +312,7 @@ Module modWMSIn
             End If
 
             '把商品先放到一个数组中
-            Dim listAws As New ArrayList
+            Dim listItems As New ArrayList
 
             ' This first instance is only a placeholder. The loop below replaces it for every
             ' line.
@@ -511,7 +511,7 @@ Module modWMSIn
                     objWMSItemCargoSvc.InPreItemCode = ""
 
 
-                    listAws.Add(objWMSItemCargoSvc)
+                    listItems.Add(objWMSItemCargoSvc)
 
                 Next
 
@@ -519,8 +519,8 @@ Module modWMSIn
 
             ' Every line is checked before the header is saved. One line without CgoNo rejects the
             ' whole order, and nothing is written.
-            For iIdx = 0 To listAws.Count - 1
-                objWMSItemCargoSvc = listAws(iIdx)
+            For iIdx = 0 To listItems.Count - 1
+                objWMSItemCargoSvc = listItems(iIdx)
                 If objWMSItemCargoSvc.InPreItemCargoNo.Length = 0 Then
                     oResult.OK = False
                     oResult.ErrorMessage = "商品" & objWMSItemCargoSvc.InPreItemCargoName & "编号不能为空！"
@@ -533,8 +533,8 @@ Module modWMSIn
             ' header.
             If objOrderBillSvc.SaveToDB Then
                 If objGoodArray IsNot Nothing Then
-                    For iIdx = 0 To listAws.Count - 1
-                        objWMSItemCargoSvc = listAws(iIdx)
+                    For iIdx = 0 To listItems.Count - 1
+                        objWMSItemCargoSvc = listItems(iIdx)
                         objWMSItemCargoSvc.OrderBillID = objOrderBillSvc.Obj_OrderBill.OrderBillID
                         If Not objWMSItemCargoSvc.SaveToDB Then
                             oResult.OK = False
