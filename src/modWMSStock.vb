@@ -10,15 +10,15 @@ Imports AWTruckMain
 Module modWMSStock
     Public Function SubEDI_WMSExpStockList(ByVal strMethod As String, ByVal G_objService As AWSysBase.SysServer, ByVal strCustomerNo As String, ByVal strAttSQL As String, _
                                            ByVal oResult As EDIResult, ByVal oEDIOpType As AWSysPrevlige.SysEDIOpMTType) As Boolean
-        Dim logInBoundBuild As New AWSysPrevlige.SysEDIOpMain
-        logInBoundBuild.SetService(G_objService)
+        Dim objEDIOpMain As New AWSysPrevlige.SysEDIOpMain
+        objEDIOpMain.SetService(G_objService)
         Dim sWriter As New System.IO.StringWriter
         Dim writer As New JsonTextWriter(sWriter)
 
         If strCustomerNo.Length = 0 Then
             oResult.OK = False
             oResult.ErrorMessage = "用户对应的客户不能为空!"
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, oResult.ErrorMessage, -1, -1, "", "", "", "", 0)
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, oResult.ErrorMessage, -1, -1, "", "", "", "", 0)
             Return False
         End If
         strAttSQL = " And WMSInMain.InCustomerNo='" & strCustomerNo.Replace("'", "''") & "' " & strAttSQL
@@ -67,10 +67,10 @@ Module modWMSStock
         Dim bOK As Boolean = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL,
                      oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, strValue, oHttpResultData)
         If bOK = True Then
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!",
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!",
                                           -1, -1, "", strValue, oHttpResultData.DataContent, "URL:" & oEDIOpType.MTSendURL, 1)
         Else
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "生成数据成功!",
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "生成数据成功!",
                                           -1, -1, "", strValue, oHttpResultData.DataContent, "URL:" & oEDIOpType.MTSendURL, 0)
         End If
         Return True
