@@ -134,16 +134,16 @@ Module modWMSStock
                     Dim xmlNodeSR As XmlNodeList = Nodex.SelectNodes("E1MARMM")
                     Dim j As Integer
                     For j = 0 To xmlNodeSR.Count
-                        Dim Nodexx As XmlNode = xmlNodeSR(j)
-                        If Not Nodexx Is Nothing Then
-                            If ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "PCA" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "PC" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "STA" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "ST" Then
-                                If G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREN")) = 0 Then
-                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREZ"))
+                        Dim xmlNodeUnit As XmlNode = xmlNodeSR(j)
+                        If Not xmlNodeUnit Is Nothing Then
+                            If ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "PCA" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "PC" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "STA" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "ST" Then
+                                If G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREN")) = 0 Then
+                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREZ"))
                                 Else
-                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREZ")) / G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREN"))
+                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREZ")) / G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREN"))
                                 End If
                             End If
-                            oMaterial.SBUName = ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH")
+                            oMaterial.SBUName = ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH")
                         End If
                     Next j
                     oWMSMTPackage.PackageStyle = ReadXMLNodeValue(xmlDoc, Nodex, "MEINS")
