@@ -49,9 +49,9 @@ Module modWMSMonitor
                 strInStockStatus = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("PoCode"))
-            Dim strInvoHead As String = ""
+            Dim strPoCode As String = ""
             If objJToken IsNot Nothing Then
-                strInvoHead = G_objService.SB_MyTrim(objJToken.ToString)
+                strPoCode = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerReferCode"))
             Dim strCustomerReferCode As String = ""
@@ -115,8 +115,8 @@ Module modWMSMonitor
             If strWareHouse.Length > 0 Then
                 strSQL = strSQL & vbCrLf & "And OjbWH.CheckCode like '%" & SqlEsc(strWareHouse) & "%'"
             End If
-            If strInvoHead <> "" Then
-                strSQL = strSQL & vbCrLf & "And SvcOrderCustomer.CustomerCode like '%" & SqlEsc(strInvoHead) & "%'"
+            If strPoCode <> "" Then
+                strSQL = strSQL & vbCrLf & "And SvcOrderCustomer.CustomerCode like '%" & SqlEsc(strPoCode) & "%'"
             End If
             If strCustomerReferCode <> "" Then
                 strSQL = strSQL & vbCrLf & "And SvcOrderCustomer.InvoHead like '%" & SqlEsc(strCustomerReferCode) & "%'"
@@ -592,9 +592,9 @@ Module modWMSMonitor
                 strWareHouse = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("PoCode"))
-            Dim strInvoiceCode As String = ""
+            Dim strPoCode As String = ""
             If objJToken IsNot Nothing Then
-                strInvoiceCode = G_objService.SB_MyTrim(objJToken.ToString)
+                strPoCode = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerReferCode"))
             Dim strCustomerReferCode As String = ""
@@ -657,8 +657,8 @@ Module modWMSMonitor
             If strWareHouse.Length > 0 Then
                 strSQL = strSQL & vbCrLf & "And ObjInWH.ObjectNameC like '%" & SqlEsc(strWareHouse) & "%'"
             End If
-            If strInvoiceCode <> "" Then
-                strSQL = strSQL & vbCrLf & "And WMSInMain.CustomerCode like '%" & SqlEsc(strInvoiceCode) & "%'"
+            If strPoCode <> "" Then
+                strSQL = strSQL & vbCrLf & "And WMSInMain.CustomerCode like '%" & SqlEsc(strPoCode) & "%'"
             End If
             If strCustomerReferCode <> "" Then
                 strSQL = strSQL & vbCrLf & "And WMSInMain.InvoiceCode like '%" & SqlEsc(strCustomerReferCode) & "%'"
@@ -733,9 +733,9 @@ Module modWMSMonitor
                 strWareHouse = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("PoCode"))
-            Dim strInvoiceCode As String = ""
+            Dim strPoCode As String = ""
             If objJToken IsNot Nothing Then
-                strInvoiceCode = G_objService.SB_MyTrim(objJToken.ToString)
+                strPoCode = G_objService.SB_MyTrim(objJToken.ToString)
             End If
             objJToken = objJsonParam.Item(SubMakeInKeyWord("CustomerReferCode"))
             Dim strCustomerReferCode As String = ""
@@ -782,8 +782,8 @@ Module modWMSMonitor
             If strWareHouse.Length > 0 Then
                 strSQL = strSQL & vbCrLf & "And ObjInWH.ObjectNameC  like '%" & SqlEsc(strWareHouse) & "%'"
             End If
-            If strInvoiceCode <> "" Then
-                strSQL = strSQL & vbCrLf & "And WMSInMain.CustomerCode like '%" & SqlEsc(strInvoiceCode) & "%'"
+            If strPoCode <> "" Then
+                strSQL = strSQL & vbCrLf & "And WMSInMain.CustomerCode like '%" & SqlEsc(strPoCode) & "%'"
             End If
             If strCustomerReferCode <> "" Then
                 strSQL = strSQL & vbCrLf & "And WMSInMain.InvoiceCode like '%" & SqlEsc(strCustomerReferCode) & "%'"
