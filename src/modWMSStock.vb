@@ -10,21 +10,20 @@ Imports AWTruckMain
 Module modWMSStock
     Public Function SubEDI_WMSExpStockList(ByVal strMethod As String, ByVal G_objService As AWSysBase.SysServer, ByVal strCustomerNo As String, ByVal strAttSQL As String, _
                                            ByVal oResult As EDIResult, ByVal oEDIOpType As AWSysPrevlige.SysEDIOpMTType) As Boolean
-        Dim logInBoundBuild As New AWSysPrevlige.SysEDIOpMain
-        logInBoundBuild.SetService(G_objService)
+        Dim objEDIOpMain As New AWSysPrevlige.SysEDIOpMain
+        objEDIOpMain.SetService(G_objService)
         Dim sWriter As New System.IO.StringWriter
         Dim writer As New JsonTextWriter(sWriter)
 
         If strCustomerNo.Length = 0 Then
             oResult.OK = False
             oResult.ErrorMessage = "用户对应的客户不能为空!"
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, oResult.ErrorMessage, -1, -1, "", "", "", "", 0)
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, oResult.ErrorMessage, -1, -1, "", "", "", "", 0)
             Return False
         End If
         strAttSQL = " And WMSInMain.InCustomerNo='" & strCustomerNo.Replace("'", "''") & "' " & strAttSQL
 
         writer.WriteStartArray()
-        Dim I As Integer = 0
         Dim strSQL As String
 
         strSQL = "Select WMSInMain.WareHouseNo,MTObject.ObjectNameC,InItemCargoNo,MaterialBarCode,MaterialNameC,SUM(WMSInItem.InItemQty-WMSInItem.InItemOutQty) AS StkQty,WMSInItem.InItemStyleNo ,WMSInItem.InItemCodeNo ,WMSInItem.InItemMatch1No ,WMSInItem.InItemMatch2No  "
@@ -68,10 +67,10 @@ Module modWMSStock
         Dim bOK As Boolean = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL,
                      oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, strValue, oHttpResultData)
         If bOK = True Then
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!",
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!",
                                           -1, -1, "", strValue, oHttpResultData.DataContent, "URL:" & oEDIOpType.MTSendURL, 1)
         Else
-            logInBoundBuild.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "生成数据成功!",
+            objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "生成数据成功!",
                                           -1, -1, "", strValue, oHttpResultData.DataContent, "URL:" & oEDIOpType.MTSendURL, 0)
         End If
         Return True
@@ -79,7 +78,6 @@ Module modWMSStock
 
     Public Function SubEDI_WMSImpMateril(ByVal G_objService As AWSysBase.SysServer, ByVal strEDI As String, ByVal oResult As EDIResult) As Boolean
         Try
-            Dim strMaterialNo As String = ""
             Dim oMaterial As New AWWMSMain.MTMaterial
             Dim oWMSMTPackage As New AWWMSMain.WMSMTPackage
 
@@ -136,16 +134,16 @@ Module modWMSStock
                     Dim xmlNodeSR As XmlNodeList = Nodex.SelectNodes("E1MARMM")
                     Dim j As Integer
                     For j = 0 To xmlNodeSR.Count
-                        Dim Nodexx As XmlNode = xmlNodeSR(j)
-                        If Not Nodexx Is Nothing Then
-                            If ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "PCA" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "PC" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "STA" Or ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH") = "ST" Then
-                                If G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREN")) = 0 Then
-                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREZ"))
+                        Dim xmlNodeUnit As XmlNode = xmlNodeSR(j)
+                        If Not xmlNodeUnit Is Nothing Then
+                            If ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "PCA" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "PC" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "STA" Or ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH") = "ST" Then
+                                If G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREN")) = 0 Then
+                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREZ"))
                                 Else
-                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREZ")) / G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, Nodexx, "UMREN"))
+                                    oWMSMTPackage.MinCount = G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREZ")) / G_objService.SB_MyVal(ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "UMREN"))
                                 End If
                             End If
-                            oMaterial.SBUName = ReadXMLNodeValue(xmlDoc, Nodexx, "MEINH")
+                            oMaterial.SBUName = ReadXMLNodeValue(xmlDoc, xmlNodeUnit, "MEINH")
                         End If
                     Next j
                     oWMSMTPackage.PackageStyle = ReadXMLNodeValue(xmlDoc, Nodex, "MEINS")
