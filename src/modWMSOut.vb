@@ -61,7 +61,7 @@ Module modWMSOut
             ' null gives a value whose ToString is an empty string.
             JItem = JOBJECT(SubMakeInKeyWord("WareHouseNo"))
             ' The warehouse name is converted to a company number, and an empty result is rejected
-            ' at 214.
+            ' below.
             If Not JItem Is Nothing Then objCBLWholeBill.Obj_Stock.StockCompanyNo = CvtNameCToNo(G_objService, SysConst.MaintainTypeConstants.Company_MT, JItem.ToString(), True)
             JItem = JOBJECT(SubMakeInKeyWord("DepartmentNo"))
             If Not JItem Is Nothing Then objCBLWholeBill.Obj_OrderBill.DepartmentNo = JItem.ToString()
@@ -251,7 +251,7 @@ Module modWMSOut
             ' Lines are held in memory and saved only after the header save succeeds, because each
             ' line needs the new OrderBillID.
             arrItems = New ArrayList
-            ' A fresh instance is created for each element at 247. Reusing one object would add
+            ' A fresh instance is created for each element below. Reusing one object would add
             ' the same reference to arrItems many times.
             Dim MyWMSOutPreItem As New Fennoza.AWWMSMain.WMSOutPreItem
             MyWMSOutPreItem.SetService(G_objService)
@@ -711,7 +711,7 @@ Module modWMSOut
                                     ' Items join an existing order with customer '0203' when
                                     ' CustomerCode, OBLInnerType and StockDate all match, whether
                                     ' that order came from this message or an earlier one. New
-                                    ' orders get that same customer at 654, so later items with
+                                    ' orders get that same customer below, so later items with
                                     ' the same key join them instead of creating a second order.
                                     Rs = G_objService.DB_ExecSelectSQL("Select svcorderbill.OrderBillID from SvcOrderBill,SvcOrderCustomer,SvcOrderStock where SvcOrderBill.OrderCustomerID=SvcOrderCustomer.OrderCustomerID and SvcOrderBill.OrderStockID=SvcOrderStock.OrderStockID and CustomerNo='0203' and OBLInnerType=" & objCBLWholeBill.Obj_OrderBill.OBLInnerType & " and CustomerCode='" & Replace(objCBLWholeBill.Obj_Customer.CustomerCode, "'", "''") & "' and StockDate='" & objCBLWholeBill.Obj_Stock.StockDate & "'", False)
                                     If Not Rs.EOF Then
@@ -721,7 +721,7 @@ Module modWMSOut
                                         lOrderBillID = G_objService.SB_MyVal(Rs.Fields("OrderBillID").Value)
                                     Else
                                         ' objCBLWholeBill is reused for every item. Setting
-                                        ' ObjStatus to New at 670 makes each save create a new
+                                        ' ObjStatus to New below makes each save create a new
                                         ' order, even though the same object was already saved for
                                         ' an earlier item.
                                         objCBLWholeBill.Obj_OrderBill.AirSeaType = 30 '运输方式
@@ -762,14 +762,14 @@ Module modWMSOut
                                         strUnmatchedCodes = ""
                                         ' Each new ID is appended after a comma, giving ",101,102"
                                         ' for two new orders. Any segment that does not parse to a
-                                        ' positive number is skipped at 738.
+                                        ' positive number is skipped below.
                                         strNewOrderIDs = strNewOrderIDs & "," & lOrderBillID
                                     End If
                                     Dim strItemCode As String
                                     ' Leading zeros are stripped, so "000012345" becomes "12345".
                                     ' An all-zero value becomes empty.
                                     strItemCode = ReadXMLNodeValue(XMLDoc, xmlNode2, "MATNR").TrimStart("0"c)
-                                    ' The lookup at 639 filters by OBLInnerType, so an existing
+                                    ' The lookup above filters by OBLInnerType, so an existing
                                     ' order always has the same type as this item.
                                     If objCBLWholeBill.Obj_OrderBill.OBLInnerType = 200 Then
                                         Dim objInPreItem As New WMSInPreItem
