@@ -42,7 +42,7 @@ Partial Module ModTMSCarBill
             Return False
         End If
         Dim strOrderNode As String = ""
-        Dim strTraceNote As String = ""
+        Dim strTraceSQL As String = ""
         '----------------------------------------------------------------------------------------------
         strSQL = "Select TrkCarBillID From AWCargoWebHS.dbo.TrkCarBill " &
                 " Where CarBillFlowNo='" & G_objService.SB_FormatSQLString(objCarBill.CarBillCode) & "'"
@@ -161,44 +161,44 @@ Partial Module ModTMSCarBill
                 For i As Integer = 0 To objMyData.Rows.Count - 1
 
                     ' Each trace insert starts on a new line and ends with ";", so any number
-                    ' of rows can be joined into one batch. With no trace rows, strTraceNote
+                    ' of rows can be joined into one batch. With no trace rows, strTraceSQL
                     ' stays empty, and the target traces are only deleted.
-                    strTraceNote += vbCrLf & "Insert Into AWCargoWebZT.dbo.TrkTrace ("
-                    strTraceNote += "OrderBillID,"
-                    strTraceNote += "TrkCarBillID,"
-                    strTraceNote += "MakingWX,"
-                    strTraceNote += "CurrOBLStatus,"
-                    strTraceNote += "CurrCBLStatus,"
-                    strTraceNote += "TraceFromType,"
-                    strTraceNote += "TraceAddress,"
-                    strTraceNote += "TraceNote,"
-                    strTraceNote += "TrcLongitude,"
-                    strTraceNote += "TrcLatitude,"
-                    strTraceNote += "ShowDate,"
-                    strTraceNote += "MakingDate,"
-                    strTraceNote += "MakingPersonNo,"
-                    strTraceNote += "TraceVisType,"
-                    strTraceNote += "GPSFromType"
-                    strTraceNote += ") Values("
+                    strTraceSQL += vbCrLf & "Insert Into AWCargoWebZT.dbo.TrkTrace ("
+                    strTraceSQL += "OrderBillID,"
+                    strTraceSQL += "TrkCarBillID,"
+                    strTraceSQL += "MakingWX,"
+                    strTraceSQL += "CurrOBLStatus,"
+                    strTraceSQL += "CurrCBLStatus,"
+                    strTraceSQL += "TraceFromType,"
+                    strTraceSQL += "TraceAddress,"
+                    strTraceSQL += "TraceNote,"
+                    strTraceSQL += "TrcLongitude,"
+                    strTraceSQL += "TrcLatitude,"
+                    strTraceSQL += "ShowDate,"
+                    strTraceSQL += "MakingDate,"
+                    strTraceSQL += "MakingPersonNo,"
+                    strTraceSQL += "TraceVisType,"
+                    strTraceSQL += "GPSFromType"
+                    strTraceSQL += ") Values("
 
                     ' OrderBillID is always written as -1 for copied trace rows; it is not
                     ' taken from the source.
-                    strTraceNote += -1 & ","
-                    strTraceNote += lMyTrkCarBillID & ","
-                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingWX")) & "',"
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("CurrOBLStatus")) & ","
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("CurrCBLStatus")) & ","
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TraceFromType")) & ","
-                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceAddress")) & "',"
-                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceNote")) & "',"
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLongitude")) & ","
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLatitude")) & ","
-                    strTraceNote += SubSQLDate(objMyData.Rows(i)("ShowDate")) & ","
-                    strTraceNote += SubSQLDate(objMyData.Rows(i)("MakingDate")) & ","
-                    strTraceNote += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingPersonNo")) & "',"
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("TraceVisType")) & ","
-                    strTraceNote += G_objService.SB_MyVal(objMyData.Rows(i)("GPSFromType")) & ""
-                    strTraceNote += ");"
+                    strTraceSQL += -1 & ","
+                    strTraceSQL += lMyTrkCarBillID & ","
+                    strTraceSQL += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingWX")) & "',"
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("CurrOBLStatus")) & ","
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("CurrCBLStatus")) & ","
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("TraceFromType")) & ","
+                    strTraceSQL += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceAddress")) & "',"
+                    strTraceSQL += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("TraceNote")) & "',"
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLongitude")) & ","
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("TrcLatitude")) & ","
+                    strTraceSQL += SubSQLDate(objMyData.Rows(i)("ShowDate")) & ","
+                    strTraceSQL += SubSQLDate(objMyData.Rows(i)("MakingDate")) & ","
+                    strTraceSQL += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(i)("MakingPersonNo")) & "',"
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("TraceVisType")) & ","
+                    strTraceSQL += G_objService.SB_MyVal(objMyData.Rows(i)("GPSFromType")) & ""
+                    strTraceSQL += ");"
                 Next
             End If
 
@@ -214,7 +214,7 @@ Partial Module ModTMSCarBill
             strSQL += vbCrLf & "Delete AWCargoWebZT.dbo.TrkTrace Where AWCargoWebZT.dbo.TrkTrace.TrkCarBillID>0 And AWCargoWebZT.dbo.TrkTrace.TrkCarBillID=" & lMyTrkCarBillID
             '插入节点和跟踪信息
             strSQL += vbCrLf & strOrderNode
-            strSQL += vbCrLf & strTraceNote
+            strSQL += vbCrLf & strTraceSQL
             ' The caller's SQL is appended as given and runs inside the transaction after the
             ' inserts. An empty string adds only a blank line.
             strSQL += vbCrLf & strMyAttSQL
