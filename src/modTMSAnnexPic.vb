@@ -53,7 +53,7 @@ Module modTMSAnnexPic
                 strTempSQL += "OMSLSOrderID,"
                 strTempSQL += "MortgageID"
                 strTempSQL += ") Values("
-                strTempSQL += MakeZTOrderBillCode(G_objService, oOrderPic.OrderBillID) & ","
+                strTempSQL += MakeZTOrderBillID(G_objService, oOrderPic.OrderBillID) & ","
                 strTempSQL += -1 & ","
                 strTempSQL += "'" & G_objService.SB_FormatSQLString(oOrderPic.PicDocumentNo) & "',"
                 strTempSQL += "'" & G_objService.SB_FormatSQLString(oOrderPic.PicFileName) & "',"
@@ -93,21 +93,10 @@ Module modTMSAnnexPic
                 strTempSQL += ");"
             End If
         Next
-        Dim strRemoteSQL As String = ""
-        strRemoteSQL = "Begin Try"
-        strRemoteSQL += vbCrLf & "    Begin Transaction"
-        strRemoteSQL += vbCrLf & ""
-        strRemoteSQL += vbCrLf & strRemoteSQL
-        strRemoteSQL += vbCrLf & ""
-        strRemoteSQL += vbCrLf & "    Commit Transaction"
-        strRemoteSQL += vbCrLf & "End Try"
-        strRemoteSQL += vbCrLf & "Begin Catch"
-        strRemoteSQL += vbCrLf & "    Rollback Transaction"
-        strRemoteSQL += vbCrLf & "End Catch"
         Return G_objService.DB_ExecUpdateSQL(strTempSQL, False)
     End Function
 
-    Private Function MakeZTOrderBillCode(ByVal G_objService As SysServer, ByVal lMyHSOrderBillID As Integer) As Integer
+    Private Function MakeZTOrderBillID(ByVal G_objService As SysServer, ByVal lMyHSOrderBillID As Integer) As Integer
         If lMyHSOrderBillID < 0 Then
             Return -1
         End If
@@ -127,7 +116,7 @@ Module modTMSAnnexPic
             End If
         End If
     End Function
-    Private Function MakeZTCarBillCode(ByVal G_objService As SysServer, ByVal lMyHSCarBillID As Integer) As Integer
+    Private Function MakeZTCarBillID(ByVal G_objService As SysServer, ByVal lMyHSCarBillID As Integer) As Integer
         If lMyHSCarBillID < 0 Then
             Return -1
         End If
