@@ -108,7 +108,7 @@ Partial Module ModTMSCarBill
 
                 strOrderNode = strOrderNode & objMyData.Rows(0)("OrderBillID") & ","
                 ' The target row is stored under the local id, not the source id, so the
-                ' delete above can find it on the next run.
+                ' delete below can find it on the next run.
                 strOrderNode += lMyTrkCarBillID & ","
                 strOrderNode += G_objService.SB_MyVal(objMyData.Rows(0)("OrderNode1Flag")) & ","
                 strOrderNode += "'" & G_objService.SB_FormatSQLString(objMyData.Rows(0)("OrderNode1PersonNo")) & "',"
