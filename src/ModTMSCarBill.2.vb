@@ -13,7 +13,6 @@ Partial Module ModTMSCarBill
         ' every item has been checked, so a failed check writes nothing. Any exception, including
         ' one raised after the save, lands in the Catch and returns False.
         Try
-            Dim strSql As String = ""
             ' A JSON array at the top level fails this DirectCast and is caught below. A JSON null
             ' literal gives Nothing and is handled here.
             Dim oJT As JObject = DirectCast(JsonConvert.DeserializeObject(strEDI), JObject)
@@ -159,7 +158,6 @@ Partial Module ModTMSCarBill
             oJValue = oJT.Item(SubMakeInKeyWord("CarBillNote"))
             If Not oJValue Is Nothing Then objCarBill.CarBillNote = oJValue.ToString
 
-            Dim vList As New ArrayList
             Dim objGetItem As New Fennoza.AWTruckMain.TrkStockItem
             objGetItem.SetService(G_objService)
 
@@ -410,9 +408,6 @@ Partial Module ModTMSCarBill
 
         Dim objTruckCarBill As New Fennoza.AWTruckMain.TrkCarBill
         objTruckCarBill.SetService(G_objService)
-
-        Dim rtnJsonStr As New StringWriter
-        Dim Writer As New JsonTextWriter(rtnJsonStr)
 
         Dim strSqlupdate As String = ""
 

@@ -44,7 +44,6 @@ Partial Module ModTMSCarBill
 
         Dim strSqlPara As String = ""
         Dim dtSelect As DataTable = Nothing
-        Dim strMain As String = ""
 
         If oMainInfo.LoadFromDB(lMyInCarBillID) Then
             '//读取对照信息，可以直接从明细表里整合
@@ -185,8 +184,6 @@ Partial Module ModTMSCarBill
         ' or a JSON root that is not an object.
         Try
 
-
-            Dim strSqlPara As String = ""
 
             ' Empty input deserializes to Nothing and is rejected just below.
             Dim objJson As Linq.JObject = JsonConvert.DeserializeObject(strEDI)
@@ -454,8 +451,6 @@ Partial Module ModTMSCarBill
         ' and status.
         Try
 
-
-            Dim strSqlPara As String = ""
 
             Dim objJson As Linq.JObject = JsonConvert.DeserializeObject(strEDI)
 
