@@ -278,7 +278,6 @@ Module ModTMSOrderBill
         Try
             '功能:处理Json订单的接受物流信息
 
-            Dim strMainKey As String = ""
             Dim lOrderBillID As Integer = -1
 
 
