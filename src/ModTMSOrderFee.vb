@@ -27,9 +27,6 @@ Module ModTMSOrderFee
         Dim G_objFee As New Fennoza.AWFinMain.FinFee
         G_objFee.SetService(G_objService)
 
-        Dim objW As New IO.StringWriter
-        Dim objWriter As New JsonTextWriter(objW)
-
         Dim strSQL As String = ""
         Dim objTempTable As DataTable = Nothing
 
