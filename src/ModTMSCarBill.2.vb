@@ -55,13 +55,13 @@ Partial Module ModTMSCarBill
             If Not oJValue Is Nothing Then objCarBill.CostFeeGrpNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTFeeSort, oJValue.ToString, True)
 
             oJValue = oJT.Item(SubMakeInKeyWord("LocLoadNo"))
-            If Not oJValue Is Nothing Then objCarBill.LocLoadNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTCity, CStr(oJValue.ToString), True)
+            If Not oJValue Is Nothing Then objCarBill.LocLoadNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTCity, oJValue.ToString, True)
 
             oJValue = oJT.Item(SubMakeInKeyWord("LocDestNo"))
-            If Not oJValue Is Nothing Then objCarBill.LocDestNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTCity, CStr(oJValue.ToString), True)
+            If Not oJValue Is Nothing Then objCarBill.LocDestNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTCity, oJValue.ToString, True)
 
             oJValue = oJT.Item(SubMakeInKeyWord("CarBillLinerNo"))
-            If Not oJValue Is Nothing Then objCarBill.CarBillLinerNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTLine, CStr(oJValue.ToString), True)
+            If Not oJValue Is Nothing Then objCarBill.CarBillLinerNo = CvtNameCToNo(G_objService, AWSysBase.SysConst.MaintainTypeConstants.MTLine, oJValue.ToString, True)
 
             oJValue = oJT.Item(SubMakeInKeyWord("ReceiptType"))
             If Not oJValue Is Nothing Then objCarBill.ReceiptType = oJValue.ToString
