@@ -207,7 +207,7 @@ Partial Module ModTMSCarBill
             Dim strOrderBillCode As String = ""
             '查询库存信息点
             Dim strStockSiteNo As String = ""
-            Dim lStockSiteType As String = ""
+            Dim strStockSiteType As String = ""
             '运单到站的数量
             Dim dStockItemInQty As Decimal = 0
             Dim dStockItemInWT As Decimal = 0
@@ -260,7 +260,7 @@ Partial Module ModTMSCarBill
                     If (Not objToken Is Nothing) Then strStockSiteNo = objToken.ToString()
 
                     objToken = rowPo(SubMakeInKeyWord("StockSiteType"))
-                    If (Not objToken Is Nothing) Then lStockSiteType = objToken.ToString()
+                    If (Not objToken Is Nothing) Then strStockSiteType = objToken.ToString()
 
                     objToken = rowPo(SubMakeInKeyWord("StockItemInQty"))
                     ' CDec throws on non-numeric text, and the outer Catch turns that into a False
@@ -304,7 +304,7 @@ Partial Module ModTMSCarBill
                     If dt.Rows.Count > 0 Then
                         '查询库存信息
                         lTrkTransItemID = CInt(dt.Rows(0)("TrkTransItemID"))
-                        If oStock.MakeStkInTransItem(strStockSiteNo, CInt(lStockSiteType), lTrkTransItemID, dStockItemInQty, dStockItemInWT, dStockItemInVol, dStockItemBadInQty, dStockItemBadInQWT, dStockItemBadInVol, 0D, 0D, 0D) Then
+                        If oStock.MakeStkInTransItem(strStockSiteNo, CInt(strStockSiteType), lTrkTransItemID, dStockItemInQty, dStockItemInWT, dStockItemInVol, dStockItemBadInQty, dStockItemBadInQWT, dStockItemBadInVol, 0D, 0D, 0D) Then
                         Else
                             G_objService.Sys_WriteDebug(" 运单入库失败", oStock.ErrorMessage)
                             oResult.OK = False
@@ -328,7 +328,7 @@ Partial Module ModTMSCarBill
                 strSQL = "Select TrkCarBillID,CarBillStatus From AWCargoWebHS.dbo.TrkCarBill  Where CarBillFlowNo='" + strCarBillFlowNo.Replace("'", "''") + "'"
                 dt = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                 If dt.Rows.Count > 0 Then
-                    Dim ilTrkCarBillID As Integer = CInt(dt.Rows(0)("TrkCarBillID"))
+                    Dim lHSTrkCarBillID As Integer = CInt(dt.Rows(0)("TrkCarBillID"))
                     ' The status is read from AWCargoWebHS by flow number and written to
                     ' AWCargoWebZT. The target row is lTrkCarBillId, found by CarBillCode in the
                     ' earlier lookup for the last row that matched.
@@ -345,7 +345,7 @@ Partial Module ModTMSCarBill
                     strSQL += vbCrLf + "	Inner Join AWCargoWebZT.dbo.SvcOrderBill On AWCargoWebZT.dbo.SvcOrderBill.OrderBillCode = AWCargoWebHS.dbo.SvcOrderBill.SubOrderBillCode"
                     ' For each order of the HS car bill, the ZT order it was made from (its
                     ' SubOrderBillCode) takes the HS status, one order at a time.
-                    strSQL = strSQL + vbCrLf + "where AWCargoWebHS.dbo.TrkTransBill.TrkCarBillID=" + CStr(ilTrkCarBillID)
+                    strSQL = strSQL + vbCrLf + "where AWCargoWebHS.dbo.TrkTransBill.TrkCarBillID=" + CStr(lHSTrkCarBillID)
                     Dim dtOrder As DataTable = G_objService.DB_ExecSelectSQLTable(strSQL, False)
                     If dtOrder.Rows.Count > 0 Then
                         For ii = 0 To dtOrder.Rows.Count - 1

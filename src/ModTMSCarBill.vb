@@ -144,9 +144,9 @@ Partial Module ModTMSCarBill
                 Dim oResultCB As New EDIResult
                 ' The payload is posted even if sResult is empty. oResultCB receives the response
                 ' content recorded below.
-                Dim sOKCB = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, sResult, oResultCB)
+                Dim bOKCB = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, sResult, oResultCB)
 
-                If sOKCB Then
+                If bOKCB Then
                     ' A successful send is recorded with status 1, together with the sent payload,
                     ' the response and the target URL.
                     Call objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx,
@@ -157,7 +157,7 @@ Partial Module ModTMSCarBill
                                        "URL:" & oEDIOpType.MTSendURL,
                                        1)
 
-                    If sOKCB Then
+                    If bOKCB Then
                         '更新 记录 与客户提货签单相关的日志 有加装车日志
                         Dim strSQLAccLog As String = "Select TrkTransBill.OrderBillID From TrkTransBill where TrkTransBill.TrkCarBillID=" & lMyInCarBillID
                         Dim dt As DataTable
