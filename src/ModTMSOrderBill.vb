@@ -13,7 +13,7 @@ Module ModTMSOrderBill
     ''' <summary>
     ''' Builds the order JSON, refuses orders whose status is 0 or above 5 or whose partner cargo
     ''' lines show a shipped quantity, posts the JSON, and on success marks the order signed and
-    ''' writes an access log. oResult carries the payload. oResult1 carries the HTTP reply.
+    ''' writes an access log. oResult carries the payload. oHTTPResult carries the HTTP reply.
     ''' </summary>
     Function SubEDI_TMSToHSOrderBillPush(strMethod As String, G_objService As AWSysBase.SysServer, strCustomerNo As String, lMyInOBLID As Integer,
                                      ByVal oResult As EDIResult,
@@ -117,61 +117,61 @@ Module ModTMSOrderBill
         oJsonWriter.WriteStartArray()
 
 
-        Dim strC As String = ""
-        strC = strC & vbNewLine & "Select "
-        strC = strC & vbNewLine & vbTab & "MaterialBarCode,"
-        strC = strC & vbNewLine & vbTab & "TrkCargoItem.* "
-        strC = strC & vbNewLine & "From "
+        Dim strCargoSQL As String = ""
+        strCargoSQL = strCargoSQL & vbNewLine & "Select "
+        strCargoSQL = strCargoSQL & vbNewLine & vbTab & "MaterialBarCode,"
+        strCargoSQL = strCargoSQL & vbNewLine & vbTab & "TrkCargoItem.* "
+        strCargoSQL = strCargoSQL & vbNewLine & "From "
         ' Because of the inner join, cargo lines whose TrkCargoNo has no MTMaterial row are left
         ' out of the JSON array.
-        strC = strC & vbNewLine & vbTab & "TrkCargoItem Inner Join MTMaterial On TrkCargoItem.TrkCargoNo = MTMaterial.MaterialNo"
-        strC = strC & vbNewLine & "Where "
-        strC = strC & vbNewLine & vbTab & "TrkCargoItem.OrderBillID=" & objSvcCBWholeBill.Obj_OrderBill.OrderBillID
+        strCargoSQL = strCargoSQL & vbNewLine & vbTab & "TrkCargoItem Inner Join MTMaterial On TrkCargoItem.TrkCargoNo = MTMaterial.MaterialNo"
+        strCargoSQL = strCargoSQL & vbNewLine & "Where "
+        strCargoSQL = strCargoSQL & vbNewLine & vbTab & "TrkCargoItem.OrderBillID=" & objSvcCBWholeBill.Obj_OrderBill.OrderBillID
 
         ' The OrderBillID is an Integer, so concatenating it into the SQL needs no quoting.
-        Dim RdoX As ADODB.Recordset = G_objService.DB_ExecSelectSQL(strC, False)
+        Dim rsCargoItem As ADODB.Recordset = G_objService.DB_ExecSelectSQL(strCargoSQL, False)
 
-        Do While RdoX.EOF = False
+        Do While rsCargoItem.EOF = False
             oJsonWriter.WriteStartObject()
 
             oJsonWriter.WritePropertyName("MaterialBarCode")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("MaterialBarCode").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("MaterialBarCode").Value))
             oJsonWriter.WritePropertyName("MaterialNumbers")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("MaterialNumbers").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("MaterialNumbers").Value))
 
             oJsonWriter.WritePropertyName("CargoItemStyleNo")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("CargoItemStyleNo").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("CargoItemStyleNo").Value))
             oJsonWriter.WritePropertyName("CargoItemWT")
-            oJsonWriter.WriteValue(G_objService.SB_MyVal(RdoX.Fields("CargoItemWT").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyVal(rsCargoItem.Fields("CargoItemWT").Value))
 
             oJsonWriter.WritePropertyName("CargoItemQty")
-            oJsonWriter.WriteValue(G_objService.SB_MyVal(RdoX.Fields("CargoItemQty").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyVal(rsCargoItem.Fields("CargoItemQty").Value))
             oJsonWriter.WritePropertyName("CargoItemPerWT")
-            oJsonWriter.WriteValue(G_objService.SB_MyVal(RdoX.Fields("CargoItemPerWT").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyVal(rsCargoItem.Fields("CargoItemPerWT").Value))
             oJsonWriter.WritePropertyName("CargoItemType")
-            oJsonWriter.WriteValue(G_objService.SB_MyVal(RdoX.Fields("CargoItemType").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyVal(rsCargoItem.Fields("CargoItemType").Value))
 
             oJsonWriter.WritePropertyName("CargoItemCodeNo")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("CargoItemCodeNo").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("CargoItemCodeNo").Value))
             oJsonWriter.WritePropertyName("UnNo")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("UnNo").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("UnNo").Value))
             oJsonWriter.WritePropertyName("ItemShipper")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("ItemShipper").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("ItemShipper").Value))
             oJsonWriter.WritePropertyName("ItemActShipperName")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("ItemActShipperName").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("ItemActShipperName").Value))
             oJsonWriter.WritePropertyName("ItemShipperTel")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("ItemShipperTel").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("ItemShipperTel").Value))
             oJsonWriter.WritePropertyName("Consignee")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("Consignee").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("Consignee").Value))
             oJsonWriter.WritePropertyName("ActConsignee")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("ActConsignee").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("ActConsignee").Value))
             oJsonWriter.WritePropertyName("ConsigneeTel")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("ConsigneeTel").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("ConsigneeTel").Value))
             oJsonWriter.WritePropertyName("CargoItemNote")
-            oJsonWriter.WriteValue(G_objService.SB_MyTrim(RdoX.Fields("CargoItemNote").Value))
+            oJsonWriter.WriteValue(G_objService.SB_MyTrim(rsCargoItem.Fields("CargoItemNote").Value))
             '结尾
             oJsonWriter.WriteEndObject()
-            RdoX.MoveNext()
+            rsCargoItem.MoveNext()
         Loop
 
         ' End array.
@@ -229,21 +229,21 @@ Module ModTMSOrderBill
 
         ' The reply is kept apart so that oResult still holds the sent JSON and key when the
         ' results are recorded.
-        Dim oResult1 As New EDIResult
+        Dim oHTTPResult As New EDIResult
 
-        Dim bolTemp As Boolean = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, strJsonValue, oResult1)
+        Dim bPostOK As Boolean = SubHTTPPostData(G_objService, oEDIOpType.MTSendURL, oEDIOpType.MTSendParaOther, oEDIOpType.MTSendParaData, strJsonValue, oHTTPResult)
 
 
-        If bolTemp = True Then
+        If bPostOK = True Then
             objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 1, "生成数据成功!", lMyInOBLID, -1,
                                    oResult.MainKey, strJsonValue,
-                                   oResult1.DataContent, "URL:" & oEDIOpType.MTSendURL, 1)
+                                   oHTTPResult.DataContent, "URL:" & oEDIOpType.MTSendURL, 1)
 
-            If bolTemp = True Then
+            If bPostOK = True Then
                 ' The key is the OrderBillCode set into MainKey above. The same operator number is
                 ' written as SignPersonNo and as the log's OperatePersonNo.
-                Dim SQL1 As String = "Update SvcOrderBill Set SingleType=1,SignDate=GetDate(),SignPersonNo='" & Replace(G_objService.LG_GetParaStr(101), "'", "''") & "' Where OrderBillCode='" & Replace(oResult.MainKey, "'", "''") & "'"
-                G_objService.DB_ExecUpdateSQL(SQL1, False)
+                Dim strSignSQL As String = "Update SvcOrderBill Set SingleType=1,SignDate=GetDate(),SignPersonNo='" & Replace(G_objService.LG_GetParaStr(101), "'", "''") & "' Where OrderBillCode='" & Replace(oResult.MainKey, "'", "''") & "'"
+                G_objService.DB_ExecUpdateSQL(strSignSQL, False)
                 ' 写日志
                 Dim oSysAccLog As New SysAccLog
                 oSysAccLog.SetService(G_objService)
@@ -258,11 +258,11 @@ Module ModTMSOrderBill
         Else
             objEDIOpMain.MakeEDIResult(oEDIOpType.EDIOpTypeIdx, True, 0, "上传数据失败!", lMyInOBLID, -1,
                                    oResult.MainKey, strJsonValue,
-                                   oResult1.DataContent, "URL:" & oEDIOpType.MTSendURL, 0)
+                                   oHTTPResult.DataContent, "URL:" & oEDIOpType.MTSendURL, 0)
         End If
 
         ' Returns True whether or not the post succeeded. A failed post is visible only through
-        ' the EDI result written with status 0 and the reply in oResult1.
+        ' the EDI result written with status 0 and the reply in oHTTPResult.
         Return True
 
     End Function
