@@ -449,8 +449,6 @@ Public Class EDIInterface
     Public Function EDIExecHis(ByVal lMyEDIOpHisID As Integer, Optional ByVal strNewEDI As String = "") As Boolean
         ' Each replay builds a fresh result object, so ErrorMessage afterwards reflects the
         ' replayed run.
-        Dim objEDI As EDIInterface = New EDIInterface
-        objEDI.SetService(G_objService)
         Dim myReceive As EDIReceive = New EDIReceive
         oMyResult = New EDIResult
 

@@ -27,9 +27,6 @@ Partial Module ModTMSCarBill
         Dim oEDIMain As New AWSysPrevlige.SysEDIOpMain
         oEDIMain.SetService(G_objService)
 
-        Dim oCBMain As New AWSvcMain.SvcCBWholeBill
-        oCBMain.SetService(G_objService)
-
         '信息体及分项对象
         Dim oMainInfo As New AWTruckMain.TrkCarBill
         oMainInfo.SetService(G_objService)
@@ -378,12 +375,6 @@ Partial Module ModTMSCarBill
                                             ByVal lMyInCarBillID As Integer, ByVal oResult As EDIResult, ByVal oEDIOpType As AWSysPrevlige.SysEDIOpMTType) As Boolean
 
         '功能：接口收发 EDI 操作链表主要存放在此
-
-        Dim oEDIMain As New AWSysPrevlige.SysEDIOpMain
-        oEDIMain.SetService(G_objService)
-
-        Dim oCBMain As New AWSvcMain.SvcCBWholeBill
-        oCBMain.SetService(G_objService)
 
         '信息体及分项对象
         Dim oMainInfo As New AWTruckMain.TrkCarBill

@@ -398,13 +398,8 @@ Partial Module ModTMSCarBill
     Public Function SubEDI_TMSToZTCarBillDepPush(ByVal strMethod As String, ByVal G_objService As AWSysBase.SysServer, ByVal strCustomerNo As String, ByVal lMyInCarBillID As Integer, ByVal oResult As EDIResult, ByVal oEDIOpType As AWSysPrevlige.SysEDIOpMTType) As Boolean
 
         '推送模式- Execute  调用  Notify 通知
-        Dim objEDIMain As New AWSysPrevlige.SysEDIOpMain
         ' Pushes a trip's stored status to the partner database and logs the push on each linked
         ' order. It returns False if the trip does not load or has no partner row.
-        objEDIMain.SetService(G_objService)
-
-        Dim objCarRent As New AWSvcMain.SvcCBWholeBill
-        objCarRent.SetService(G_objService)
 
         Dim objTruckCarBill As New Fennoza.AWTruckMain.TrkCarBill
         objTruckCarBill.SetService(G_objService)

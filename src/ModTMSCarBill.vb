@@ -10,9 +10,6 @@ Partial Module ModTMSCarBill
         Dim objEDIOpMain As New AWSysPrevlige.SysEDIOpMain
         Call objEDIOpMain.SetService(G_objService)
 
-        Dim objService As New AWSvcMain.SvcCBWholeBill
-        Call objService.SetService(G_objService)
-
         Dim objMainData As New AWTruckMain.TrkCarBill
         Call objMainData.SetService(G_objService)
         Dim stringwriter = New IO.StringWriter

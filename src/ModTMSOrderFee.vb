@@ -18,8 +18,6 @@ Module ModTMSOrderFee
         ' Left at its default of False. Only the final log save sets it, so every path that stops
         ' early reports failure, except the explicit Return True.
         Dim isSuccess As Boolean
-        Dim objOp As New Fennoza.AWSysPrevlige.SysEDIOpMain
-        objOp.SetService(G_objService)
 
 
         ' Once LoadFromDB succeeds, this holds both the fee (Obj_Fee) and its account (Obj_Acc).

@@ -9,8 +9,6 @@ Module modTMSCBL
     ''' already in oResult.
     ''' </summary>
     Public Function SubEDI_TMSSetCBL(ByVal strMethod As String, ByVal G_objService As AWSysBase.SysServer, ByVal strCustomerNo As String, ByVal lTrkCarBillid As Integer, ByVal oResult As EDIResult, ByVal oEDIOpType As SysEDIOpMTType) As Boolean
-        Dim objEDIC As New SysEDIOpMain
-        objEDIC.SetService(G_objService)
 
         Dim strTrkBatch = ""
         If lTrkCarBillid > 0 Then

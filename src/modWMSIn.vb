@@ -582,9 +582,6 @@ Module modWMSIn
         Dim objWmsInMainSvc As New AWWMSMain.WMSInMain
         objWmsInMainSvc.SetService(G_objService)
 
-        Dim objMTObject As New AWSvcMain.MTObject
-        objMTObject.SetService(G_objService)
-
         ' The JSON is built into memory and read back from sWriter after Flush.
         Dim sWriter As New StringWriter()
         Dim jsonWriter As New JsonTextWriter(sWriter)

@@ -436,8 +436,6 @@ Module modWMSOut
             SubEDI_WMSExpReleased = False
             Exit Function
         End If
-        Dim objOBject As New MTObject
-        objOBject.SetService(G_objService)
         ' JsonTextWriter escapes the string values, so field contents cannot break the JSON
         ' structure.
         Dim sw As StringWriter = New StringWriter
